@@ -1,0 +1,28 @@
+Option Strict Off
+Partial Public NotInheritable Class PanneauFactures
+    Inherits UserControl
+
+    Private Sub AgrandirTablesGroupe()
+        For gridGroupe As Integer = 0 To 1
+            ' Declared inside the loop, table and flow are new on each pass, so each handler keeps
+            ' its own pair.
+            Dim table = If(gridGroupe = 0, taxesGroupe, facturesGroupe)
+            Dim flow = If(gridGroupe = 0, avertissementFiscauxGroupe, avertissementFacturesGroupe)
+            AddHandler flow.Resize, Sub(sender, args) AgencementActions.Ajuster(flow, table, 0, 73)
+            AddHandler table.Resize, Sub(sender, args) AgencementActions.Ajuster(commandes, table, 1, 66)
+        Next
+    End Sub
+
+    Private Sub LierAction(bouton As Button, action As Action)
+        ' Any exception from the action ends in a stop message box instead of leaving the click
+        ' handler.
+        AddHandler bouton.Click, Sub(sender, args)
+                                     Try
+                                         action()
+                                     Catch ex As Exception
+                                         MessageBox.Show(If(anglais, New Traductions().T(ex.Message, "en"), ex.Message), L("Opération impossible", "Action unavailable"), MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                                     End Try
+                                 End Sub
+    End Sub
+
+End Class
