@@ -227,7 +227,7 @@ Public NotInheritable Class LecteurQrSuisse
         ' A Bitmap loaded from a file keeps it locked until disposed, so the Using must end
         ' before the temporary file is deleted.
         Using image As New Bitmap(chemin)
-            Dim lecteur As New ZXing.Windows.Compatibility.BarcodeReader() With {
+            Dim lecteur As New ZXing.BarcodeReader() With {
                 .Options = New ZXing.Common.DecodingOptions() With {
                     .TryHarder = True,
                     .PossibleFormats = New List(Of ZXing.BarcodeFormat) From {ZXing.BarcodeFormat.QR_CODE}

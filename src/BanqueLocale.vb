@@ -639,7 +639,7 @@ Partial Public NotInheritable Class BanqueLocale
     Private Shared Function Empreinte(source As String) As String
         ' The result is 64 upper-case hex characters, and the same input always gives the same
         ' value.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(source)))
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(source))).Replace("-", "")
     End Function
 
     Public NotInheritable Class BilanSuppressionCompte

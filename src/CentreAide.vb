@@ -202,7 +202,7 @@ Public Class CentreAide
         gauche.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         colonnes.Controls.Add(gauche, 0, 0)
 
-        recherche.Dock = DockStyle.Fill : recherche.PlaceholderText = D("Chercher une fonction, un problème, une facture...", "Search a function, problem, or bill...") : recherche.Font = New Font("Segoe UI", 10.3!)
+        recherche.Dock = DockStyle.Fill : recherche.DefinirIndice(D("Chercher une fonction, un problème, une facture...", "Search a function, problem, or bill...")) : recherche.Font = New Font("Segoe UI", 10.3!)
         AddHandler recherche.TextChanged, Sub() FiltrerSujets()
         gauche.Controls.Add(recherche, 0, 0)
 

@@ -10,8 +10,6 @@ Partial Public Class FenetrePrincipale
 #End Region
 
 #Region "Chrome de fenêtre"
-    Private Const WM_NCLBUTTONDOWN As Integer = &HA1
-    Private Const WM_NCHITTEST As Integer = &H84
 
     Private Function BoutonDrapeau(cheminImage As String, conseil As String) As Button
         Dim bouton As New Button With {.Size = New Size(96, 58), .FlatStyle = FlatStyle.Flat, .BackColor = bleu, .Cursor = Cursors.Hand, .Margin = Padding.Empty, .Padding = Padding.Empty, .UseVisualStyleBackColor = False, .BackgroundImageLayout = ImageLayout.Zoom, .AccessibleName = conseil}
@@ -180,7 +178,7 @@ Partial Public Class FenetrePrincipale
         ' resize edge. Any other answer, such as a caption or a button, is left as it is.
         If m.Result.ToInt32() <> 1 Then Return
         ' The grip width follows the DPI, with a floor of 7 px. At 144 DPI it is 12 px.
-        Dim positionClient As Point = PointToClient(Cursor.Position), bord As Integer = Math.Max(7, CInt((DeviceDpi / 96.0R) * 8))
+        Dim positionClient As Point = PointToClient(Cursor.Position), bord As Integer = Math.Max(7, CInt((CurrentAutoScaleDimensions.Width / 96.0R) * 8))
         Dim gauche As Boolean = positionClient.X <= bord, droite As Boolean = positionClient.X >= ClientSize.Width - bord, haut As Boolean = positionClient.Y <= bord, bas As Boolean = positionClient.Y >= ClientSize.Height - bord
         ' The corners are tested before the single edges so a diagonal resize wins where two
         ' edges meet. The results are the Win32 HT* codes from HTLEFT (10) to HTBOTTOMRIGHT
@@ -325,15 +323,15 @@ Partial Public Class FenetrePrincipale
             racine.Text = T(racine.AccessibleDescription)
         End If
         Dim zone = TryCast(racine, TextBox)
-        If zone IsNot Nothing AndAlso Not String.IsNullOrEmpty(zone.PlaceholderText) Then
-            If zone.AccessibleDescription Is Nothing Then zone.AccessibleDescription = zone.PlaceholderText
+        If zone IsNot Nothing AndAlso Not String.IsNullOrEmpty(zone.Indice()) Then
+            If zone.AccessibleDescription Is Nothing Then zone.AccessibleDescription = zone.Indice()
             Dim texteAnglais As String = zone.AccessibleDescription
             ' For placeholders of the form "Saisir …...", English uses an "Enter" prefix with
             ' only the middle translated. French shows the captured text.
             If texteAnglais.StartsWith("Saisir ", StringComparison.Ordinal) AndAlso texteAnglais.EndsWith("...", StringComparison.Ordinal) Then
-                zone.PlaceholderText = If(langueCourante = "en", "Enter " & T(texteAnglais.Substring(6, texteAnglais.Length - 9)) & "...", texteAnglais)
+                zone.DefinirIndice(If(langueCourante = "en", "Enter " & T(texteAnglais.Substring(6, texteAnglais.Length - 9)) & "...", texteAnglais))
             Else
-                zone.PlaceholderText = T(texteAnglais)
+                zone.DefinirIndice(T(texteAnglais))
             End If
         End If
         Dim liste = TryCast(racine, ComboBox)

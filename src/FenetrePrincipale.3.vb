@@ -28,8 +28,8 @@ Partial Public Class FenetrePrincipale
         End If
 
         Dim zoneTexte = TryCast(racine, TextBox)
-        If zoneTexte IsNot Nothing AndAlso Not String.IsNullOrEmpty(zoneTexte.PlaceholderText) Then
-            zoneTexte.PlaceholderText = traducteur.T(zoneTexte.PlaceholderText, "en")
+        If zoneTexte IsNot Nothing AndAlso Not String.IsNullOrEmpty(zoneTexte.Indice()) Then
+            zoneTexte.DefinirIndice(traducteur.T(zoneTexte.Indice(), "en"))
         End If
 
         Dim grille = TryCast(racine, DataGridView)
@@ -225,7 +225,7 @@ Partial Public Class FenetrePrincipale
         If dispositionDroite IsNot Nothing AndAlso panneauEnteteEcran IsNot Nothing Then
             ' The scale never drops below 1. At 144 DPI it is 1.5, so the title row is at least
             ' 114 px.
-            Dim echelle = Math.Max(1.0F, DeviceDpi / 96.0F)
+            Dim echelle = Math.Max(1.0F, CurrentAutoScaleDimensions.Width / 96.0F)
             Dim largeurUtile = Math.Max(0, zoneDroite.ClientSize.Width - zoneDroite.Padding.Horizontal)
             Dim tailleTitre = If(largeurUtile < 740, 20.0F, If(largeurUtile < 1000, 23.0F, 27.0F))
             ' The 0.05 tolerance stops a new font being made on every layout pass.
@@ -289,7 +289,7 @@ Partial Public Class FenetrePrincipale
                 New String() {"Revenus saisis (CHF)", bilan.Item4.ToString("N2"), "Total des revenus enregistrés dans le logiciel."},
                 New String() {"Reste indicatif (CHF)", (bilan.Item4 - bilan.Item2 - bilan.Item3).ToString("N2"), "Estimation à partir des fiches saisies, pas un solde bancaire."}
             }
-            For Each contenu In lignes
+            For Each contenu As String() In lignes
                 Dim ligneBilan = table.NewRow()
                 ligneBilan(0) = T(contenu(0))
                 ligneBilan(1) = contenu(1)

@@ -207,7 +207,7 @@ Partial Public Class FenetrePrincipale
             ' Only an "Actif" value equal to "Oui", ignoring case, counts as active. Anything
             ' else, blank included, counts as inactive. Example: records with "oui", "Oui", "Non"
             ' and blank give 4 members, 2 active and 2 inactive.
-            Dim personnesActives = personnesMenage.Count(Function(f) String.Equals(LireTexte(f.Valeurs, "Actif"), "Oui", StringComparison.OrdinalIgnoreCase))
+            Dim personnesActives = personnesMenage.AsEnumerable().Count(Function(f) String.Equals(LireTexte(f.Valeurs, "Actif"), "Oui", StringComparison.OrdinalIgnoreCase))
             Dim configurationMenage = baseDonnees.Lire(ECRAN_CONFIGURATION_MENAGE)
             ' The currency comes from the first configuration record. With no record, or a blank
             ' value, the tile shows "—".

@@ -22,7 +22,7 @@ Partial Public Class FenetrePrincipale
         Dim barre As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = True}
         barre.AutoScroll = False
         barre.Controls.Add(Etiquette("Rechercher :", 10, True, Nothing))
-        recherche = New TextBox With {.Width = 400, .Margin = New Padding(7, 3, 15, 5), .PlaceholderText = If(e.Titre = "Mon ménage", T("Rechercher une personne ou un rôle..."), "Nom, référence ou montant...")}
+        recherche = (New TextBox With {.Width = 400, .Margin = New Padding(7, 3, 15, 5)}).DefinirIndice(If(e.Titre = "Mon ménage", T("Rechercher une personne ou un rôle..."), "Nom, référence ou montant..."))
         AddHandler recherche.TextChanged, Sub() ActualiserFiltre()
         barre.Controls.Add(recherche)
         barre.Controls.Add(Etiquette("Afficher :", 10, True, Nothing))
@@ -143,7 +143,7 @@ Partial Public Class FenetrePrincipale
             ' RenseignerChamp and ReinitialiserSaisie all find the path through it, so a path can
             ' only come from the dialog or from code.
             Dim ligne = New Panel With {.Height = 70, .Width = 710, .AutoSize = False, .Margin = Padding.Empty}
-            Dim saisie = New TextBox With {.Width = 460, .Height = 36, .Location = New Point(0, 12), .ReadOnly = True, .PlaceholderText = "Aucun fichier sélectionné", .Font = New Font("Segoe UI", 10.5F, FontStyle.Regular)}
+            Dim saisie = (New TextBox With {.Width = 460, .Height = 36, .Location = New Point(0, 12), .ReadOnly = True, .Font = New Font("Segoe UI", 10.5F, FontStyle.Regular)}).DefinirIndice("Aucun fichier sélectionné")
             Dim parcourir = Bouton("Parcourir...", True)
             parcourir.Width = 205
             parcourir.Height = 48
@@ -169,7 +169,7 @@ Partial Public Class FenetrePrincipale
         ElseIf n.Contains("notes") OrElse n.Contains("description") OrElse n.Contains("motif") OrElse n.Contains("informations supplémentaires") OrElse n.Contains("raison") Then
             Return New TextBox With {.Multiline = True, .Height = 67, .Width = 460, .ScrollBars = ScrollBars.Vertical}
         End If
-        Return New TextBox With {.Width = 460, .Height = 30, .PlaceholderText = "Saisir " & nom & "..."}
+        Return (New TextBox With {.Width = 460, .Height = 30}).DefinirIndice("Saisir " & nom & "...")
     End Function
 
     Private Function Choix(ParamArray valeurs As String()) As ComboBox

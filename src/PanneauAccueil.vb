@@ -190,7 +190,7 @@ Public NotInheritable Class PanneauAccueil
             fin.Format = DateTimePickerFormat.Short : fin.Width = 165 : fin.Value = Date.Today.AddDays(30)
             AjouterFiltre(L("Du :", "From:"), debut)
             AjouterFiltre(L("Au :", "To:"), fin)
-            recherche.Width = 220 : recherche.PlaceholderText = L("Bénéficiaire, compte...", "Payee, account...")
+            recherche.Width = 220 : recherche.DefinirIndice(L("Bénéficiaire, compte...", "Payee, account..."))
             AjouterFiltre(L("Recherche :", "Search:"), recherche)
             filtreStatut.DropDownStyle = ComboBoxStyle.DropDownList : filtreStatut.Width = 178
             ' Item order is relied on by index in Actualiser.
@@ -214,13 +214,13 @@ Public NotInheritable Class PanneauAccueil
             filtrePriorite.Items.AddRange({L("Toutes les priorités", "All priorities"), L("Haute", "High"), L("Normale", "Normal"), L("Faible", "Low")})
             filtrePriorite.SelectedIndex = 0
             AjouterFiltre(L("Priorité :", "Priority:"), filtrePriorite)
-            recherche.Width = 270 : recherche.PlaceholderText = L("Rechercher une tâche...", "Search tasks...")
+            recherche.Width = 270 : recherche.DefinirIndice(L("Rechercher une tâche...", "Search tasks..."))
             AjouterFiltre(L("Recherche :", "Search:"), recherche)
             AddHandler jour.ValueChanged, Sub() Actualiser()
             AddHandler filtrePriorite.SelectedIndexChanged, Sub() Actualiser()
             AddHandler recherche.TextChanged, Sub() Actualiser()
         Else
-            recherche.Width = 255 : recherche.PlaceholderText = L("Rechercher une facture ou un bénéficiaire...", "Search a bill or payee...")
+            recherche.Width = 255 : recherche.DefinirIndice(L("Rechercher une facture ou un bénéficiaire...", "Search a bill or payee..."))
             AjouterFiltre(L("Recherche :", "Search:"), recherche)
             filtreDashboard.DropDownStyle = ComboBoxStyle.DropDownList : filtreDashboard.Width = 230
             ' Index 1 means overdue and index 2 means within 30 days in Actualiser.

@@ -106,7 +106,7 @@ Partial Public NotInheritable Class PanneauBudget
         filtres.AutoScroll = False
 
         recherche.Width = 330
-        recherche.PlaceholderText = L("Rechercher une catégorie ou une opération...", "Search a category or transaction...")
+        recherche.DefinirIndice(L("Rechercher une catégorie ou une opération...", "Search a category or transaction..."))
         AddHandler recherche.TextChanged, Sub() Filtrer()
         filtres.Controls.Add(recherche)
 
@@ -188,7 +188,7 @@ Partial Public NotInheritable Class PanneauBudget
             AddHandler comptesPrevision.SelectedIndexChanged, Sub() Actualiser()
             AddHandler reservePrevision.ValueChanged, Sub() Actualiser()
         ElseIf rubrique.Titre = "Dépenses annuelles à prévoir" Then
-            recherche.PlaceholderText = L("Rechercher une dépense ou catégorie...", "Search an expense or category...")
+            recherche.DefinirIndice(L("Rechercher une dépense ou catégorie...", "Search an expense or category..."))
             filtres.Controls.Add(New Label() With {.Text = L("Échéances :", "Due dates:"), .AutoSize = True, .TextAlign = ContentAlignment.MiddleLeft, .Margin = New Padding(8, 10, 6, 0)})
             filtreEcheancesAnnuelles.DropDownStyle = ComboBoxStyle.DropDownList
             filtreEcheancesAnnuelles.Width = 265
@@ -202,7 +202,7 @@ Partial Public NotInheritable Class PanneauBudget
             filtres.Controls.Add(filtreEcheancesAnnuelles)
             AddHandler filtreEcheancesAnnuelles.SelectedIndexChanged, Sub() Filtrer()
         ElseIf rubrique.Titre = "Objectifs d’épargne" Then
-            recherche.PlaceholderText = L("Rechercher un objectif, un compte...", "Search goals or accounts...")
+            recherche.DefinirIndice(L("Rechercher un objectif, un compte...", "Search goals or accounts..."))
             filtres.Controls.Add(New Label() With {.Text = L("État :", "Status:"), .AutoSize = True, .TextAlign = ContentAlignment.MiddleLeft, .Margin = New Padding(8, 10, 6, 0)})
             filtreObjectifsEpargne.DropDownStyle = ComboBoxStyle.DropDownList
             filtreObjectifsEpargne.Width = 258
@@ -216,7 +216,7 @@ Partial Public NotInheritable Class PanneauBudget
             filtres.Controls.Add(filtreObjectifsEpargne)
             AddHandler filtreObjectifsEpargne.SelectedIndexChanged, Sub() Filtrer()
         ElseIf rubrique.Titre = "Dépenses partagées" Then
-            recherche.PlaceholderText = L("Rechercher une dépense ou une personne...", "Search an expense or person...")
+            recherche.DefinirIndice(L("Rechercher une dépense ou une personne...", "Search an expense or person..."))
             filtres.Controls.Add(New Label() With {.Text = L("Suivi :", "Tracking:"), .AutoSize = True, .TextAlign = ContentAlignment.MiddleLeft, .Margin = New Padding(8, 10, 6, 0)})
             filtreDepensesPartagees.DropDownStyle = ComboBoxStyle.DropDownList
             filtreDepensesPartagees.Font = New Font("Segoe UI", 10, FontStyle.Bold)
@@ -231,7 +231,7 @@ Partial Public NotInheritable Class PanneauBudget
             filtres.Controls.Add(filtreDepensesPartagees)
             AddHandler filtreDepensesPartagees.SelectedIndexChanged, Sub() Filtrer()
         ElseIf rubrique.Titre = "Scénarios de budget" Then
-            recherche.PlaceholderText = L("Rechercher un scénario...", "Search for a scenario...")
+            recherche.DefinirIndice(L("Rechercher un scénario...", "Search for a scenario..."))
             filtres.Controls.Add(New Label() With {.Text = L("Résultat :", "Result:"), .AutoSize = True, .TextAlign = ContentAlignment.MiddleLeft, .Margin = New Padding(8, 10, 6, 0)})
             filtreScenarios.DropDownStyle = ComboBoxStyle.DropDownList
             filtreScenarios.Width = 245

@@ -406,8 +406,8 @@ Partial Public NotInheritable Class PanneauDocuments
             Return
         End If
         Dim evaluations = EvaluerLignesImport()
-        Dim pretes = evaluations.Count(Function(x) x.Prete)
-        Dim doublons = evaluations.Count(Function(x) x.Doublon)
+        Dim pretes = evaluations.AsEnumerable().Count(Function(x) x.Prete)
+        Dim doublons = evaluations.AsEnumerable().Count(Function(x) x.Doublon)
         ' Each evaluation is at most one of ready or duplicate, so the remainder is the rows to
         ' review. For example, 10 rows with 6 ready and 3 duplicates leave 1 to review.
         Dim aVerifier = evaluations.Count - pretes - doublons

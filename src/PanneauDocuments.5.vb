@@ -162,10 +162,10 @@ Partial Public NotInheritable Class PanneauDocuments
             Case "Importer des données"
                 Dim resultats = EvaluerLignesImport()
                 lblImportTotal.Text = resultats.Count.ToString("N0", CultureInfo.CurrentCulture)
-                lblImportPretes.Text = resultats.Count(Function(r) r.Prete).ToString("N0", CultureInfo.CurrentCulture)
-                lblImportDoublons.Text = resultats.Count(Function(r) r.Doublon).ToString("N0", CultureInfo.CurrentCulture)
+                lblImportPretes.Text = resultats.AsEnumerable().Count(Function(r) r.Prete).ToString("N0", CultureInfo.CurrentCulture)
+                lblImportDoublons.Text = resultats.AsEnumerable().Count(Function(r) r.Doublon).ToString("N0", CultureInfo.CurrentCulture)
                 ' This counter holds every line that is neither ready nor a duplicate.
-                lblImportVerifier.Text = resultats.Count(Function(r) Not r.Prete AndAlso Not r.Doublon).ToString("N0", CultureInfo.CurrentCulture)
+                lblImportVerifier.Text = resultats.AsEnumerable().Count(Function(r) Not r.Prete AndAlso Not r.Doublon).ToString("N0", CultureInfo.CurrentCulture)
                 fichierImportAffiche.Text = If(String.IsNullOrWhiteSpace(fichierImport), L("Aucun fichier sélectionné", "No file selected"), L("Fichier : ", "File: ") & IO.Path.GetFileName(fichierImport))
                 donnees.Columns.Add(L("N°", "No."))
                 donnees.Columns.Add(L("Contrôle import", "Import status"))

@@ -292,7 +292,7 @@ Partial Public NotInheritable Class PanneauDocuments
         Dim controles = EvaluerLignesImport()
         ' Only ready rows are saved; the others are reported but not imported.
         Dim lignes = controles.Where(Function(r) r.Prete).Select(Function(r) r.Valeurs).ToList()
-        Dim ignoresDoublon = controles.Count(Function(r) r.Doublon)
+        Dim ignoresDoublon = controles.AsEnumerable().Count(Function(r) r.Doublon)
         ' Everything neither ready nor counted as a duplicate, provided a duplicate row is never
         ' also ready.
         Dim ignoresAutres = controles.Count - lignes.Count - ignoresDoublon

@@ -131,8 +131,8 @@ Partial Public NotInheritable Class PanneauDocuments
                                         End Sub
 
         recherche.Width = If(documentsPersonnels, 335, If(archivesAnnuelles, 330, 300))
-        recherche.PlaceholderText = If(documentsPersonnels, L("Rechercher un document, un type, un mot clé...", "Search document, type or keyword..."),
-            If(creationPdf OrElse exportExcel, L("Rechercher dans le rapport...", "Search within report..."), L("Rechercher un document, une rubrique...", "Search documents, sections...")))
+        recherche.DefinirIndice(If(documentsPersonnels, L("Rechercher un document, un type, un mot clé...", "Search document, type or keyword..."),
+            If(creationPdf OrElse exportExcel, L("Rechercher dans le rapport...", "Search within report..."), L("Rechercher un document, une rubrique...", "Search documents, sections..."))))
         ' Every keystroke causes a full refresh.
         AddHandler recherche.TextChanged, Sub(s, e) Actualiser()
         ' In import mode the search box is never added, so its text stays empty there.

@@ -98,7 +98,7 @@ Partial Public NotInheritable Class PanneauFactures
                     Texte(i, "Ville"),
                     iban,
                     Texte(i, "Catégorie"),
-                    ToutesFactures().Count(Function(x) _
+                    ToutesFactures().AsEnumerable().Count(Function(x) _
                         (x.Source = "Paiement bancaire" AndAlso Convert.ToString(x.Valeurs.GetValueOrDefault("Émetteur A"), Globalization.CultureInfo.InvariantCulture) = Convert.ToString(i.GetValueOrDefault("IBAN"), Globalization.CultureInfo.InvariantCulture)) OrElse
                         ((x.Source = "Paiement ponctuel" OrElse Convert.ToString(x.Valeurs.GetValueOrDefault("N° de compte")) = "Créance client") AndAlso
                          {"Bénéficiaire", "Objet", "Compte à débiter", "Catégorie", "Montant (CHF)", "Devise", "Montant en devise"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse

@@ -286,9 +286,9 @@ Partial Public NotInheritable Class PanneauFactures
                     ' Contenu reads the first TextBox of this row.
                     Dim ligne As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Width = 580, .Height = 48}
                     Dim chemin As New TextBox With {.Width = 390, .Text = Texte(valeurs, {nom}), .ReadOnly = True}
-                    Dim bouton = Bouton(L("Parcourir...", "Browse..."), AddressOf chemin_Click, True)
+                    Dim boutonParcourir = Bouton(L("Parcourir...", "Browse..."), AddressOf chemin_Click, True)
                     ligne.Controls.Add(chemin)
-                    ligne.Controls.Add(bouton)
+                    ligne.Controls.Add(boutonParcourir)
                     ctrl = ligne
                 ElseIf nom = "Notes" OrElse nom = "Raison" OrElse nom = "Motif" OrElse nom = "Description" Then
                     Dim zone As New TextBox With {.Multiline = True, .Height = 72, .Width = 510, .Text = Texte(valeurs, {nom})}

@@ -253,7 +253,7 @@ Partial Public NotInheritable Class PanneauFactures
                             ' bytes are decoded. Latin1 maps every byte to one character, so
                             ' binary content cannot fail to decode.
                             Dim lu = flux.Read(buffer, 0, buffer.Length)
-                            estComplet = Regex.IsMatch(System.Text.Encoding.Latin1.GetString(buffer, 0, lu), "/MediaBox\s*\[\s*0\s+0\s+1684\s+1191\s*\]")
+                            estComplet = Regex.IsMatch(System.Text.Encoding.GetEncoding(28591).GetString(buffer, 0, lu), "/MediaBox\s*\[\s*0\s+0\s+1684\s+1191\s*\]")
                         End If
                     End Using
                 Catch ex As IOException

@@ -207,7 +207,7 @@ Partial Public NotInheritable Class PanneauFactures
         Dim fenetreTri As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .WrapContents = True}
         fenetreTri.AutoScroll = False
         recherche.Width = 390
-        recherche.PlaceholderText = L("Rechercher : nom, numéro, montant, référence...", "Search: name, number, amount, reference...")
+        recherche.DefinirIndice(L("Rechercher : nom, numéro, montant, référence...", "Search: name, number, amount, reference..."))
         recherche.Margin = New Padding(3, 11, 14, 6)
         ' Screen titles are always compared with their French text, whatever the display language.
         filtre.Width = If(rubrique.Titre = "Paiements partiels", 335, 220)

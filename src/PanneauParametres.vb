@@ -362,7 +362,7 @@ Public NotInheritable Class PanneauParametres
         Dim recherche As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.LeftToRight, .WrapContents = True}
         recherche.AutoScroll = True
         recherche.Padding = New Padding(0, 6, 0, 4)
-        rechercheCategories = New TextBox() With {.Width = 345, .Height = 43, .PlaceholderText = L("Rechercher une catégorie ou un groupe...", "Search category or group..."), .Margin = New Padding(3, 4, 15, 3)}
+        rechercheCategories = (New TextBox() With {.Width = 345, .Height = 43, .Margin = New Padding(3, 4, 15, 3)}).DefinirIndice(L("Rechercher une catégorie ou un groupe...", "Search category or group..."))
         filtreTypeCategories = Choix(L("Tous les types", "All types"), L("Dépenses", "Expenses"), L("Revenus", "Income"))
         filtreTypeCategories.Width = 215 : filtreTypeCategories.Height = 42 : filtreTypeCategories.Margin = New Padding(2, 4, 15, 3)
         filtreEtatCategories = Choix(L("Tous les états", "All statuses"), L("Actives", "Active"), L("Inactives", "Inactive"))
@@ -1685,7 +1685,7 @@ Public NotInheritable Class PanneauParametres
         Dim recherche As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1, .Margin = New Padding(2, 10, 2, 9)}
         recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 153)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 108)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 320))
         recherche.Controls.Add(New Label() With {.Text = L("Rechercher :", "Search:"), .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Segoe UI", 10.0!, FontStyle.Bold)}, 0, 0)
-        rechercheAide = New TextBox() With {.Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 11.0!), .PlaceholderText = L("Nom, fonction, étape, problème...", "Title, function, step, problem..."), .Margin = New Padding(0, 4, 14, 4)}
+        rechercheAide = (New TextBox() With {.Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 11.0!), .Margin = New Padding(0, 4, 14, 4)}).DefinirIndice(L("Nom, fonction, étape, problème...", "Title, function, step, problem..."))
         recherche.Controls.Add(rechercheAide, 1, 0)
         recherche.Controls.Add(New Label() With {.Text = L("Rubrique :", "Section:"), .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Segoe UI", 10.0!, FontStyle.Bold)}, 2, 0)
         groupeAide = New ComboBox() With {.Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList, .Font = New Font("Segoe UI", 10.0!), .Margin = New Padding(0, 4, 3, 4)}
@@ -1741,7 +1741,7 @@ Public NotInheritable Class PanneauParametres
     Private Sub ChargerSujetsAideRapide()
         Dim chemin As String = Path.Combine(AppContext.BaseDirectory, "Aide", "guide.json")
         If Not File.Exists(chemin) Then Throw New FileNotFoundException(L("Catalogue d'aide introuvable.", "Help catalogue missing."), chemin)
-        Using document As Text.Json.JsonDocument = Text.Json.JsonDocument.Parse(File.ReadAllText(chemin))
+        Using document As Text.Json.JsonDocument = System.Text.Json.JsonDocument.Parse(File.ReadAllText(chemin))
             For Each element As Text.Json.JsonElement In document.RootElement.EnumerateArray()
                 Dim sujet As New SujetAideRapide() With {
                     .Numero = element.GetProperty("id").GetInt32(),

@@ -79,7 +79,7 @@ Partial Public Class PanneauQrSuisse
 
         Dim rangeeFichier As New FlowLayoutPanel() With {.AutoSize = True, .WrapContents = True, .Dock = DockStyle.Top}
         cheminFichier.ReadOnly = True
-        cheminFichier.PlaceholderText = L("Aucun fichier sélectionné", "No file selected")
+        cheminFichier.DefinirIndice(L("Aucun fichier sélectionné", "No file selected"))
         cheminFichier.Width = 510
         cheminFichier.Height = 40
         cheminFichier.Margin = New Padding(0, 5, 10, 5)
@@ -303,7 +303,7 @@ Partial Public Class PanneauQrSuisse
             ' the hash does not depend on the UI culture: 1234.5 becomes "1234.50". Changing this
             ' recipe stops matches with fingerprints already stored.
             Dim contenuSignature = informationQr.Iban & "|" & informationQr.TypeReference & "|" & informationQr.ReferencePaiement & "|" & montantFacture.Value.ToString("F2", Globalization.CultureInfo.InvariantCulture) & "|" & informationQr.Message
-            Dim empreinte = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(contenuSignature)))
+            Dim empreinte = BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(contenuSignature))).Replace("-", "")
             ' This is a linear scan of every saved bill. Records without an "Empreinte Swiss QR"
             ' value are skipped, so bills entered by hand never count as duplicates.
             For Each existante In baseApp.Lire("Toutes mes factures")

@@ -56,7 +56,7 @@ Public NotInheritable Class PanneauRevenus
         AddHandler SizeChanged, Sub() AgencementActions.Ajuster(barre, disposition, 0, 92)
         Dim outilsRecherche As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = True}
         recherche.Width = 420
-        recherche.PlaceholderText = L("Rechercher dans la liste...", "Search records...")
+        recherche.DefinirIndice(L("Rechercher dans la liste...", "Search records..."))
         AddHandler recherche.TextChanged, Sub() Filtrer()
         outilsRecherche.Controls.Add(recherche)
         outilsRecherche.Controls.Add(Bouton(L("Actualiser", "Refresh"), AddressOf Actualiser, True))
@@ -131,31 +131,31 @@ Public NotInheritable Class PanneauRevenus
                 ' The income Statut cell holds the translated label computed in Actualiser. These
                 ' comparisons must use exactly the same L(...) strings, or the counts silently
                 ' drop to zero.
-                principal = lignes.Count(Function(r) ValeurVue(r, "Statut") = L("Encaissé", "Received"))
-                secondaire = lignes.Count(Function(r) ValeurVue(r, "Statut") = L("Partiellement encaissé", "Partially received"))
-                tertiaire = lignes.Count(Function(r) ValeurVue(r, "Statut") = L("Prévu", "Scheduled"))
+                principal = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "Statut") = L("Encaissé", "Received"))
+                secondaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "Statut") = L("Partiellement encaissé", "Partially received"))
+                tertiaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "Statut") = L("Prévu", "Scheduled"))
             Case "Revenus réguliers"
                 ' When English is on, Actualiser translates État, so the counts compare against
                 ' L(...). "Clôturé"/"Closed" rows count only in the total.
-                principal = lignes.Count(Function(r) ValeurVue(r, "État") = L("Actif", "Active"))
-                secondaire = lignes.Count(Function(r) ValeurVue(r, "État") = L("En pause", "Paused"))
+                principal = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "État") = L("Actif", "Active"))
+                secondaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "État") = L("En pause", "Paused"))
                 ' Jour returns Date.MinValue for a missing date. That is always before today, so
                 ' such rows never count as due.
-                tertiaire = lignes.Count(Function(r) ValeurVue(r, "État") = L("Actif", "Active") AndAlso Jour(ValeurVue(r, "Prochain versement")) >= Date.Today AndAlso Jour(ValeurVue(r, "Prochain versement")) <= Date.Today.AddDays(30))
+                tertiaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "État") = L("Actif", "Active") AndAlso Jour(ValeurVue(r, "Prochain versement")) >= Date.Today AndAlso Jour(ValeurVue(r, "Prochain versement")) <= Date.Today.AddDays(30))
             Case "Cartes de crédit"
-                principal = lignes.Count(Function(r) Jour(ValeurVue(r, "Date")) <> Date.MinValue AndAlso Jour(ValeurVue(r, "Date")).Year = Date.Today.Year AndAlso Jour(ValeurVue(r, "Date")).Month = Date.Today.Month)
+                principal = lignes.AsEnumerable().Count(Function(r) Jour(ValeurVue(r, "Date")) <> Date.MinValue AndAlso Jour(ValeurVue(r, "Date")).Year = Date.Today.Year AndAlso Jour(ValeurVue(r, "Date")).Month = Date.Today.Month)
                 secondaire = lignes.Select(Function(r) ValeurVue(r, "Carte")).Where(Function(carte) carte.Length > 0).Distinct(StringComparer.CurrentCultureIgnoreCase).Count()
                 ' This compares against the raw French code, not L(...). The card Statut column is
                 ' copied to the grid untranslated, unlike the income Statut and recurring État
                 ' columns.
-                tertiaire = lignes.Count(Function(r) ValeurVue(r, "Statut") = "Comptabilisé")
+                tertiaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "Statut") = "Comptabilisé")
             Case "Crédits et dettes"
                 ' "Capital restant" is written with "N2" in the current culture. Nombre tries the
                 ' current culture first, so it reads it back. Unparseable text gives 0 and counts
                 ' as paid off.
-                principal = lignes.Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) > 0D)
-                secondaire = lignes.Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) <= 0D)
-                tertiaire = lignes.Count(Function(r) Jour(ValeurVue(r, "Prochaine date")) >= Date.Today AndAlso Jour(ValeurVue(r, "Prochaine date")) <= Date.Today.AddDays(30))
+                principal = lignes.AsEnumerable().Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) > 0D)
+                secondaire = lignes.AsEnumerable().Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) <= 0D)
+                tertiaire = lignes.AsEnumerable().Count(Function(r) Jour(ValeurVue(r, "Prochaine date")) >= Date.Today AndAlso Jour(ValeurVue(r, "Prochaine date")) <= Date.Today.AddDays(30))
         End Select
         ' The counts cover only the rows visible in the filtered view, so the indicators follow
         ' the search box.
@@ -873,7 +873,7 @@ Public NotInheritable Class PanneauRevenus
                     If json Is Nothing OrElse json Is DBNull.Value Then Throw New InvalidOperationException(L("Règle introuvable.", "Schedule not found."))
                     ' If the stored JSON is "null", deserialisation yields Nothing. Valeur then
                     ' returns "", which never equals echeance, so the next check throws.
-                    Dim actuelle = Text.Json.JsonSerializer.Deserialize(Of Dictionary(Of String, String))(Convert.ToString(json, CultureInfo.InvariantCulture))
+                    Dim actuelle = System.Text.Json.JsonSerializer.Deserialize(Of Dictionary(Of String, String))(Convert.ToString(json, CultureInfo.InvariantCulture))
                     If Valeur(actuelle, "Date du prochain versement") <> echeance Then Throw New InvalidOperationException(L("La prochaine date a changé. Actualisez le tableau avant de générer.", "The next date has changed. Refresh before generating."))
                     If Valeur(actuelle, "État") = "En pause" OrElse Valeur(actuelle, "État") = "Clôturé" Then Throw New InvalidOperationException(L("Cette règle n'est plus active.", "This schedule is no longer active."))
                 End Using
@@ -892,13 +892,13 @@ Public NotInheritable Class PanneauRevenus
                     ' The INSERT returns no rows, so ExecuteScalar yields the new row id from the
                     ' SELECT that follows. That id is then written to the history table.
                     insertion.CommandText = "INSERT INTO fiches(ecran,donnees) VALUES('Tous mes revenus',$json); SELECT last_insert_rowid();"
-                    insertion.Parameters.AddWithValue("$json", Text.Json.JsonSerializer.Serialize(revenu))
+                    insertion.Parameters.AddWithValue("$json", System.Text.Json.JsonSerializer.Serialize(revenu))
                     revenuCreeId = Convert.ToInt64(insertion.ExecuteScalar(), CultureInfo.InvariantCulture)
                 End Using
                 Using miseAJour = connexion.CreateCommand()
                     miseAJour.Transaction = transaction
                     miseAJour.CommandText = "UPDATE fiches SET donnees=$json,modifie_le=CURRENT_TIMESTAMP WHERE ecran='Revenus réguliers' AND id=$id"
-                    miseAJour.Parameters.AddWithValue("$json", Text.Json.JsonSerializer.Serialize(revenuRegle))
+                    miseAJour.Parameters.AddWithValue("$json", System.Text.Json.JsonSerializer.Serialize(revenuRegle))
                     miseAJour.Parameters.AddWithValue("$id", regleId)
                     If miseAJour.ExecuteNonQuery() <> 1 Then Throw New InvalidOperationException(L("Échec de mise à jour de la règle.", "Unable to update the schedule."))
                 End Using

@@ -704,7 +704,7 @@ Public NotInheritable Class PreparationPaiementsPdf
             objets.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 " & PdfNombre(842) & " " & PdfNombre(595) & "] /Resources << /Font << /F1 3 0 R /F2 4 0 R >> >> /Contents " & contenu.ToString(CultureInfo.InvariantCulture) & " 0 R >>")
             ' /Length must equal the stream's byte count. Latin1 gives one byte per character, and
             ' the same encoding is used to write the file.
-            objets.Add("<< /Length " & Encoding.Latin1.GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
+            objets.Add("<< /Length " & Encoding.GetEncoding(28591).GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
             pages.Add(pageNum)
         Next
         objets(0) = "<< /Type /Catalog /Pages 2 0 R >>"
@@ -712,7 +712,7 @@ Public NotInheritable Class PreparationPaiementsPdf
 
         Using fichier As New FileStream(chemin, FileMode.Create, FileAccess.Write)
             Dim versFichier As Action(Of String) = Sub(texte)
-                                                       Dim donnees() As Byte = Encoding.Latin1.GetBytes(texte)
+                                                       Dim donnees() As Byte = Encoding.GetEncoding(28591).GetBytes(texte)
                                                        fichier.Write(donnees, 0, donnees.Length)
                                                    End Sub
             Dim offsets As New List(Of Long) From {0L}
@@ -801,14 +801,14 @@ Public NotInheritable Class PreparationPaiementsPdf
             Dim contenu As Integer = pageNum + 1
             Dim contenuTexte As String = page.ToString()
             objets.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 " & PdfNombre(1684) & " " & PdfNombre(1191) & "] /Resources << /Font << /F1 3 0 R /F2 4 0 R >> >> /Contents " & contenu.ToString(CultureInfo.InvariantCulture) & " 0 R >>")
-            objets.Add("<< /Length " & Encoding.Latin1.GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
+            objets.Add("<< /Length " & Encoding.GetEncoding(28591).GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
             pages.Add(pageNum)
         Next
         objets(0) = "<< /Type /Catalog /Pages 2 0 R >>"
         objets(1) = "<< /Type /Pages /Kids [" & String.Join(" ", pages.Select(Function(v) v.ToString(CultureInfo.InvariantCulture) & " 0 R")) & "] /Count " & pagesContenu.Count.ToString(CultureInfo.InvariantCulture) & " >>"
         Using fichier As New FileStream(chemin, FileMode.Create, FileAccess.Write)
             Dim versFichier As Action(Of String) = Sub(texte)
-                                                       Dim donnees() As Byte = Encoding.Latin1.GetBytes(texte)
+                                                       Dim donnees() As Byte = Encoding.GetEncoding(28591).GetBytes(texte)
                                                        fichier.Write(donnees, 0, donnees.Length)
                                                    End Sub
             Dim offsets As New List(Of Long) From {0L}

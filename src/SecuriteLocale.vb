@@ -34,8 +34,8 @@ Public NotInheritable Class SecuriteLocale
         RandomNumberGenerator.Fill(sel)
         ' Verifier must use the same 210 000 iterations and SHA-256, or every stored hash stops
         ' matching.
-        Dim hash = Rfc2898DeriveBytes.Pbkdf2(
-            motDePasse, sel, 210000, HashAlgorithmName.SHA256, 32)
+        Dim hash = New Rfc2898DeriveBytes(
+            motDePasse, sel, 210000, HashAlgorithmName.SHA256).GetBytes(32)
         baseLocale.EnregistrerPreference("securite_sel", Convert.ToBase64String(sel))
         baseLocale.EnregistrerPreference("securite_hash", Convert.ToBase64String(hash))
     End Sub
@@ -46,8 +46,8 @@ Public NotInheritable Class SecuriteLocale
         Try
             Dim sel = Convert.FromBase64String(baseLocale.LirePreference("securite_sel", ""))
             Dim hashAttendu = Convert.FromBase64String(baseLocale.LirePreference("securite_hash", ""))
-            Dim hashSaisi = Rfc2898DeriveBytes.Pbkdf2(
-                If(motDePasse, ""), sel, 210000, HashAlgorithmName.SHA256, hashAttendu.Length)
+            Dim hashSaisi = New Rfc2898DeriveBytes(
+                If(motDePasse, ""), sel, 210000, HashAlgorithmName.SHA256).GetBytes(hashAttendu.Length)
             ' Constant-time comparison, so the time taken does not depend on where the bytes
             ' differ.
             Return CryptographicOperations.FixedTimeEquals(hashSaisi, hashAttendu)
