@@ -256,4 +256,11 @@ Public Class EcranDefinition
         Me.Colonnes = colonnes
         Me.Actions = actions
     End Sub
+
+    ''' <summary>
+    ''' Whether this screen offers the option, as one of its fields or actions.
+    ''' </summary>
+    Public Function AQualifieSelection(ByVal choix As String) As Boolean
+        Return Champs.Contains(choix) OrElse Actions.Contains(choix)
+    End Function
 End Class

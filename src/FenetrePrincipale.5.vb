@@ -78,6 +78,29 @@ Partial Public Class FenetrePrincipale
         principal.Controls.Add(tableau, 0, 2)
     End Sub
 
+    Private Sub AdapterFiltresDisposition(sender As Object, e As EventArgs)
+        Dim barre = DirectCast(sender, FlowLayoutPanel)
+        AgencementActions.Ajuster(barre, TryCast(barre.Parent, TableLayoutPanel), 0, 62)
+    End Sub
+
+    ''' <summary>
+    ''' After a translation the buttons keep their text centred and wide enough for it, and row 1
+    ''' grows with the wrapped buttons.
+    ''' </summary>
+    Private Sub CentrerTexteActions(sender As Object, e As EventArgs)
+        Dim actions = DirectCast(sender, FlowLayoutPanel)
+        For Each boutonAction In actions.Controls.OfType(Of Button)()
+            boutonAction.TextAlign = ContentAlignment.MiddleCenter
+            boutonAction.Width = Math.Max(boutonAction.Width, TextRenderer.MeasureText(boutonAction.Text, boutonAction.Font).Width + 38)
+        Next
+        AgencementActions.Ajuster(actions, TryCast(actions.Parent, TableLayoutPanel), 1, 86)
+    End Sub
+
+    Private Shared Function SupprimerAccents(texte As String) As String
+        Dim decompose = If(texte, "").Normalize(System.Text.NormalizationForm.FormD)
+        Return New String(decompose.Where(Function(c) Globalization.CharUnicodeInfo.GetUnicodeCategory(c) <> Globalization.UnicodeCategory.NonSpacingMark).ToArray()).Normalize(System.Text.NormalizationForm.FormC)
+    End Function
+
     Private Sub DoubleClicTableau()
         If ecranActuel Is Nothing Then Return
 
@@ -88,7 +111,7 @@ Partial Public Class FenetrePrincipale
             ' The first column of the selected help row is matched against the "Importations"
             ' screen titles, ignoring accents and case. With no match, the help centre opens
             ' without a preselected screen.
-            Dim ecranImporte = catalogueEcrans.FirstOrDefault(Function(item) item.Menu = "Importations" AndAlso SupprimerAccents(item.Titre).Equals(SupprimerAccents(titreImportation), StringComparison.OrdinalIgnoreCase))
+            Dim ecranImporte = catalogueEcrans.FirstOrDefault(Function(item) item.Groupe = "Importations" AndAlso SupprimerAccents(item.Titre).Equals(SupprimerAccents(titreImportation), StringComparison.OrdinalIgnoreCase))
             OuvrirCentreAide(If(ecranImporte Is Nothing, Nothing, ecranImporte.Titre))
             Return
         End If

@@ -108,7 +108,7 @@ Partial Public NotInheritable Class PanneauDocuments
         Dim source = DestinationImport()
         ' This local rubrique is the screen for the import destination and hides the field of the
         ' same name.
-        Dim rubrique = Catalogue.CreerEcrans().FirstOrDefault(Function(e) String.Equals(e.Source, source, StringComparison.Ordinal))
+        Dim rubrique = Catalogue.CreerEcrans().FirstOrDefault(Function(e) String.Equals(e.Titre, source, StringComparison.Ordinal))
         If rubrique Is Nothing Then Return
         Using dialogue As New SaveFileDialog With {.Filter = "CSV (*.csv)|*.csv", .FileName = "PaiementsPro_Modele_" & Date.Today.ToString("yyyyMMdd") & ".csv"}
             If dialogue.ShowDialog(FindForm) <> DialogResult.OK Then Return
