@@ -602,6 +602,9 @@ Public NotInheritable Class PreparationPaiementsPdf
                 resultat.Append("'"c)
             ElseIf valeur = ChrW(8212) OrElse valeur = ChrW(8211) Then
                 resultat.Append("-"c)
+            ElseIf valeur = ChrW(8226) Then
+                ' The bullet of masked identifiers is code 149 in WinAnsi, written as that byte.
+                resultat.Append(ChrW(149))
             ElseIf valeur >= " "c AndAlso valeur <= ChrW(255) Then
                 resultat.Append(valeur)
             Else
@@ -621,12 +624,12 @@ Public NotInheritable Class PreparationPaiementsPdf
     ''' Writes a filled rectangle with the given RGB fill. The PDF origin is at the bottom left, so
     ''' lower y values are further down the page.
     ''' </summary>
-    Private Shared Sub PdfBoite(page As StringBuilder, x As Double, y As Double, w As Double, h As Double, couleur As String)
+    Friend Shared Sub PdfBoite(page As StringBuilder, x As Double, y As Double, w As Double, h As Double, couleur As String)
         page.Append(couleur).Append(" rg ").Append(PdfNombre(x)).Append(" ").Append(PdfNombre(y)).Append(" ").Append(PdfNombre(w)).Append(" ").Append(PdfNombre(h)).Append(" re f").Append(Chr(10))
     End Sub
 
-    Private Shared Sub PdfCellule(page As StringBuilder, x As Double, y As Double, texte As String, largeur As Double,
-                                  Optional gras As Boolean = False, Optional taillePolice As Double = 11.5)
+    Friend Shared Sub PdfCellule(page As StringBuilder, x As Double, y As Double, texte As String, largeur As Double,
+                                 Optional gras As Boolean = False, Optional taillePolice As Double = 11.5)
         Dim valeur As String = PdfChaine(texte)
         ' Si un texte dépasse la largeur de sa colonne, il est comprimé
         ' horizontalement plutôt que de déborder sur la colonne suivante.
@@ -690,50 +693,7 @@ Public NotInheritable Class PreparationPaiementsPdf
             numeroLigne += 1
         Next
 
-        ' Objects 1 and 2 are kept for the catalog and the page tree, and are filled in once the
-        ' page list is known. Objects 3 and 4 are the fonts that the pages name F1 and F2.
-        Dim objets As New List(Of String) From {"", "", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>",
-                                                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica-Bold /Encoding /WinAnsiEncoding >>"}
-        Dim pages As New List(Of Integer)()
-        For Each page In pagesContenu
-            ' Object numbers start at 1, so the next page object is Count + 1. Its content stream
-            ' always follows it directly.
-            Dim pageNum As Integer = objets.Count + 1
-            Dim contenu As Integer = pageNum + 1
-            Dim contenuTexte As String = page.ToString()
-            objets.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 " & PdfNombre(842) & " " & PdfNombre(595) & "] /Resources << /Font << /F1 3 0 R /F2 4 0 R >> >> /Contents " & contenu.ToString(CultureInfo.InvariantCulture) & " 0 R >>")
-            ' /Length must equal the stream's byte count. Latin1 gives one byte per character, and
-            ' the same encoding is used to write the file.
-            objets.Add("<< /Length " & Encoding.GetEncoding(28591).GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
-            pages.Add(pageNum)
-        Next
-        objets(0) = "<< /Type /Catalog /Pages 2 0 R >>"
-        objets(1) = "<< /Type /Pages /Kids [" & String.Join(" ", pages.Select(Function(v) v.ToString(CultureInfo.InvariantCulture) & " 0 R")) & "] /Count " & pagesContenu.Count.ToString(CultureInfo.InvariantCulture) & " >>"
-
-        Using fichier As New FileStream(chemin, FileMode.Create, FileAccess.Write)
-            Dim versFichier As Action(Of String) = Sub(texte)
-                                                       Dim donnees() As Byte = Encoding.GetEncoding(28591).GetBytes(texte)
-                                                       fichier.Write(donnees, 0, donnees.Length)
-                                                   End Sub
-            Dim offsets As New List(Of Long) From {0L}
-            ' The second header line is a PDF comment made of bytes above 127, the usual way to
-            ' mark the file as binary.
-            versFichier.Invoke("%PDF-1.4" & Chr(10) & "%âãÏÓ" & Chr(10))
-            For objet As Integer = 0 To objets.Count - 1
-                ' Each xref entry must be the exact byte offset of its "N 0 obj" line, so the
-                ' position is read just before the object is written.
-                offsets.Add(fichier.Position)
-                versFichier.Invoke((objet + 1).ToString(CultureInfo.InvariantCulture) & " 0 obj" & Chr(10) & objets(objet) & Chr(10) & "endobj" & Chr(10))
-            Next
-            Dim xref As Long = fichier.Position
-            ' Entry 0 is the free head of the list with generation 65535. The 0L stored first in
-            ' offsets is skipped, so there is one in-use entry per object.
-            versFichier.Invoke("xref" & Chr(10) & "0 " & (objets.Count + 1).ToString(CultureInfo.InvariantCulture) & Chr(10) & "0000000000 65535 f " & Chr(10))
-            For Each position In offsets.Skip(1)
-                versFichier.Invoke(position.ToString("D10", CultureInfo.InvariantCulture) & " 00000 n " & Chr(10))
-            Next
-            versFichier.Invoke("trailer" & Chr(10) & "<< /Size " & (objets.Count + 1).ToString(CultureInfo.InvariantCulture) & " /Root 1 0 R >>" & Chr(10) & "startxref" & Chr(10) & xref.ToString(CultureInfo.InvariantCulture) & Chr(10) & "%%EOF")
-        End Using
+        EcrirePdf(chemin, pagesContenu, 842, 595)
     End Sub
 
     ''' <summary>
@@ -793,31 +753,52 @@ Public NotInheritable Class PreparationPaiementsPdf
             y -= 32
             numeroLigne += 1
         Next
+        EcrirePdf(chemin, pagesContenu, 1684, 1191)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the pages, each one a content stream, as a PDF whose pages all have the given size
+    ''' in points.
+    ''' </summary>
+    Friend Shared Sub EcrirePdf(chemin As String, pagesContenu As List(Of StringBuilder), largeur As Double, hauteur As Double)
+        ' Objects 1 and 2 are kept for the catalog and the page tree, and are filled in once the
+        ' page list is known. Objects 3 and 4 are the fonts that the pages name F1 and F2.
         Dim objets As New List(Of String) From {"", "", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>",
                                                 "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica-Bold /Encoding /WinAnsiEncoding >>"}
         Dim pages As New List(Of Integer)()
         For Each page In pagesContenu
+            ' Object numbers start at 1, so the next page object is Count + 1. Its content stream
+            ' always follows it directly.
             Dim pageNum As Integer = objets.Count + 1
             Dim contenu As Integer = pageNum + 1
             Dim contenuTexte As String = page.ToString()
-            objets.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 " & PdfNombre(1684) & " " & PdfNombre(1191) & "] /Resources << /Font << /F1 3 0 R /F2 4 0 R >> >> /Contents " & contenu.ToString(CultureInfo.InvariantCulture) & " 0 R >>")
+            objets.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 " & PdfNombre(largeur) & " " & PdfNombre(hauteur) & "] /Resources << /Font << /F1 3 0 R /F2 4 0 R >> >> /Contents " & contenu.ToString(CultureInfo.InvariantCulture) & " 0 R >>")
+            ' /Length must equal the stream's byte count. Latin1 gives one byte per character, and
+            ' the same encoding is used to write the file.
             objets.Add("<< /Length " & Encoding.GetEncoding(28591).GetByteCount(contenuTexte).ToString(CultureInfo.InvariantCulture) & " >>" & Chr(10) & "stream" & Chr(10) & contenuTexte & Chr(10) & "endstream")
             pages.Add(pageNum)
         Next
         objets(0) = "<< /Type /Catalog /Pages 2 0 R >>"
         objets(1) = "<< /Type /Pages /Kids [" & String.Join(" ", pages.Select(Function(v) v.ToString(CultureInfo.InvariantCulture) & " 0 R")) & "] /Count " & pagesContenu.Count.ToString(CultureInfo.InvariantCulture) & " >>"
+
         Using fichier As New FileStream(chemin, FileMode.Create, FileAccess.Write)
             Dim versFichier As Action(Of String) = Sub(texte)
                                                        Dim donnees() As Byte = Encoding.GetEncoding(28591).GetBytes(texte)
                                                        fichier.Write(donnees, 0, donnees.Length)
                                                    End Sub
             Dim offsets As New List(Of Long) From {0L}
+            ' The second header line is a PDF comment made of bytes above 127, the usual way to
+            ' mark the file as binary.
             versFichier.Invoke("%PDF-1.4" & Chr(10) & "%âãÏÓ" & Chr(10))
             For objet As Integer = 0 To objets.Count - 1
+                ' Each xref entry must be the exact byte offset of its "N 0 obj" line, so the
+                ' position is read just before the object is written.
                 offsets.Add(fichier.Position)
                 versFichier.Invoke((objet + 1).ToString(CultureInfo.InvariantCulture) & " 0 obj" & Chr(10) & objets(objet) & Chr(10) & "endobj" & Chr(10))
             Next
             Dim xref As Long = fichier.Position
+            ' Entry 0 is the free head of the list with generation 65535. The 0L stored first in
+            ' offsets is skipped, so there is one in-use entry per object.
             versFichier.Invoke("xref" & Chr(10) & "0 " & (objets.Count + 1).ToString(CultureInfo.InvariantCulture) & Chr(10) & "0000000000 65535 f " & Chr(10))
             For Each position In offsets.Skip(1)
                 versFichier.Invoke(position.ToString("D10", CultureInfo.InvariantCulture) & " 00000 n " & Chr(10))
