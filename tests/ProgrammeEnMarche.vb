@@ -1,0 +1,61 @@
+Imports System.Threading
+
+''' <summary>
+''' Starts the program through its own entry point, Demarrage.Main, on a thread of its own, and
+''' lets a test act on the main window through that window's message loop. Boxes the program
+''' opens (messages, errors) are listed and closed by the test.
+''' </summary>
+Public NotInheritable Class ProgrammeEnMarche
+    Implements IDisposable
+
+    Public ReadOnly Property Fenetre As FenetrePrincipale
+    Private ReadOnly fil As Thread
+
+    Public Sub New()
+        fil = New Thread(Sub() Demarrage.Main()) With {.IsBackground = True}
+        fil.SetApartmentState(ApartmentState.STA)
+        fil.Start()
+        _Fenetre = Attendre(Function() Application.OpenForms.OfType(Of FenetrePrincipale)().FirstOrDefault(Function(f) f.Visible))
+        Sur(Sub() Application.DoEvents())
+    End Sub
+
+    Public Shared Function Attendre(Of T As Class)(condition As Func(Of T), Optional secondes As Integer = 30) As T
+        Dim limite = Date.Now.AddSeconds(secondes)
+        Do
+            Dim resultat = condition()
+            If resultat IsNot Nothing Then Return resultat
+            If Date.Now > limite Then Throw New TimeoutException()
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    Public Sub Sur(action As Action)
+        Fenetre.Invoke(action)
+    End Sub
+
+    ''' <summary>Calls one of the main window's private methods on its own thread.</summary>
+    Public Function Appeler(methode As String, ParamArray arguments As Object()) As Object
+        Dim info = GetType(FenetrePrincipale).GetMethod(methode, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Return Fenetre.Invoke(Function() info.Invoke(Fenetre, arguments))
+    End Function
+
+    ''' <summary>Titles and texts of the boxes open beside the main window, which are then closed.</summary>
+    Public Function FermerBoites() As List(Of String)
+        Dim boites = Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot Fenetre AndAlso f.Visible).ToList()
+        Dim textes = boites.Select(Function(f) f.Text & ": " & String.Join(" ", TousLesControles(f).OfType(Of Label)().Select(Function(l) l.Text))).ToList()
+        For Each boite In boites
+            boite.Invoke(Sub() boite.Close())
+        Next
+        Return textes
+    End Function
+
+    Public Shared Function TousLesControles(racine As Control) As IEnumerable(Of Control)
+        Return racine.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(TousLesControles(c)))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        FermerBoites()
+        Sur(Sub() Fenetre.Close())
+        fil.Join(10000)
+    End Sub
+End Class
