@@ -329,7 +329,7 @@ Partial Public Class FenetrePrincipale
             ' For placeholders of the form "Saisir …...", English uses an "Enter" prefix with
             ' only the middle translated. French shows the captured text.
             If texteAnglais.StartsWith("Saisir ", StringComparison.Ordinal) AndAlso texteAnglais.EndsWith("...", StringComparison.Ordinal) Then
-                zone.DefinirIndice(If(langueCourante = "en", "Enter " & T(texteAnglais.Substring(6, texteAnglais.Length - 9)) & "...", texteAnglais))
+                zone.DefinirIndice(If(langueCourante = "en", "Enter " & T(texteAnglais.Substring(7, texteAnglais.Length - 10)) & "...", texteAnglais))
             Else
                 zone.DefinirIndice(T(texteAnglais))
             End If

@@ -15,7 +15,7 @@ Public Class FondationsTests
     <Fact>
     Public Sub LesTraductionsDonnentLAnglaisDUnTitreDuCatalogue()
         Dim traduction As New Traductions()
-        Assert.Equal("Bills to pay", traduction.T("Factures à payer", "en"))
+        Assert.Equal("Unpaid bills", traduction.T("Factures à payer", "en"))
         Assert.Equal("Factures à payer", traduction.T("Factures à payer", "fr"))
     End Sub
 
