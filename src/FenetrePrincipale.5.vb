@@ -53,11 +53,12 @@ Partial Public Class FenetrePrincipale
             actions.Controls.Add(boutonAction)
 
         Next
-        principal.Controls.Add(actions, 0, 1)
 
-        ' Centring runs once the handle exists and again on each resize.
+        ' Centring runs once the handle exists and again on each resize. The handlers are attached
+        ' before the row is added, which creates the handle at once under Mono.
         AddHandler actions.SizeChanged, AddressOf CentrerTexteActions
         AddHandler actions.HandleCreated, AddressOf CentrerTexteActions
+        principal.Controls.Add(actions, 0, 1)
 
         tableau = New DataGridView With {.Dock = DockStyle.Fill, .BackgroundColor = Color.White, .BorderStyle = BorderStyle.FixedSingle, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .ReadOnly = True, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .RowHeadersVisible = False, .ColumnHeadersHeight = 42, .RowTemplate = New DataGridViewRow With {.Height = 35}, .EnableHeadersVisualStyles = False}
         AgencementGrilles.Installer(tableau, False)
@@ -89,11 +90,16 @@ Partial Public Class FenetrePrincipale
     ''' </summary>
     Private Sub CentrerTexteActions(sender As Object, e As EventArgs)
         Dim actions = DirectCast(sender, FlowLayoutPanel)
-        For Each boutonAction In actions.Controls.OfType(Of Button)()
-            boutonAction.TextAlign = ContentAlignment.MiddleCenter
-            boutonAction.Width = Math.Max(boutonAction.Width, TextRenderer.MeasureText(boutonAction.Text, boutonAction.Font).Width + 38)
-        Next
-        AgencementActions.Ajuster(actions, TryCast(actions.Parent, TableLayoutPanel), 1, 86)
+        If Not actions.IsHandleCreated Then Return
+        ' Queued behind the current message, so the screen's translation is already applied.
+        actions.BeginInvoke(New Action(Sub()
+                                           If actions.IsDisposed Then Return
+                                           For Each boutonAction In actions.Controls.OfType(Of Button)()
+                                               boutonAction.TextAlign = ContentAlignment.MiddleCenter
+                                               boutonAction.Width = Math.Max(boutonAction.Width, TextRenderer.MeasureText(boutonAction.Text, boutonAction.Font).Width + 38)
+                                           Next
+                                           AgencementActions.Ajuster(actions, TryCast(actions.Parent, TableLayoutPanel), 1, 86)
+                                       End Sub))
     End Sub
 
     Private Shared Function SupprimerAccents(texte As String) As String

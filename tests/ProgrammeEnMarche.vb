@@ -33,11 +33,20 @@ Public NotInheritable Class ProgrammeEnMarche
         Fenetre.Invoke(action)
     End Sub
 
-    ''' <summary>Calls one of the main window's private methods on its own thread.</summary>
+    ''' <summary>
+    ''' Calls one of the main window's private methods on its own thread. A box it opens is
+    ''' recorded in Boites and closed, so the call can end.
+    ''' </summary>
     Public Function Appeler(methode As String, ParamArray arguments As Object()) As Object
         Dim info = GetType(FenetrePrincipale).GetMethod(methode, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        Return Fenetre.Invoke(Function() info.Invoke(Fenetre, arguments))
+        Dim appel = Fenetre.BeginInvoke(Function() info.Invoke(Fenetre, arguments))
+        Do Until appel.AsyncWaitHandle.WaitOne(200)
+            Boites.AddRange(FermerBoites())
+        Loop
+        Return Fenetre.EndInvoke(appel)
     End Function
+
+    Public ReadOnly Property Boites As New List(Of String)
 
     ''' <summary>Titles and texts of the boxes open beside the main window, which are then closed.</summary>
     Public Function FermerBoites() As List(Of String)
