@@ -156,9 +156,9 @@ Public NotInheritable Class BaseLocale : Implements IDisposable
     End Sub
 
     Public Sub AppliquerMutationsBudgets(mutations As IEnumerable(Of MutationBudget))
-        EditionEvaluation.RefuserEcriture()
         Dim listeMutations As New List(Of MutationBudget)(mutations)
         If listeMutations.Count = 0 Then Return
+        EditionEvaluation.RefuserEcriture()
         Using transaction As SqliteTransaction = connexion.BeginTransaction()
             For Each mutation As MutationBudget In listeMutations
                 Using commande As SqliteCommand = connexion.CreateCommand()

@@ -379,6 +379,107 @@ Partial Public NotInheritable Class PanneauBudget
     End Sub
 
     ''' <summary>
+    ''' The payment labels name the persons typed in "Personne 1" and "Personne 2"; an empty name
+    ''' keeps the base text.
+    ''' </summary>
+    Private Sub MettreAJourEtiquettesPayes(controles As Dictionary(Of String, Control), etiquettes As Dictionary(Of String, Label))
+        For Each numero In {"1", "2"}
+            Dim nom = controles("Personne " & numero).Text.Trim()
+            etiquettes("Payé personne " & numero).Text = L("Payé au bénéficiaire" & Environment.NewLine & "par " & If(nom = "", "personne " & numero, nom) & " (CHF)", "Paid to beneficiary" & Environment.NewLine & "by " & If(nom = "", "person " & numero, nom) & " (CHF)")
+        Next
+    End Sub
+
+    Private Sub MettreAJourExplicationPartage(controles As Dictionary(Of String, Control), explication As TextBox)
+        Dim valeurs As New Dictionary(Of String, String)()
+
+        For Each paire In controles
+            Dim ctrl = paire.Value
+
+            If TypeOf ctrl Is NumericUpDown Then
+                Dim nud = DirectCast(ctrl, NumericUpDown)
+                ' Invariant culture keeps the decimal separator the same in French and English
+                ' mode, so the string does not depend on the interface language.
+                valeurs(paire.Key) = nud.Value.ToString(CultureInfo.InvariantCulture)
+            Else
+                valeurs(paire.Key) = ctrl.Text.Trim()
+            End If
+        Next
+
+        Try
+            ' La preview passe par le même contrôle final, donc il n'y a plus de calcul caché.
+            CalculerRemboursementPartage(valeurs, True)
+
+            Dim montant = Nombre(Texte(valeurs, "Montant"))
+            Dim payePersonne1 = Nombre(Texte(valeurs, "Payé personne 1"))
+            Dim payePersonne2 = Nombre(Texte(valeurs, "Payé personne 2"))
+            Dim resteNonPaye = Nombre(Texte(valeurs, "Reste non payé"))
+
+            Dim personne1 = controles("Personne 1").Text.Trim()
+            Dim personne2 = controles("Personne 2").Text.Trim()
+            Dim part1 = Nombre(Texte(valeurs, "Part CHF personne 1"))
+            Dim part2 = Nombre(Texte(valeurs, "Part CHF personne 2"))
+            ' The balance is clamped at zero, so overpaying never shows a negative amount to
+            ' fund: a share of 60.00 with 80.00 paid gives 0.00, not -20.00.
+            Dim solde1 = Math.Max(0D, part1 - payePersonne1)
+            Dim solde2 = Math.Max(0D, part2 - payePersonne2)
+
+            Dim [resume] As String = L("Dépense : ", "Expense: ") & Geld(montant) _
+                                  & L(" | Déjà payé au bénéficiaire : ", " | Already paid to vendor: ") & Geld(payePersonne1 + payePersonne2) _
+                                  & L(" | Non payé : ", " | Unpaid: ") & Geld(resteNonPaye) & Environment.NewLine _
+                                  & personne1 & L(" : part ", ": share ") & Geld(part1) & L(", payé ", ", paid ") & Geld(payePersonne1) & L(", reste à financer ", ", still to fund ") & Geld(solde1) & Environment.NewLine _
+                                  & personne2 & L(" : part ", ": share ") & Geld(part2) & L(", payé ", ", paid ") & Geld(payePersonne2) & L(", reste à financer ", ", still to fund ") & Geld(solde2) & Environment.NewLine
+
+            Dim remboursementAEffectuer = Nombre(Texte(valeurs, "Remboursement à effectuer"))
+            Dim dejaRembourse = Nombre(Texte(valeurs, "Déjà remboursé"))
+            Dim resteARembourser = Nombre(Texte(valeurs, "Reste à rembourser"))
+            Dim debiteur = Texte(valeurs, "Qui rembourse")
+
+            ' Zero or a negative amount both fall through to the no-reimbursement line.
+            If remboursementAEffectuer > 0D Then
+                [resume] &= debiteur & L(" rembourse ", " repays ") & Texte(valeurs, "À rembourser à") & " : " & Geld(remboursementAEffectuer) & L(" | Déjà remboursé : ", " | Already repaid: ") & Geld(dejaRembourse) & L(" | Reste : ", " | Remaining: ") & Geld(resteARembourser)
+            Else
+                [resume] &= L("Aucun remboursement entre personnes (0,00).", "No reimbursement between people (0.00).")
+            End If
+
+            ' Cas 100% / 0% : voir CalculerRemboursementPartage. Quand une seule
+            ' personne supporte la dépense (part = 0), la personne concernée peut ou non avoir
+            ' réellement avancé des fonds ; tout montant non nul doit donc attirer l'attention.
+            Dim partUneEstNulle = CType(controles("Part personne 1 (%)"), NumericUpDown).Value = 0D
+            ' The zero-share test reads the two controls directly rather than the collected
+            ' values, so it follows whatever they hold when the preview runs.
+            Dim partDeuxEstNulle = CType(controles("Part personne 2 (%)"), NumericUpDown).Value = 0D
+
+            ' When both shares are 0, both tests pass and person 1 is the one named in the
+            ' message.
+            If partUneEstNulle OrElse partDeuxEstNulle Then
+                Dim personneNulle = If(partUneEstNulle, personne1, personne2)
+                Dim montantNulle = If(partUneEstNulle, payePersonne1, payePersonne2)
+                Dim messageNul As String
+
+                ' Any non-zero advance by the 0% person turns the panel orange, the same
+                ' colour used for an invalid entry.
+                If montantNulle > 0D Then
+                    messageNul = L("ATTENTION : ", "WARNING: ") & personneNulle & L(" a une part de 0 %, mais a payé ", " has a 0% share, but paid ") & Geld(montantNulle) & L(" CHF au bénéficiaire. Vérifiez cette avance avant d'enregistrer.", " CHF to the beneficiary. Confirm this advance before saving.")
+                    explication.BackColor = Color.FromArgb(255, 241, 213)
+                Else
+                    messageNul = L("UNE SEULE PERSONNE SUPPORTE LA DÉPENSE (100 % / 0 %) : ", "ONE PERSON BEARS THE EXPENSE (100% / 0%): ") & personneNulle & L(" est à 0 % et son paiement est à 0 CHF.", " has a 0% share and paid CHF 0.")
+                    explication.BackColor = Color.FromArgb(237, 246, 255)
+                End If
+                ' The warning or tip is put before the summary so it is read first.
+                [resume] = messageNul & Environment.NewLine & [resume]
+            Else
+                explication.BackColor = Color.FromArgb(237, 246, 255)
+                [resume] = L("CONSEIL : si une seule personne supporte la dépense, mettez sa part à 100 % et l'autre à 0 % ; le paiement de la personne à 0 % reste à 0 CHF sauf avance réelle.", "TIP: if one person alone bears the expense, set their share to 100% and the other to 0%; the 0%-share person's payment stays at CHF 0 unless they truly advanced funds.") & Environment.NewLine & [resume]
+            End If
+
+            explication.Text = [resume]
+        Catch ex As InvalidOperationException
+            explication.BackColor = Color.FromArgb(255, 241, 213)
+            explication.Text = L("SAISIE INVALIDE — ", "INVALID ENTRY — ") & ex.Message
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Puts the identifier in "ID" and fills the following columns in order. Extra cells are
     ''' dropped, and missing ones leave the remaining columns unset. Example: with three data
     ''' columns, five cells keep only the first three.

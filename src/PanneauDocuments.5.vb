@@ -240,7 +240,7 @@ Terminer:
             ' width, 140.
             Dim largeurs = {70, 140, 330, 160, 210, 230, 370, 140}
             For Each colonne As DataGridViewColumn In tableau.Columns
-                colonne.Width = largeurs(Math.Min(colonne.Index, largeurs.Length - 1))
+                colonne.Width = Math.Max(colonne.MinimumWidth, largeurs(Math.Min(colonne.Index, largeurs.Length - 1)))
                 colonne.HeaderCell.Style.WrapMode = DataGridViewTriState.True
                 ' Sorting is disabled so the date order built above stays on screen.
                 colonne.SortMode = DataGridViewColumnSortMode.NotSortable
@@ -259,7 +259,7 @@ Terminer:
             For Each colonne As DataGridViewColumn In tableau.Columns
                 ' Column 0 is the row number and column 2 is the check detail. Every other column
                 ' is 205 wide.
-                colonne.Width = If(colonne.Index = 0, 75, If(colonne.Index = 2, 315, 205))
+                colonne.Width = Math.Max(colonne.MinimumWidth, If(colonne.Index = 0, 75, If(colonne.Index = 2, 315, 205)))
                 colonne.HeaderCell.Style.WrapMode = DataGridViewTriState.True
                 colonne.SortMode = DataGridViewColumnSortMode.NotSortable
             Next

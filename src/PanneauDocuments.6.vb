@@ -186,15 +186,9 @@ Partial Public NotInheritable Class PanneauDocuments
                                       ' written separately after the loop.
                                       anciens("Date du document") = nouvelleDate
                                       anciens("Montant") = montantExistant
-                                      Using banque As New BanqueLocale(depot.Chemin)
-                                          If fiche Is Nothing Then
-                                              ' New and edited records are written under the
-                                              ' current screen's title, not a fixed table name.
-                                              banque.AjouterLigne(depot.Chemin, rubrique.Titre, anciens)
-                                          Else
-                                              banque.ModifierLigne(depot.Chemin, rubrique.Titre, fiche.Id, anciens)
-                                          End If
-                                      End Using
+                                      ' New and edited records are written under the current
+                                      ' screen's title, not a fixed table name.
+                                      depot.Enregistrer(rubrique.Titre, anciens, If(fiche Is Nothing, 0L, fiche.Id))
                                       ' This line is reached only if the write did not throw;
                                       ' otherwise the dialog stays open and nothing is refreshed.
                                       saisie.DialogResult = DialogResult.OK
@@ -237,9 +231,7 @@ Partial Public NotInheritable Class PanneauDocuments
                                       If nouveauNom.Length = 0 Then Throw New InvalidOperationException(L("Le nom du document est obligatoire.", "Document name is required."))
                                       Dim nouvellesValeurs As New Dictionary(Of String, String)(fiche.Valeurs, StringComparer.OrdinalIgnoreCase)
                                       nouvellesValeurs("Nom du document") = nouveauNom
-                                      Using banque As New BanqueLocale(depot.Chemin)
-                                          banque.ModifierLigne(depot.Chemin, "Mes documents", fiche.Id, nouvellesValeurs)
-                                      End Using
+                                      depot.Enregistrer("Mes documents", nouvellesValeurs, fiche.Id)
                                       formulaire.DialogResult = DialogResult.OK
                                       formulaire.Close()
                                   End Sub
