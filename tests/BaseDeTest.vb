@@ -24,10 +24,15 @@ Public NotInheritable Class BaseDeTest
     ''' <summary>Fills the database beside the program through plain SQL on a writable connection.</summary>
     Public Sub New(remplir As Action(Of SqliteConnection))
         IO.File.Copy(CheminProgramme, sauvegarde)
-        Using cn As New SqliteConnection($"Data Source={CheminProgramme};Mode=ReadWrite;Pooling=False")
-            cn.Open()
-            remplir(cn)
-        End Using
+        Try
+            Using cn As New SqliteConnection($"Data Source={CheminProgramme};Mode=ReadWrite;Pooling=False")
+                cn.Open()
+                remplir(cn)
+            End Using
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Public Shared Function AjouterFiche(cn As SqliteConnection, ecran As String, ParamArray paires As String()) As Long

@@ -24,7 +24,7 @@ Public Class BudgetDocumentsTests
         Return montant.ToString("N2")
     End Function
 
-    Private Shared Sub Remplir(cn As SqliteConnection)
+    Friend Shared Sub Remplir(cn As SqliteConnection)
         Dim aujourdhui = Date.Today.ToString("yyyy-MM-dd")
         Dim mois = Date.Today.Month.ToString()
         Dim annee = Date.Today.Year.ToString()

@@ -1,0 +1,37 @@
+Imports Microsoft.Data.Sqlite
+
+Public Class EcransTests
+    ''' <summary>The budget and documents data, plus a payee, a partial payment and a stored password.</summary>
+    Private Shared Sub Remplir(cn As SqliteConnection)
+        BudgetDocumentsTests.Remplir(cn)
+        BaseDeTest.AjouterFiche(cn, "Bénéficiaires", "Nom du bénéficiaire", "EWZ", "Ville", "Zürich", "IBAN", "CH9300762011623852957", "Catégorie", "Énergie")
+        BaseDeTest.AjouterFiche(cn, "Mon ménage", "Personne", "Alice", "Rôle", "Titulaire", "Actif", "Oui")
+        ' Password "mot de passe sûr" (PBKDF2-SHA256, 210 000 iterations, salt 00..0F).
+        BaseDeTest.Executer(cn, "INSERT INTO preferences(cle,valeur) VALUES('securite_sel',$p0),('securite_hash',$p1)", "AAECAwQFBgcICQoLDA0ODw==", "sCkdDNgtAgrdkzbII7tO5gezxZ47ao1pvJJfvQLPfiU=")
+        Using banque As New BanqueLocale(BaseDeTest.CheminProgramme)
+            banque.ComptabiliserFiche("Toutes mes factures", CLng(BaseDeTest.Executer(cn, "SELECT id FROM fiches WHERE ecran='Toutes mes factures'")), 1, Date.Today, 80D)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChaqueEcranSOuvreDansLesDeuxLanguesSurUneBaseRemplie()
+        Using base As New BaseDeTest(AddressOf Remplir), programme As New ProgrammeEnMarche()
+            ' The start-up prompt asks for the stored password and accepts the right one.
+            Dim invite = ProgrammeEnMarche.Attendre(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Déverrouiller Paiements Pro" AndAlso f.Visible))
+            invite.Invoke(Sub()
+                              ProgrammeEnMarche.TousLesControles(invite).OfType(Of TextBox)().Single().Text = "mot de passe sûr"
+                              ProgrammeEnMarche.TousLesControles(invite).OfType(Of Button)().First(Function(b) b.Text = "Déverrouiller").PerformClick()
+                          End Sub)
+            ProgrammeEnMarche.Attendre(Function() If(invite.Visible, Nothing, invite))
+            Assert.True(programme.Fenetre.Visible)
+            For Each drapeau In {"English", "Français"}
+                programme.Sur(Sub() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of Button)().First(Function(b) b.AccessibleName = drapeau).PerformClick())
+                Assert.Equal(If(drapeau = "English", "en", "fr"), programme.Fenetre.LanguePourEvaluation)
+                For Each ecran In Catalogue.CreerEcrans()
+                    programme.Appeler("AfficherEcran", ecran)
+                    Assert.True(programme.Boites.Count = 0, drapeau & " · " & ecran.Titre & " : " & String.Join(" | ", programme.Boites))
+                Next
+            Next
+        End Using
+    End Sub
+End Class
