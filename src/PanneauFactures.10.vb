@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
 
 Partial Public NotInheritable Class PanneauFactures
@@ -59,6 +60,60 @@ Partial Public NotInheritable Class PanneauFactures
                 End If
             End Using
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A cell's text; Nothing and DBNull give "".
+    ''' </summary>
+    Private Shared Function TexteValeur(valeur As Object) As String
+        Return Convert.ToString(valeur, CultureInfo.CurrentCulture)
+    End Function
+
+    Private Shared Function AfficherDateHeureRapide(d As Date) As String
+        Return d.ToString("dd.MM.yyyy HH:mm", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' "2025-03" becomes "mars 2025" or "March 2025". Text that is not yyyy-MM is shown as it is.
+    ''' </summary>
+    Private Function AfficherMoisPaiement(mois As String) As String
+        Dim periode As Date
+        If Not Date.TryParseExact(mois, "yyyy-MM", CultureInfo.InvariantCulture, DateTimeStyles.None, periode) Then Return mois
+        Return periode.ToString("MMMM yyyy", If(anglais, CultureInfo.GetCultureInfo("en-US"), CultureInfo.GetCultureInfo("fr-CH")))
+    End Function
+
+    ''' <summary>
+    ''' Reads the payment month, as "yyyy-MM", from the _YYYY_MM part of a prepared PDF's name,
+    ''' with the same patterns as ListePdfPrepares. A month outside 1 to 12 gives False.
+    ''' </summary>
+    Private Shared Function TryParserMoisFichierPdf(chemin As String, annee As Integer, ByRef mois As String) As Boolean
+        Dim nom = Path.GetFileName(chemin)
+        Dim match = Regex.Match(nom, "_(\d{4})_(\d{2})(?:_\d+)?_(?:Ebanking|Complet)\.pdf$", RegexOptions.IgnoreCase)
+        If Not match.Success Then match = Regex.Match(nom, "PaiementsPro_Ebanking_(\d{4})_(\d{2})", RegexOptions.IgnoreCase)
+        Dim numero = If(match.Success, Integer.Parse(match.Groups(2).Value, CultureInfo.InvariantCulture), 0)
+        If numero < 1 OrElse numero > 12 Then Return False
+        mois = match.Groups(1).Value & "-" & match.Groups(2).Value
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Opens the selected row's PDF, or the other PDF of the same preparation: both share their
+    ''' name up to the _Ebanking or _Complet suffix.
+    ''' </summary>
+    Private Sub OuvrirArchiveSelectionnee(archives As List(Of PdfPrepareArchive), grille As DataGridView, complet As Boolean)
+        If grille.SelectedRows.Count = 0 Then
+            MessageBox.Show(L("Sélectionnez un PDF dans la liste.", "Select a PDF from the list."), "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+        Dim nom = TexteValeur(grille.SelectedRows(0).Cells("NomFichier").Value)
+        Dim chemin = archives.Select(Function(a) a.Chemin).FirstOrDefault(Function(c) Path.GetFileName(c) = nom)
+        If chemin IsNot Nothing Then chemin = Regex.Replace(chemin, "_(?:Ebanking|Complet)(?=\.pdf$)", If(complet, "_Complet", "_Ebanking"), RegexOptions.IgnoreCase)
+        ' The file may have been moved or deleted since the list was loaded.
+        If String.IsNullOrWhiteSpace(chemin) OrElse Not File.Exists(chemin) Then
+            MessageBox.Show(L("Ce fichier est introuvable. Actualisez la liste.", "This file was not found. Refresh the list."), "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
+        Process.Start(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
     End Sub
 
     Private Sub ConsulterHistoriquePdfMensuels()
@@ -243,10 +298,10 @@ Partial Public NotInheritable Class PanneauFactures
                                                End Sub
 
                                            If Directory.Exists(dossierRapports) Then
-                                               ' Only files matching paiements_*.pdf are listed,
-                                               ' and each one is recorded as a full PDF.
-                                               For Each fichier In Directory.GetFiles(dossierRapports, "paiements_*.pdf")
-                                                   traiterFichier(fichier, True)
+                                               ' Every prepared PDF is listed; the _Complet suffix
+                                               ' marks the full PDF of a preparation.
+                                               For Each fichier In Directory.GetFiles(dossierRapports, "*.pdf")
+                                                   traiterFichier(fichier, fichier.EndsWith("_Complet.pdf", StringComparison.OrdinalIgnoreCase))
                                                Next
                                            End If
 

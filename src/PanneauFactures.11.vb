@@ -2,6 +2,8 @@ Option Strict Off
 Partial Public NotInheritable Class PanneauFactures
     Inherits UserControl
 
+    Private taxesGroupe, facturesGroupe As TableLayoutPanel, avertissementFiscauxGroupe, avertissementFacturesGroupe As FlowLayoutPanel
+
     Private Sub AgrandirTablesGroupe()
         For gridGroupe As Integer = 0 To 1
             ' Declared inside the loop, table and flow are new on each pass, so each handler keeps

@@ -224,10 +224,10 @@ Partial Public NotInheritable Class PanneauFactures
                     Dim origine As String = Convert.ToString(r("Origine"))
                     Dim reference As String = Convert.ToString(r("Référence"))
                     ' Only uncancelled movements created from a bill record are listed, and only
-                    ' when their reference names one of the bill sources. The "fiche" prefix test
-                    ' is case-sensitive.
+                    ' when their reference is "<bill source> #<id>", as ComptabiliserFiche writes
+                    ' it. The "fiche" prefix test is case-sensitive.
                     If origine.StartsWith("fiche", StringComparison.Ordinal) AndAlso
-                       sourcesFactures.Any(Function(src) src = reference) AndAlso
+                       sourcesFactures.Any(Function(src) reference.StartsWith(src & " #", StringComparison.Ordinal)) AndAlso
                        Not banque.EstAnnule(CLng(r("ID"))) Then
                         Dim valeurs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                         valeurs("Date") = Convert.ToString(r("Date"))
@@ -358,5 +358,13 @@ Partial Public NotInheritable Class PanneauFactures
             enChargement = False
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A row matches when the search text appears, ignoring case, in one of its values (name,
+    ''' number, amount, reference...). The values are joined with spaces, as in the other screens.
+    ''' </summary>
+    Private Function PasseRecherche(f As Ligne) As Boolean
+        Return String.Join(" ", f.Valeurs.Values).IndexOf(recherche.Text.Trim(), StringComparison.CurrentCultureIgnoreCase) >= 0
+    End Function
 
 End Class

@@ -116,7 +116,7 @@ Partial Public NotInheritable Class PanneauFactures
         End If
 
         ' The account store stays open for the whole dialog because the confirm handler calls
-        ' banque.Payer; disposing it any earlier would break confirmation.
+        ' banque.ComptabiliserFacturesGroupees; disposing it any earlier would break confirmation.
         Using banque As New BanqueLocale(depot.Chemin)
             Dim comptes As List(Of KeyValuePair(Of Long, String)) = banque.ListeComptes(True)
             ' With no account at all, the dialog is never built.
@@ -161,7 +161,7 @@ Partial Public NotInheritable Class PanneauFactures
                     If devise.Length = 0 Then devise = "CHF"
                     ' Only accounts whose currency matches the bill's, ignoring case, are offered
                     ' for that bill.
-                    Dim comptesEnDevise As List(Of KeyValuePair(Of Long, String)) = comptes.Where(Function(c) DeviseDuCompte(banque.InfosCompte(c.Key)).Equals(devise, StringComparison.OrdinalIgnoreCase)).ToList()
+                    Dim comptesEnDevise As List(Of KeyValuePair(Of Long, String)) = comptes.Where(Function(c) banque.DeviseCompte(c.Key).Equals(devise, StringComparison.OrdinalIgnoreCase)).ToList()
                     Dim carte As New TableLayoutPanel With {.Width = 1130, .Height = 130, .RowCount = 1, .ColumnCount = 4, .Margin = New Padding(0, 0, 0, 10), .Padding = New Padding(5, 9, 5, 9)}
                     carte.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
                     carte.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 215.0F))
@@ -230,21 +230,15 @@ Partial Public NotInheritable Class PanneauFactures
                 Dim confirmer As Button = Bouton(L("Confirmer le règlement", "Confirm payment"), Sub()
                                                                                                     Dim recu As String = Nothing
                                                                                                     ' One receipt is created before any payment is
-                                                                                                    ' written, so the same value can be passed to every
-                                                                                                    ' Payer call. It is created only when the option is
+                                                                                                    ' written. It is created only when the option is
                                                                                                     ' set and at least one selected bill comes from the
                                                                                                     ' "factures" source.
                                                                                                     If rubrique.AQualifieSelection("Créer un reçu pour chaque facture payée") AndAlso lignesReglement.Any(Function(x) x.Facture.Source = "factures") Then
                                                                                                         recu = CreerRecu(lignesReglement, dateReglement.Value.Date, L("Règlement des factures cochées", "Settlement of selected bills"), False, Nothing)
                                                                                                     End If
-                                                                                                    For Each ligne As LignePaiementGroupe In lignesReglement
-                                                                                                        ' Every payment uses the date without its time part.
-                                                                                                        ' The receipt, or "Règlement groupé" when there is
-                                                                                                        ' none, is the reference. Only lines from "factures"
-                                                                                                        ' get the receipt attached; other sources get
-                                                                                                        ' Nothing even when a receipt exists.
-                                                                                                        banque.Payer(ligne.Compte.SelectedItem.ToString(), ligne.Montant.Value, dateReglement.Value.Date, ligne.Facture.Id, If(recu, L("Règlement groupé", "Group payment")), ligne.Facture.Source, If(rubrique.AQualifieSelection("Créer un reçu pour chaque facture payée") AndAlso ligne.Facture.Source = "factures", recu, Nothing))
-                                                                                                    Next
+                                                                                                    ' Every ticked bill is paid in one transaction, all or nothing, on the date without its
+                                                                                                    ' time part. Each card's account list holds its accounts in the same order as Comptes.
+                                                                                                    banque.ComptabiliserFacturesGroupees(lignesReglement.Select(Function(x) New BanqueLocale.OrdrePaiementGroupe With {.Ecran = x.Facture.Source, .FicheId = x.Facture.Id, .CompteId = x.Comptes(x.Compte.SelectedIndex).Key, .Montant = x.Montant.Value}), dateReglement.Value.Date)
                                                                                                     If rubrique.AQualifieSelection("Créer un reçu pour chaque facture payée") AndAlso recu IsNot Nothing Then
                                                                                                         MessageBox.Show(L("Paiement enregistré et reçu créé : ", "Payment recorded and receipt created: ") & recu, "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                                                                                     Else
@@ -267,6 +261,20 @@ Partial Public NotInheritable Class PanneauFactures
         ' This reload runs after the dialog closes, whether the user confirmed or cancelled.
         Actualiser()
     End Sub
+
+    ''' <summary>
+    ''' Writes a PDF receipt for the paid lines, dated jour, into dossier or, when it is Nothing,
+    ''' the attachments folder beside the database, and returns its path. ouvrir opens it.
+    ''' </summary>
+    Private Function CreerRecu(lignes As List(Of LignePaiementGroupe), jour As Date, titre As String, ouvrir As Boolean, dossier As String) As String
+        Dim chemin = IO.Path.Combine(If(dossier, IO.Path.Combine(IO.Path.GetDirectoryName(depot.Chemin), "PiecesJointes")), "Recu_" & jour.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "_" & Guid.NewGuid().ToString("N") & ".pdf")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(chemin))
+        RapportsBureautiques.CreerPdf(chemin, titre & " — " & jour.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture),
+            New List(Of String) From {L("Facture", "Bill"), L("Bénéficiaire", "Payee"), L("Compte", "Account"), L("Montant", "Amount")},
+            lignes.Select(Function(x) New List(Of String) From {Texte(x.Facture.Valeurs, "Numéro de facture"), Texte(x.Facture.Valeurs, "Bénéficiaire"), Convert.ToString(x.Compte.SelectedItem), x.Montant.Value.ToString("N2") & " " & x.Devise}).ToList(), anglais)
+        If ouvrir Then Process.Start(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
+        Return chemin
+    End Function
 
     ''' <summary>
     ''' Invoice views and the payments view use fixed bilingual headers. Other views translate their

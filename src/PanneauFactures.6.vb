@@ -286,7 +286,11 @@ Partial Public NotInheritable Class PanneauFactures
                     ' Contenu reads the first TextBox of this row.
                     Dim ligne As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Width = 580, .Height = 48}
                     Dim chemin As New TextBox With {.Width = 390, .Text = Texte(valeurs, {nom}), .ReadOnly = True}
-                    Dim boutonParcourir = Bouton(L("Parcourir...", "Browse..."), AddressOf chemin_Click, True)
+                    Dim boutonParcourir = Bouton(L("Parcourir...", "Browse..."), Sub()
+                                                                                    Using dlg As New OpenFileDialog() With {.Filter = L("PDF et images", "PDF and images") & "|*.pdf;*.png;*.jpg;*.jpeg;*.webp|" & L("Tous les fichiers", "All files") & "|*.*"}
+                                                                                        If dlg.ShowDialog(fiche) = DialogResult.OK Then chemin.Text = dlg.FileName
+                                                                                    End Using
+                                                                                End Sub, True)
                     ligne.Controls.Add(chemin)
                     ligne.Controls.Add(boutonParcourir)
                     ctrl = ligne
@@ -351,8 +355,11 @@ Partial Public NotInheritable Class PanneauFactures
             End If
 
             ' Boutons d'action
-            Dim enregistrer = Bouton(L("Enregistrer", "Save"), AddressOf enregistrer_Click, False)
-            Dim annuler = Bouton(L("Annuler", "Cancel"), AddressOf annuler_Click, True)
+            ' Saving goes through LierAction, so a broken rule shows as a message and the form
+            ' stays open.
+            Dim enregistrer = Bouton(L("Enregistrer", "Save"), Sub() Return, False)
+            LierAction(enregistrer, Sub() ValiderFormulaire(source, item, controles, fiche))
+            Dim annuler = Bouton(L("Annuler", "Cancel"), AddressOf fiche.Close, True)
             Dim ligneBoutons As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Padding = New Padding(0, 12, 0, 0)}
             ligneBoutons.Controls.Add(enregistrer)
             ligneBoutons.Controls.Add(annuler)

@@ -136,9 +136,8 @@ Partial Public NotInheritable Class PanneauFactures
                 grid.Controls.Add(Bouton(L("Confirmer le débit", "Confirm debit"),
                     Sub()
                         ' Runs while bank is still open, because the outer Using ends only after
-                        ' ShowDialog returns. The bank date uses yyyy-MM-dd, while bill fields use
-                        ' dd.MM.yyyy.
-                        bank.PayerFacture(item.Source, item.Id, compteCombo.SelectedItem.ToString(), montant.Value, partiel, "CHF", dateBanque.Value.ToString("yyyy-MM-dd"))
+                        ' ShowDialog returns. The combo items follow the order of accounts.
+                        bank.ComptabiliserFiche(item.Source, item.Id, accounts(compteCombo.SelectedIndex).Key, dateBanque.Value.Date, montant.Value)
                         fenetre.DialogResult = DialogResult.OK
                         fenetre.Close()
                     End Sub, False), 1, 4)

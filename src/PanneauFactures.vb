@@ -184,6 +184,16 @@ Partial Public NotInheritable Class PanneauFactures
         commandes.Controls.Add(Bouton(L(fr, en), act, secondaire))
     End Sub
 
+    ' The search bar (row 0, 73 px at least) and the command row (row 1, 66 px at least) grow to
+    ' their wrapped content.
+    Private Sub AlignerBarreRechercheSimulee()
+        AgencementActions.Ajuster(TryCast(recherche.Parent, FlowLayoutPanel), TryCast(recherche.Parent?.Parent, TableLayoutPanel), 0, 73)
+    End Sub
+
+    Private Sub AlignerCommandesSecondaires()
+        AgencementActions.Ajuster(commandes, TryCast(commandes.Parent, TableLayoutPanel), 1, 66)
+    End Sub
+
     Private Sub Construire()
         Dim indicateurs = TitresIndicateursPro()
         Dim avecPro As Boolean = indicateurs IsNot Nothing
@@ -261,6 +271,9 @@ Partial Public NotInheritable Class PanneauFactures
         grille.ColumnHeadersDefaultCellStyle.BackColor = bleu
         grille.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         grille.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(241, 247, 253)
+        ' Mono binds the grid again when its handle is created, which brings back the hidden
+        ' columns and the default headers, so the rows are laid out once more after that.
+        AddHandler grille.HandleCreated, Sub(sender, args) grille.BeginInvoke(New MethodInvoker(AddressOf AfficherLignes))
         AddHandler grille.CellDoubleClick, Sub(sender, args)
                                                ' A negative index means a header was clicked. The
                                                ' tick column is left out so that double-clicking a

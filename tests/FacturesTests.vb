@@ -1,0 +1,170 @@
+Imports System.Reflection
+
+''' <summary>
+''' The bills and payments screens (PanneauFactures) on a filled database, and the bank postings
+''' their payment buttons make. The buttons that write are blocked by the evaluation filter, so
+''' the postings are the BanqueLocale calls the panel makes, on the same file.
+''' </summary>
+Public Class FacturesTests
+
+    Private Shared Function Panneau(depot As BaseLocale, titre As String) As PanneauFactures
+        Return New PanneauFactures(depot, Catalogue.CreerEcrans().First(Function(e) e.Titre = titre), "fr", Sub(x) Return)
+    End Function
+
+    Private Shared Function Controle(Of T As Control)(racine As Control) As T
+        For Each enfant As Control In racine.Controls
+            If TypeOf enfant Is T Then Return DirectCast(enfant, T)
+            Dim trouve = Controle(Of T)(enfant)
+            If trouve IsNot Nothing Then Return trouve
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Lignes(p As PanneauFactures) As DataRow()
+        Return DirectCast(Controle(Of DataGridView)(p).DataSource, DataTable).Rows.Cast(Of DataRow)().ToArray()
+    End Function
+
+    Private Shared Function Facture(cn As Microsoft.Data.Sqlite.SqliteConnection, numero As String, beneficiaire As String, montant As String, Optional devise As String = "CHF") As Long
+        Return BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Numéro de facture", numero, "Bénéficiaire", beneficiaire, "Objet", "Facture " & numero, "Montant (CHF)", montant, "Devise", devise, "Statut", "À payer")
+    End Function
+
+    Private Shared Function Compte(cn As Microsoft.Data.Sqlite.SqliteConnection, nom As String, devise As String, Optional actif As Integer = 1) As Long
+        Return CLng(BaseDeTest.Executer(cn, "INSERT INTO banque_comptes(nom,devise,solde_initial,date_initiale,actif) VALUES($p0,$p1,50000,'2026-01-01',$p2); SELECT last_insert_rowid();", nom, devise, actif))
+    End Function
+
+    <Fact>
+    Public Sub LaRechercheFiltreLaListeDesFacturesSansTenirCompteDeLaCasse()
+        Using New BaseDeTest(Sub(cn)
+                                 Facture(cn, "F-100", "Swisscom", "120.00")
+                                 Facture(cn, "L-12", "Régie du Lac", "1850.00")
+                             End Sub)
+            Using depot As New BaseLocale()
+                Dim p = Panneau(depot, "Toutes mes factures")
+                Assert.Equal(2, Lignes(p).Length)
+                Dim recherche = Controle(Of TextBox)(p)
+                recherche.Text = "SWISS"
+                Assert.Equal({"F-100"}, Lignes(p).Select(Function(r) CStr(r("N°"))))
+                recherche.Text = "1850"
+                Assert.Equal({"L-12"}, Lignes(p).Select(Function(r) CStr(r("N°"))))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnReglementPartielPuisLeSoldeBaissentLeResteEtLeCompteEtSontListes()
+        Dim factureId, compteId As Long
+        Using New BaseDeTest(Sub(cn)
+                                 factureId = Facture(cn, "F-100", "Swisscom", "100.00")
+                                 compteId = Compte(cn, "Courant", "CHF")
+                             End Sub)
+            Using depot As New BaseLocale(), banque As New BanqueLocale(depot.Chemin)
+                ' The call of the panel's "Confirmer le débit" (Regler).
+                banque.ComptabiliserFiche("Toutes mes factures", factureId, compteId, Date.Today, 40D)
+                Assert.Equal(60D, banque.ResteFiche("Toutes mes factures", factureId))
+                Assert.Equal(460D.ToString("N2"), banque.Comptes().Rows(0)("Solde actuel"))
+                Assert.Equal({"F-100"}, Lignes(Panneau(depot, "Paiements partiels")).Select(Function(r) CStr(r("N°"))))
+
+                banque.ComptabiliserFiche("Toutes mes factures", factureId, compteId, Date.Today, 60D)
+                Assert.Equal(0D, banque.ResteFiche("Toutes mes factures", factureId))
+                Assert.Equal(400D.ToString("N2"), banque.Comptes().Rows(0)("Solde actuel"))
+                Dim paiements = Lignes(Panneau(depot, "Paiements effectués"))
+                Assert.Equal({"Toutes mes factures #" & factureId, "Toutes mes factures #" & factureId}, paiements.Select(Function(r) CStr(r("Référence"))))
+                Assert.Equal({60D.ToString("N2"), 40D.ToString("N2")}, paiements.Select(Function(r) CStr(r("Débit"))))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LesFacturesCocheesSeReglentEnUneSeuleFois()
+        Dim premiere, seconde, compteId As Long
+        Using New BaseDeTest(Sub(cn)
+                                 premiere = Facture(cn, "F-100", "Swisscom", "120.00")
+                                 seconde = Facture(cn, "F-101", "Sunrise", "80.00")
+                                 compteId = Compte(cn, "Courant", "CHF")
+                             End Sub)
+            Using depot As New BaseLocale(), banque As New BanqueLocale(depot.Chemin)
+                ' The call of the panel's "Confirmer le règlement" (ReglerFacturesCochees).
+                Dim total = banque.ComptabiliserFacturesGroupees({
+                    New BanqueLocale.OrdrePaiementGroupe With {.Ecran = "Toutes mes factures", .FicheId = premiere, .CompteId = compteId, .Montant = 120D},
+                    New BanqueLocale.OrdrePaiementGroupe With {.Ecran = "Toutes mes factures", .FicheId = seconde, .CompteId = compteId, .Montant = 30D}}, Date.Today)
+                Assert.Equal(150D, total)
+                Assert.Equal(0D, banque.ResteFiche("Toutes mes factures", premiere))
+                Assert.Equal(50D, banque.ResteFiche("Toutes mes factures", seconde))
+                Assert.Equal(2, Lignes(Panneau(depot, "Paiements effectués")).Length)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SeulsLesComptesActifsDeLaDeviseDeLaFactureSontProposes()
+        Dim euro As Long
+        Using New BaseDeTest(Sub(cn)
+                                 Compte(cn, "Courant", "CHF")
+                                 euro = Compte(cn, "Euro", "EUR")
+                                 Compte(cn, "Ancien euro", "EUR", 0)
+                             End Sub)
+            Using depot As New BaseLocale(), banque As New BanqueLocale(depot.Chemin)
+                ' The filter of each bill's card in ReglerFacturesCochees, for a bill in "eur".
+                Dim proposes = banque.ListeComptes(True).Where(Function(c) banque.DeviseCompte(c.Key).Equals("eur", StringComparison.OrdinalIgnoreCase))
+                Assert.Equal({euro}, proposes.Select(Function(c) c.Key))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LHistoriqueListeLesPdfNommesCommePreparationPaiementsPdfLesNomme()
+        Dim dossier = IO.Path.Combine(IO.Path.GetDirectoryName(BaseDeTest.CheminProgramme), "Rapports", "Ebanking")
+        IO.Directory.CreateDirectory(dossier)
+        Dim nom = Date.Now.ToString("yyyyMMdd_HHmmss_fff", Globalization.CultureInfo.InvariantCulture) & "_Paiement_F-100_2026_03"
+        IO.File.WriteAllText(IO.Path.Combine(dossier, nom & "_Ebanking.pdf"), "%PDF-1.4")
+        IO.File.WriteAllText(IO.Path.Combine(dossier, nom & "_Complet.pdf"), "%PDF-1.4")
+        Try
+            Using depot As New BaseLocale()
+                Dim p = Panneau(depot, "Factures à payer")
+                Dim lues As New List(Of String)
+                ' The window is modal: a timer reads its list once it shows, then closes it.
+                Dim minuterie As New Timer With {.Interval = 100}
+                AddHandler minuterie.Tick, Sub()
+                                               Dim fenetre = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
+                                               If fenetre Is Nothing Then Return
+                                               minuterie.Stop()
+                                               For Each ligne As DataGridViewRow In Controle(Of DataGridView)(fenetre).Rows
+                                                   lues.Add(String.Join(" | ", ligne.Cells(1).Value, ligne.Cells(2).Value, ligne.Cells(3).Value))
+                                               Next
+                                               fenetre.Close()
+                                           End Sub
+                minuterie.Start()
+                GetType(PanneauFactures).GetMethod("ConsulterHistoriquePdfMensuels", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(p, Nothing)
+                minuterie.Dispose()
+                Assert.Equal({"mars 2026 | PDF e-banking | " & nom & "_Ebanking.pdf", "mars 2026 | PDF complet | " & nom & "_Complet.pdf"}.OrderBy(Function(x) x), lues.OrderBy(Function(x) x))
+            End Using
+        Finally
+            IO.Directory.Delete(IO.Path.Combine(IO.Path.GetDirectoryName(BaseDeTest.CheminProgramme), "Rapports"), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnReglementRefuseNEcritRien()
+        Dim factureId, autre, compteId, inactif, regle As Long
+        Using New BaseDeTest(Sub(cn)
+                                 factureId = Facture(cn, "F-100", "Swisscom", "100.00")
+                                 autre = Facture(cn, "F-101", "Sunrise", "50.00")
+                                 compteId = Compte(cn, "Courant", "CHF")
+                                 inactif = Compte(cn, "Fermé", "CHF", 0)
+                                 regle = BaseDeTest.AjouterFiche(cn, "Paiements réguliers", "Bénéficiaire", "Swisscom", "Montant habituel", "40.00")
+                             End Sub)
+            Using depot As New BaseLocale(), banque As New BanqueLocale(depot.Chemin)
+                Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFiche("Toutes mes factures", factureId, inactif, Date.Today, 40D))
+                Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFiche("Toutes mes factures", factureId, compteId, Date.Today, 100.01D))
+                Assert.Throws(Of ArgumentException)(Sub() banque.ComptabiliserFiche("Paiements réguliers", regle, compteId, Date.Today, 40D))
+                ' In a group, one order over its remainder turns the whole group down.
+                Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFacturesGroupees({
+                    New BanqueLocale.OrdrePaiementGroupe With {.Ecran = "Toutes mes factures", .FicheId = factureId, .CompteId = compteId, .Montant = 30D},
+                    New BanqueLocale.OrdrePaiementGroupe With {.Ecran = "Toutes mes factures", .FicheId = autre, .CompteId = compteId, .Montant = 50.01D}}, Date.Today))
+                Assert.Equal(100D, banque.ResteFiche("Toutes mes factures", factureId))
+                Assert.Equal(0, banque.Mouvements().Rows.Count)
+            End Using
+        End Using
+    End Sub
+
+End Class
