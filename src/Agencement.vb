@@ -108,6 +108,17 @@ Public NotInheritable Class AgencementGrilles
             AddHandler grille.DataBindingComplete, AddressOf DonneesChangees
             AddHandler grille.HandleCreated, AddressOf Changement
             AddHandler grille.VisibleChanged, AddressOf Changement
+            AddHandler grille.ColumnRemoved, AddressOf ColonneRetiree
+        End Sub
+
+        ''' <summary>
+        ''' Mono binds the grid again once it is shown and regenerates its columns, all visible. The
+        ''' names of the hidden columns it removes are kept, so they are hidden again after binding.
+        ''' </summary>
+        Private ReadOnly colonnesMasquees As New HashSet(Of String)
+
+        Private Sub ColonneRetiree(sender As Object, e As DataGridViewColumnEventArgs)
+            If Not e.Column.Visible Then colonnesMasquees.Add(e.Column.Name)
         End Sub
 
         Private Sub Changement(sender As Object, e As EventArgs)
@@ -115,6 +126,9 @@ Public NotInheritable Class AgencementGrilles
         End Sub
 
         Private Sub DonneesChangees(sender As Object, e As DataGridViewBindingCompleteEventArgs)
+            For Each nom In colonnesMasquees.ToList()
+                If grille.Columns.Contains(nom) Then grille.Columns(nom).Visible = False
+            Next
             Demander()
         End Sub
 
