@@ -18,10 +18,9 @@ Public Class EcransTests
         Using base As New BaseDeTest(AddressOf Remplir), programme As New ProgrammeEnMarche()
             ' The start-up prompt asks for the stored password and accepts the right one.
             Dim invite = ProgrammeEnMarche.Attendre(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Déverrouiller Paiements Pro" AndAlso f.Visible))
-            invite.Invoke(Sub()
-                              ProgrammeEnMarche.TousLesControles(invite).OfType(Of TextBox)().Single().Text = "mot de passe sûr"
-                              ProgrammeEnMarche.TousLesControles(invite).OfType(Of Button)().First(Function(b) b.Text = "Déverrouiller").PerformClick()
-                          End Sub)
+            ' Enter on the password box, as a user does: the filter lets keys to a text box through.
+            invite.Invoke(Sub() ProgrammeEnMarche.TousLesControles(invite).OfType(Of TextBox)().Single().Text = "mot de passe sûr")
+            Process.Start("xdotool", "key Return").WaitForExit()
             ProgrammeEnMarche.Attendre(Function() If(invite.Visible, Nothing, invite))
             Assert.True(programme.Fenetre.Visible)
             For Each drapeau In {"English", "Français"}
