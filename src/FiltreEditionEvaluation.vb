@@ -37,6 +37,9 @@ Public NotInheritable Class FiltreEditionEvaluation
 
     Private Function EstNavigationOuLecture(ByVal bouton As Button) As Boolean
         If bouton Is Nothing Then Return True
+        ' Under Mono a MessageBox is a managed form: its buttons only answer the box, like the
+        ' native ones on Windows, which this filter never sees.
+        If String.Equals(bouton.FindForm()?.GetType().FullName, "System.Windows.Forms.MessageBox+MessageBoxForm", StringComparison.Ordinal) Then Return True
         Dim txt = If(bouton.Text, "").Trim()
         Dim access = If(bouton.AccessibleDescription, "").Trim()
         ' A leading "›" marks a navigation entry, in the text or the accessible description.
