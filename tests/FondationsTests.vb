@@ -29,6 +29,7 @@ Public Class FondationsTests
             Assert.Equal(1250.5D.ToString("N2"), compte("Solde actuel"))
             Assert.Equal("Oui", compte("Actif"))
         End Using
+        IO.File.Delete(chemin)
     End Sub
 
     <Fact>
