@@ -13,15 +13,19 @@ Public Class EcransTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ChaqueEcranSOuvreDansLesDeuxLanguesSurUneBaseRemplie()
-        Using base As New BaseDeTest(AddressOf Remplir), programme As New ProgrammeEnMarche()
-            ' The start-up prompt asks for the stored password and accepts the right one.
-            Dim invite = ProgrammeEnMarche.Attendre(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Déverrouiller Paiements Pro" AndAlso f.Visible))
-            ' Enter on the password box, as a user does: the filter lets keys to a text box through.
-            invite.Invoke(Sub() ProgrammeEnMarche.TousLesControles(invite).OfType(Of TextBox)().Single().Text = "mot de passe sûr")
-            Process.Start("xdotool", "key Return").WaitForExit()
-            ProgrammeEnMarche.Attendre(Function() If(invite.Visible, Nothing, invite))
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ChaqueEcranSOuvreDansLesDeuxLangues(rempli As Boolean)
+        Using base As New BaseDeTest(If(rempli, AddressOf Remplir, Sub(cn) Return)), programme As New ProgrammeEnMarche()
+            If rempli Then
+                ' The start-up prompt asks for the stored password and accepts the right one.
+                Dim invite = ProgrammeEnMarche.Attendre(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Déverrouiller Paiements Pro" AndAlso f.Visible))
+                ' Enter on the password box, as a user does: the filter lets keys to a text box through.
+                invite.Invoke(Sub() ProgrammeEnMarche.TousLesControles(invite).OfType(Of TextBox)().Single().Text = "mot de passe sûr")
+                Process.Start("xdotool", "key Return").WaitForExit()
+                ProgrammeEnMarche.Attendre(Function() If(invite.Visible, Nothing, invite))
+            End If
             Assert.True(programme.Fenetre.Visible)
             For Each drapeau In {"English", "Français"}
                 programme.Sur(Sub() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of Button)().First(Function(b) b.AccessibleName = drapeau).PerformClick())
