@@ -112,13 +112,16 @@ Public NotInheritable Class AgencementGrilles
         End Sub
 
         ''' <summary>
-        ''' Mono binds the grid again once it is shown and regenerates its columns, all visible. The
-        ''' names of the hidden columns it removes are kept, so they are hidden again after binding.
+        ''' Mono binds the grid again once it is shown and regenerates its columns, all visible and
+        ''' headed by their names. The hidden columns and the headers the page set on the columns
+        ''' it removes are kept, and given back to the new columns after binding.
         ''' </summary>
         Private ReadOnly colonnesMasquees As New HashSet(Of String)
+        Private ReadOnly entetes As New Dictionary(Of String, String)
 
         Private Sub ColonneRetiree(sender As Object, e As DataGridViewColumnEventArgs)
             If Not e.Column.Visible Then colonnesMasquees.Add(e.Column.Name)
+            If e.Column.HeaderText <> e.Column.Name Then entetes(e.Column.Name) = e.Column.HeaderText
         End Sub
 
         Private Sub Changement(sender As Object, e As EventArgs)
@@ -126,8 +129,9 @@ Public NotInheritable Class AgencementGrilles
         End Sub
 
         Private Sub DonneesChangees(sender As Object, e As DataGridViewBindingCompleteEventArgs)
-            For Each nom In colonnesMasquees.ToList()
-                If grille.Columns.Contains(nom) Then grille.Columns(nom).Visible = False
+            For Each colonne As DataGridViewColumn In grille.Columns
+                If colonnesMasquees.Contains(colonne.Name) Then colonne.Visible = False
+                If colonne.HeaderText = colonne.Name AndAlso entetes.ContainsKey(colonne.Name) Then colonne.HeaderText = entetes(colonne.Name)
             Next
             Demander()
         End Sub

@@ -271,9 +271,6 @@ Partial Public NotInheritable Class PanneauFactures
         grille.ColumnHeadersDefaultCellStyle.BackColor = bleu
         grille.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         grille.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(241, 247, 253)
-        ' Mono binds the grid again when its handle is created, which brings back the hidden
-        ' columns and the default headers, so the rows are laid out once more after that.
-        AddHandler grille.HandleCreated, Sub(sender, args) grille.BeginInvoke(New MethodInvoker(AddressOf AfficherLignes))
         AddHandler grille.CellDoubleClick, Sub(sender, args)
                                                ' A negative index means a header was clicked. The
                                                ' tick column is left out so that double-clicking a
