@@ -7,6 +7,9 @@ Public Module Demarrage
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         If EditionEvaluation.EstActive Then Application.AddMessageFilter(New FiltreEditionEvaluation())
+        ' An error thrown from a click is the program's own message: it is shown and the program
+        ' goes on, as Windows does (Mono would end the program).
+        AddHandler Application.ThreadException, Sub(sender, e) MessageBox.Show(e.Exception.Message, "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Application.Run(New FenetrePrincipale())
     End Sub
 End Module

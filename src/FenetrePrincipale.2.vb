@@ -251,6 +251,9 @@ Partial Public Class FenetrePrincipale
             Dim culturePref As CultureInfo = CType(CultureInfo.GetCultureInfo(If(langueCourante = "en", "en-US", "fr-CH")).Clone(), CultureInfo)
             culturePref.DateTimeFormat.ShortDatePattern = formatDate
             Thread.CurrentThread.CurrentCulture = culturePref
+            ' This runs inside a BeginInvoke callback, which undoes the thread's culture when it
+            ' returns; the default culture lasts for later clicks and timers.
+            CultureInfo.DefaultThreadCurrentCulture = culturePref
             RapportsBureautiques.ConfidentialiteActive = baseDonnees.LirePreference("reglage_confidentialite", "0") = "1"
             AppliquerZoomSiNecessaire()
             ExecuterSauvegardeAutomatique()

@@ -266,6 +266,7 @@ Partial Public Class FenetrePrincipale
         If e.Titre = "Aide et guide utilisateur" OrElse e.Titre = "Tableau de bord" Then onglets.TabPages.Remove(ongletFiche)
         MettreStatut("SQLite actif · " & e.Titre & " · Aucune opération bancaire exécutée")
         AppliquerLangue(Me)
+        TraduireSurfacePanneau(contenu)
         ApparenceIndicateursAccueil.UniformiserDans(contenu)
         ActualiserInfoLangue()
     End Sub

@@ -52,10 +52,10 @@ Public NotInheritable Class FiltreEditionEvaluation
            String.Equals(bouton.AccessibleName, "English", StringComparison.OrdinalIgnoreCase) Then Return True
         ' Aide, rafraîchissement, filtres et retours restent disponibles
         ' dans l’édition d’évaluation.
-        Dim libelle = (txt & " " & access).ToLowerInvariant()
+        Dim libelle = (txt & " " & access).Trim().ToLowerInvariant()
         ' A word counts only as the whole label or as its first or last word. "aide" allows
-        ' "Guide utilisateur aide" but not a label with it in the middle. When the description
-        ' is empty, the trailing space still matches through StartsWith.
+        ' "Guide utilisateur aide" but not a label with it in the middle. The label is trimmed,
+        ' so an empty description leaves the text's own last word last.
         For Each libelleNeutre In {"aide", "help", "guide", "documentation", "retour à la liste", "back to list", "annuler", "cancel", "retour", "back", "fermer", "close", "précédent", "previous", "suivant", "next", "actualiser", "refresh", "recharger", "reload", "filtrer", "filter", "voir les échéances", "view due"}
             If libelle = libelleNeutre OrElse libelle.StartsWith(libelleNeutre & " ", StringComparison.Ordinal) OrElse libelle.EndsWith(" " & libelleNeutre, StringComparison.Ordinal) Then Return True
         Next

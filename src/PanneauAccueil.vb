@@ -427,7 +427,8 @@ Public NotInheritable Class PanneauAccueil
         ' persist.
         grille.Rows.Clear() : grille.Columns.Clear()
         For i = 0 To entetes.Length - 1
-            grille.Columns.Add("c" & i.ToString(CultureInfo.InvariantCulture), entetes(i))
+            ' The last column is the status; its name lets the main window translate its values.
+            grille.Columns.Add(If(i = entetes.Length - 1, "Statut", "c" & i.ToString(CultureInfo.InvariantCulture)), entetes(i))
         Next
     End Sub
 

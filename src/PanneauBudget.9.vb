@@ -82,7 +82,7 @@ Partial Public NotInheritable Class PanneauBudget
         End Using
         For Each ligne In depot.Lire("Accueil - Tâches")
             Dim echeance = Jour(Texte(ligne.Valeurs, "Date", "Date limite")) : If echeance < mois OrElse echeance >= suivant Then Continue For
-            NouvelleLigne(tableau, ligne.Id, echeance.ToString("d", culture), Texte(ligne.Valeurs, "Tâche", "Libellé"), "", L("Tâche", "Task"), Texte(ligne.Valeurs, "Statut", "État"), "Accueil - Tâches", echeance.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
+            NouvelleLigne(tableau, ligne.Id, echeance.ToString("d", culture), Texte(ligne.Valeurs, "Tâche", "Libellé", "Titre"), "", L("Tâche", "Task"), Texte(ligne.Valeurs, "Statut", "État"), "Accueil - Tâches", echeance.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
         Next
         For Each ligne In depot.Lire("Budget - Événements")
             Dim echeance = Jour(Texte(ligne.Valeurs, "Date")) : If echeance < mois OrElse echeance >= suivant Then Continue For

@@ -86,9 +86,9 @@ Partial Public NotInheritable Class PanneauDocuments
                 For Each element In lignes.OrderByDescending(Function(item) DateDocument(Valeur(item.Item2, "Date du document", "Date"))).ThenByDescending(Function(item) item.Item1)
                     Dim valeurs = element.Item2
                     Dim estRapport = element.Item3
-                    ' 1 keeps only generated reports and 2 keeps only personal documents.
-                    If filtreOrigineArchives.SelectedIndex = 1 AndAlso Not estRapport Then Continue For
-                    If filtreOrigineArchives.SelectedIndex = 2 AndAlso estRapport Then Continue For
+                    ' 1 keeps only personal documents and 2 keeps only generated reports.
+                    If filtreOrigineArchives.SelectedIndex = 1 AndAlso estRapport Then Continue For
+                    If filtreOrigineArchives.SelectedIndex = 2 AndAlso Not estRapport Then Continue For
 
                     Dim dateTexte = Valeur(valeurs, "Date du document", "Date")
                     Dim dateObjet = DateDocument(dateTexte)

@@ -888,8 +888,8 @@ Public NotInheritable Class PanneauParametres
                 For Each compte As DataRow In comptes.Rows
                     Dim solde As Decimal
                     For Each colonne As DataColumn In comptes.Columns
-                        ' The balance comes from the first column whose name contains "solde".
-                        If colonne.ColumnName.IndexOf("solde", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                        ' The balance is the current one, as in the alerts preview.
+                        If colonne.ColumnName = "Solde actuel" Then
                             Try
                                 solde = Convert.ToDecimal(compte(colonne), CultureInfo.CurrentCulture)
                             Catch

@@ -37,7 +37,8 @@ Public Class BudgetDocumentsTests
         Dim nomsMois = {"Janvier", "Février", "Mars", "Avril", "Mai", "Juin", "Juillet", "Août", "Septembre", "Octobre", "Novembre", "Décembre"}
         For i = 0 To 11 : annuel.AddRange({nomsMois(i), If(i + 1 = Date.Today.Month, "500", "0")}) : Next
         BaseDeTest.AjouterFiche(cn, "Budget annuel", annuel.ToArray())
-        BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Bénéficiaire", "EWZ", "Objet", "Électricité", "Montant (CHF)", "180", "Date d’échéance", aujourdhui)
+        BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Bénéficiaire", "EWZ", "Objet", "Électricité", "Montant (CHF)", "180", "Date d’échéance", aujourdhui, "Statut", "À payer")
+        BaseDeTest.AjouterFiche(cn, "Accueil - Tâches", "Titre", "Renouveler passeport", "Date", aujourdhui, "Priorité", "Normale", "Statut", "À faire")
         BaseDeTest.AjouterFiche(cn, "Tous mes revenus", "Source du revenu", "Salaire", "Montant net", "5000", "Date prévue", aujourdhui)
         BaseDeTest.AjouterFiche(cn, "Dépenses annuelles à prévoir", "Dépense", "Assurance auto", "Catégorie", "Assurances", "Montant annuel", "1200", "Date d’échéance", Date.Today.AddDays(10).ToString("yyyy-MM-dd"))
         BaseDeTest.AjouterFiche(cn, "Objectifs d’épargne", "Nom de l’objectif", "Vacances", "Montant cible", "2000", "Montant déjà épargné", "500", "Versement mensuel", "150", "Date cible", Date.Today.AddYears(1).ToString("yyyy-MM-dd"))
@@ -61,7 +62,7 @@ Public Class BudgetDocumentsTests
             Dim mensuel = vues("Mon budget mensuel").Single()
             Assert.Equal({Geld(500), Geld(165.4D), Geld(334.6D)}, {mensuel("Prévu"), mensuel("Dépensé"), mensuel("Disponible")})
             Assert.Equal({Geld(500), Geld(165.4D)}, {vues("Budget annuel").Single()("Annuel prévu"), vues("Budget annuel").Single()("Annuel réel")})
-            Assert.Equal({"Électricité", "Salaire"}, vues("Calendrier").Select(Function(l) l("Événement")).Where(Function(e) e <> "Assurance auto").OrderBy(Function(e) e))
+            Assert.Equal({"Électricité", "Renouveler passeport", "Salaire"}, vues("Calendrier").Select(Function(l) l("Événement")).Where(Function(e) e <> "Assurance auto").OrderBy(Function(e) e))
             Assert.Equal(Geld(2500 - 165.4D - 99.99D + 5000 - 180), vues("Prévisions de trésorerie").First()("Solde prévu"))
             Assert.Equal({Geld(100), "Dans 10 j"}, {vues("Dépenses annuelles à prévoir").Single()("À réserver / mois"), vues("Dépenses annuelles à prévoir").Single()("Délai")})
             Assert.Equal({Geld(1500), "En cours"}, {vues("Objectifs d’épargne").Single()("Restant"), vues("Objectifs d’épargne").Single()("État")})
@@ -139,6 +140,19 @@ Public Class BudgetDocumentsTests
                             End Sub)
             Assert.IsType(Of InvalidOperationException)(refus)
             Assert.Contains("évaluation", refus.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LOrigineDesArchivesGardeSesPropresLignesEtLaCarteDesRapportsSuit()
+        Using essai As New BaseDeTest(AddressOf Remplir), depot As New BaseLocale()
+            Dim archives As New PanneauDocuments(depot, Ecran("Archives annuelles"), "fr", Sub(x) Return)
+            Dim champ = Function(nom As String) GetType(PanneauDocuments).GetField(nom, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(archives)
+            For Each cas In {({1, "Contrat de bail", "0"}), ({2, "Bilan.pdf", "1"})}
+                CType(champ("filtreOrigineArchives"), ComboBox).SelectedIndex = CInt(cas(0))
+                Assert.Equal({cas(1)}, Lignes(archives).Select(Function(l) l("Document")))
+                Assert.Equal(cas(2), CType(champ("lblRapportsArchives"), Label).Text)
+            Next
         End Using
     End Sub
 End Class

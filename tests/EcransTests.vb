@@ -14,6 +14,22 @@ Public Class EcransTests
     End Sub
 
     <Theory>
+    <InlineData("Calendrier", "À faire", "To do")>
+    <InlineData("À payer bientôt", "À payer", "To pay")>
+    <InlineData("Mon ménage", "Oui", "Yes")>
+    Public Sub EnAnglaisLesStatutsDesListesSontTraduits(titre As String, francais As String, anglais As String)
+        Using base As New BaseDeTest(Sub(cn)
+                                         BudgetDocumentsTests.Remplir(cn)
+                                         BaseDeTest.AjouterFiche(cn, "Mon ménage", "Personne", "Alice", "Actif", "Oui")
+                                     End Sub), programme As New ProgrammeEnMarche()
+            programme.Sur(Sub() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of Button)().First(Function(b) b.AccessibleName = "English").PerformClick())
+            programme.Appeler("AfficherEcran", Catalogue.CreerEcrans().First(Function(e) e.Titre = titre))
+            Dim affiche = programme.Fenetre.Invoke(Function() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of DataGridView)().SelectMany(Function(g) g.Rows.Cast(Of DataGridViewRow)()).SelectMany(Function(r) r.Cells.Cast(Of DataGridViewCell)()).First(Function(c) Equals(c.Value, francais)).FormattedValue)
+            Assert.Equal(anglais, affiche)
+        End Using
+    End Sub
+
+    <Theory>
     <InlineData(False)>
     <InlineData(True)>
     Public Sub ChaqueEcranSOuvreDansLesDeuxLangues(rempli As Boolean)

@@ -33,6 +33,17 @@ Public Class FondationsTests
     End Sub
 
     <Fact>
+    Public Sub LesRappelsAuDemarrageComparentLeSoldeActuelAuSeuil()
+        Using essai As New BaseDeTest(Sub(cn)
+                                 ' Opened at 100.00, now 1,100.00; the other stays at 200.00. The threshold is 300.00.
+                                 BaseDeTest.Executer(cn, "INSERT INTO banque_comptes(nom,devise,solde_initial,date_initiale) VALUES('Privé','CHF',10000,'2026-01-01'),('Épargne','CHF',20000,'2026-01-01')")
+                                 BaseDeTest.Executer(cn, "INSERT INTO banque_mouvements(compte_id,date_operation,libelle,montant,categorie,source) VALUES(1,'2026-02-01','Salaire',100000,'Revenus','manuel')")
+                             End Sub), base As New BaseLocale()
+            Assert.EndsWith("Comptes sous le seuil : 1", PanneauParametres.CalculerAlertes(base, False))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EmpreinteEtMotDePasseDonnentLesValeursDAvant()
         ' SHA-256 of "abc" (FIPS 180-2), in the upper-case hex that the stored fingerprints use.
         Dim empreinte = GetType(BanqueLocale).GetMethod("Empreinte", BindingFlags.NonPublic Or BindingFlags.Static)

@@ -66,5 +66,7 @@ Public NotInheritable Class ProgrammeEnMarche
         FermerBoites()
         Sur(Sub() Fenetre.Close())
         fil.Join(10000)
+        ' The culture the program set at start-up ends with it.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
     End Sub
 End Class
