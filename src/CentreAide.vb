@@ -337,7 +337,7 @@ Public Class CentreAide
         Try
             ' UseShellExecute must be True for a mailto link, a web address or a PDF to open in
             ' its registered handler. Failures show a message box and are not rethrown.
-            Process.Start(New ProcessStartInfo With {.FileName = cible, .UseShellExecute = True})
+            OuvertureSysteme.Ouvrir(New ProcessStartInfo With {.FileName = cible, .UseShellExecute = True})
         Catch ex As Exception
             MessageBox.Show(D("Impossible d'ouvrir : ", "Unable to open: ") & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try

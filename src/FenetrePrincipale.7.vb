@@ -109,7 +109,7 @@ Partial Public Class FenetrePrincipale
             ImporterCSV()
         ElseIf commande = "ouvrir le dossier" Then
             ' The shell opens the folder that holds the database file.
-            Process.Start(New ProcessStartInfo() With {.FileName = Path.GetDirectoryName(baseDonnees.Chemin), .UseShellExecute = True})
+            OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = Path.GetDirectoryName(baseDonnees.Chemin), .UseShellExecute = True})
         ElseIf commande = "sauvegarder maintenant" OrElse commande = "sauvegarder" Then
             SauvegarderBase()
         ElseIf commande.Contains("restaurer") Then
@@ -197,7 +197,7 @@ Partial Public Class FenetrePrincipale
             If String.IsNullOrWhiteSpace(fichier) OrElse Not File.Exists(fichier) Then
                 AfficherMessage("Le fichier du document est introuvable.", "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.None)
             Else
-                Process.Start(New ProcessStartInfo() With {.FileName = fichier, .UseShellExecute = True})
+                OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = fichier, .UseShellExecute = True})
             End If
         End If
     End Sub

@@ -461,7 +461,7 @@ Public Class PanneauBanque
         Dim nom = If(anglais, "Banking_Operations_Guide_EN.pdf", "Guide_Operations_Bancaires_FR.pdf")
         Dim chemin = IO.Path.Combine(AppContext.BaseDirectory, "Aide", nom)
         If Not IO.File.Exists(chemin) Then Throw New IO.IOException(L("Guide bancaire introuvable.","Banking guide not found."))
-        Process.Start(New ProcessStartInfo With {.FileName = chemin, .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo With {.FileName = chemin, .UseShellExecute = True})
     End Sub
     ''' <summary>
     ''' Exports the table currently bound to the grid, so account filtering applies to the file. The

@@ -168,7 +168,7 @@ Partial Public NotInheritable Class PanneauDocuments
         End If
         ' Explorer receives the path in quotes, so a path with spaces still selects the right
         ' file.
-        Process.Start(New ProcessStartInfo With {.FileName = "explorer.exe", .Arguments = $"/select,""{chemin}""", .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo With {.FileName = "explorer.exe", .Arguments = $"/select,""{chemin}""", .UseShellExecute = True})
     End Sub
 
     Private Sub AfficherDetailsArchive()

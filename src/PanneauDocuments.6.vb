@@ -259,7 +259,7 @@ Partial Public NotInheritable Class PanneauDocuments
         If Not IO.File.Exists(complet) Then Throw New IO.FileNotFoundException(L("Fichier introuvable", "File not found"), complet)
         ' The "print" verb is handled by the shell association of the file type, which requires
         ' UseShellExecute.
-        Process.Start(New ProcessStartInfo() With {.FileName = complet, .Verb = "print", .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = complet, .Verb = "print", .UseShellExecute = True})
     End Sub
 
     Private Sub SupprimerDocument()
@@ -301,7 +301,7 @@ Partial Public NotInheritable Class PanneauDocuments
     Private Sub OuvrirFichier(chemin As String)
         Dim complet As String = CheminComplet(chemin)
         If String.IsNullOrWhiteSpace(complet) OrElse Not IO.File.Exists(complet) Then Throw New IO.FileNotFoundException(L("Le fichier est introuvable.", "File not found."), complet)
-        Process.Start(New ProcessStartInfo() With {.FileName = complet, .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = complet, .UseShellExecute = True})
     End Sub
 
     Private Function DonneesRapport() As Tuple(Of List(Of String), List(Of List(Of String)))

@@ -113,7 +113,7 @@ Partial Public NotInheritable Class PanneauFactures
             MessageBox.Show(L("Ce fichier est introuvable. Actualisez la liste.", "This file was not found. Refresh the list."), "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        Process.Start(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
     End Sub
 
     Private Sub ConsulterHistoriquePdfMensuels()
@@ -361,7 +361,7 @@ Partial Public NotInheritable Class PanneauFactures
                                                                                      ' The folder may not exist yet, in which case
                                                                                      ' nothing opens.
                                                                                      If Directory.Exists(dossierRapports) Then
-                                                                                         Process.Start(New ProcessStartInfo(dossierRapports) With {.UseShellExecute = True})
+                                                                                         OuvertureSysteme.Ouvrir(New ProcessStartInfo(dossierRapports) With {.UseShellExecute = True})
                                                                                      End If
                                                                                  End Sub, True))
             actions.Controls.Add(Bouton(L("Actualiser", "Refresh"), rafraichir, True))

@@ -272,7 +272,7 @@ Partial Public NotInheritable Class PanneauFactures
         RapportsBureautiques.CreerPdf(chemin, titre & " — " & jour.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture),
             New List(Of String) From {L("Facture", "Bill"), L("Bénéficiaire", "Payee"), L("Compte", "Account"), L("Montant", "Amount")},
             lignes.Select(Function(x) New List(Of String) From {Texte(x.Facture.Valeurs, "Numéro de facture"), Texte(x.Facture.Valeurs, "Bénéficiaire"), Convert.ToString(x.Compte.SelectedItem), x.Montant.Value.ToString("N2") & " " & x.Devise}).ToList(), anglais)
-        If ouvrir Then Process.Start(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
+        If ouvrir Then OuvertureSysteme.Ouvrir(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
         Return chemin
     End Function
 

@@ -35,7 +35,7 @@ Partial Public NotInheritable Class PanneauFactures
         Dim item As Ligne = Selection()
         Dim doc = Texte(item.Valeurs, "Document joint", "Document", "Courrier joint")
         If doc.Length > 0 AndAlso IO.File.Exists(doc) Then
-            Process.Start(New ProcessStartInfo With {.FileName = doc, .UseShellExecute = True})
+            OuvertureSysteme.Ouvrir(New ProcessStartInfo With {.FileName = doc, .UseShellExecute = True})
             Return
         End If
         If MessageBox.Show(L("Aucun document associé. En ajouter un ?", "No attached document. Add one?"), "Paiements Pro", MessageBoxButtons.YesNo) <> DialogResult.Yes Then Return
@@ -256,7 +256,7 @@ Partial Public NotInheritable Class PanneauFactures
         If fiche Is Nothing Then Throw New InvalidOperationException(L("Aucun reçu associé à ce règlement.", "No receipt attached to this payment."))
         Dim fichier = Texte(fiche.Valeurs, "Fichier")
         If Not IO.File.Exists(fichier) Then Throw New IO.FileNotFoundException(L("Fichier du reçu introuvable.", "Receipt file not found."), fichier)
-        Process.Start(New ProcessStartInfo With {.FileName = fichier, .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo With {.FileName = fichier, .UseShellExecute = True})
     End Sub
 
     ''' <summary>

@@ -940,7 +940,7 @@ Public NotInheritable Class PanneauParametres
                                                       ' Thrown so the Bouton handler shows it. The shell
                                                       ' is never asked to open a missing path.
                                                       If Not Directory.Exists(f) Then Throw New DirectoryNotFoundException(L("Ce dossier n'existe pas encore. Choisissez un dossier ou créez une sauvegarde.", "This folder does not exist yet. Choose a folder or create a backup."))
-                                                      Process.Start(New ProcessStartInfo() With {.FileName = f, .UseShellExecute = True})
+                                                      OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = f, .UseShellExecute = True})
                                                   End Sub, True)
         Bouton("Actualiser la liste", "Refresh list", Sub()
                                                          ActualiserListeSauvegardes()
@@ -1617,7 +1617,7 @@ Public NotInheritable Class PanneauParametres
         Bouton("Guide anglais PDF", "English PDF guide", Sub() OuvrirGuide("Paiements_Pro_User_Guide_EN.pdf"), True)
         Bouton("Guide bancaire FR", "French banking guide", Sub() OuvrirGuide("Guide_Operations_Bancaires_FR.pdf"), True)
         Bouton("Guide bancaire EN", "English banking guide", Sub() OuvrirGuide("Banking_Operations_Guide_EN.pdf"), True)
-        Bouton("Page Contact du site", "Website contact page", Sub() Process.Start(New ProcessStartInfo() With {.FileName = "https://www.editeur.example/contact", .UseShellExecute = True}), True)
+        Bouton("Page Contact du site", "Website contact page", Sub() OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = "https://www.editeur.example/contact", .UseShellExecute = True}), True)
         Bouton("Commencer par Mon ménage", "Start with My household", Sub() naviguer.Invoke("Mon ménage"), True)
 
         zone.Controls.Clear()
@@ -1816,6 +1816,6 @@ Public NotInheritable Class PanneauParametres
         ' Thrown so the Bouton handler shows a message. The shell then opens the PDF with the
         ' default viewer.
         If Not File.Exists(fichier) Then Throw New FileNotFoundException(L("Guide PDF introuvable.", "PDF guide missing."), fichier)
-        Process.Start(New ProcessStartInfo() With {.FileName = fichier, .UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = fichier, .UseShellExecute = True})
     End Sub
 End Class

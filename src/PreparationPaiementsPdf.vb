@@ -563,7 +563,7 @@ Public NotInheritable Class PreparationPaiementsPdf
     End Sub
 
     Private Shared Sub ProcessusOuvrir(chemin As String)
-        Process.Start(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
+        OuvertureSysteme.Ouvrir(New ProcessStartInfo(chemin) With {.UseShellExecute = True})
     End Sub
 
     Private Shared Sub CreerIndividuel(chemin As String, ordre As Ordre, anglais As Boolean)

@@ -141,4 +141,26 @@ Public Class BudgetDocumentsTests
             Assert.Contains("évaluation", refus.Message)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UnDocumentPresentSOuvreParXdgOpen()
+        Dim dossier = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "xdg " & Guid.NewGuid().ToString("N"))).FullName
+        Dim fichier = IO.Path.Combine(dossier, "bail 2024.pdf"), releve = IO.Path.Combine(dossier, "releve")
+        IO.File.WriteAllText(fichier, "%PDF")
+        IO.File.WriteAllText(IO.Path.Combine(dossier, "xdg-open"), $"#!/bin/sh{vbLf}echo ""$1"" > ""{releve}""{vbLf}")
+        Process.Start("chmod", "+x """ & IO.Path.Combine(dossier, "xdg-open") & """").WaitForExit()
+        Dim chemin = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", dossier & ":" & chemin)
+        Try
+            Using essai As New BaseDeTest(Sub(cn) BaseDeTest.AjouterFiche(cn, "Mes documents", "Nom du document", "Bail", "Fichier", fichier)), depot As New BaseLocale()
+                Dim panneau As New PanneauDocuments(depot, Ecran("Mes documents"), "fr", Sub(x) Return)
+                Grille(panneau).Rows(0).Selected = True
+                GetType(PanneauDocuments).GetMethod("OuvrirSelection", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panneau, Nothing)
+                Assert.Equal(fichier & vbLf, ProgrammeEnMarche.Attendre(Function() If(IO.File.Exists(releve) AndAlso IO.File.ReadAllText(releve).EndsWith(vbLf), IO.File.ReadAllText(releve), Nothing), 10))
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("PATH", chemin)
+            IO.Directory.Delete(dossier, True)
+        End Try
+    End Sub
 End Class
