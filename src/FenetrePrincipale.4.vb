@@ -77,11 +77,12 @@ Partial Public Class FenetrePrincipale
 
         If e.Groupe = "Factures et paiements" Then
             gabarit.RowStyles(1).Height = 0
-            gabarit.Controls.Add(New PanneauFactures(baseDonnees, e, langueCourante,
+            panneauFacturesActuel = New PanneauFactures(baseDonnees, e, langueCourante,
                 Sub(titreCible)
                     Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
                     If kv IsNot Nothing Then AfficherEcran(kv)
-                End Sub), 0, 2)
+                End Sub)
+            gabarit.Controls.Add(panneauFacturesActuel, 0, 2)
             If e.Titre = "Bénéficiaires" OrElse e.Titre = "Ajouter une facture" Then
                 AppliquerLangue(titreEcran)
                 AppliquerLangue(descriptionEcran)
@@ -278,6 +279,11 @@ Partial Public Class FenetrePrincipale
         Dim ecran = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = source)
         If ecran Is Nothing Then Return
         AfficherEcran(ecran)
+        ' The bill screens are a PanneauFactures with a grid of its own, which opens the bill.
+        If ecran.Groupe = "Factures et paiements" Then
+            panneauFacturesActuel.OuvrirFiche(source, identifiant)
+            Return
+        End If
         ' Stops when there is no list grid to search.
         If tableau Is Nothing OrElse tableau.IsDisposed Then Return
         For Each ligne As DataGridViewRow In tableau.Rows

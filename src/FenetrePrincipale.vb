@@ -66,6 +66,7 @@ Partial Public Class FenetrePrincipale
     Private dispositionDroite As TableLayoutPanel
     Private onglets As TabControl
     Private tableau As DataGridView
+    Private panneauFacturesActuel As PanneauFactures
     Private recherche As TextBox
     Private filtre As ComboBox
     Private barreEtat As Label

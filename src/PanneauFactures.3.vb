@@ -280,10 +280,28 @@ Partial Public NotInheritable Class PanneauFactures
         Try
             Dim entreesVisibles As List(Of Ligne) = entrees.Where(
                 Function(f)
-                    ' Filter index 0 shows everything, 1 shows only cancelled records, and any
-                    ' other index shows only records that are not cancelled. This status test is
-                    ' case-sensitive.
+                    ' Filter index 0 shows everything. Indices 1 and 2 do what the screen's items
+                    ' say, reading the fields ActualiserIndicateursPro reads for that screen.
                     If filtre.SelectedIndex = 0 Then Return True
+                    Dim premier As Boolean = filtre.SelectedIndex = 1
+                    Select Case rubrique.Titre
+                        Case "Paiements effectués"
+                            Return Texte(f.Valeurs, "Reçu") = If(premier, L("Oui", "Yes"), L("Non", "No"))
+                        Case "Paiements partiels"
+                            Return (f.Reste <= 50D) = premier
+                        Case "Toutes mes factures", "Ajouter une facture", "Factures à payer"
+                            Return (f.Reste > 0D AndAlso Not Texte(f.Valeurs, "Statut").Equals("Annulé", StringComparison.OrdinalIgnoreCase)) = premier
+                        Case "Paiements réguliers"
+                            Return Texte(f.Valeurs, "Actif").Equals(If(premier, "Oui", "Non"), StringComparison.OrdinalIgnoreCase)
+                        Case "Abonnements et contrats"
+                            Return (Not Texte(f.Valeurs, "État").Equals("Résilié", StringComparison.OrdinalIgnoreCase)) = premier
+                        Case "Remboursements et avoirs"
+                            Return (Not Texte(f.Valeurs, "Statut").Equals("Reçu", StringComparison.OrdinalIgnoreCase)) = premier
+                        Case "Paiements contestés"
+                            Return (Not Texte(f.Valeurs, "État du dossier").Equals("Clôturé", StringComparison.OrdinalIgnoreCase)) = premier
+                    End Select
+                    ' Bénéficiaires: 1 shows only cancelled records and 2 only the others. This
+                    ' status test is case-sensitive.
                     Dim statut As String = Texte(f.Valeurs, "Statut")
                     If filtre.SelectedIndex = 1 Then Return statut = "Annulé"
                     Return statut <> "Annulé"

@@ -90,9 +90,9 @@ Partial Public NotInheritable Class PanneauFactures
                 ' IBAN becomes its first 4 characters, "••••" and its last 4. Shorter values are
                 ' shown in full.
                 If iban.Length > 8 Then iban = iban.Substring(0, 4) & "••••" & iban.Substring(iban.Length - 4)
-                ' The last column counts related records from every source. Bank payments match on
-                ' the exact IBAN. The other sources match when a listed field contains the payee
-                ' name, ignoring case.
+                ' The last column counts the payee's bills, those of the three bill screens that
+                ' ToutesFactures yields: a bill matches when a listed field contains the payee
+                ' name, ignoring case. The other clauses name sources no bill carries.
                 Return New String() {
                     Texte(i, "Nom du bénéficiaire"),
                     Texte(i, "Ville"),
@@ -100,7 +100,7 @@ Partial Public NotInheritable Class PanneauFactures
                     Texte(i, "Catégorie"),
                     ToutesFactures().AsEnumerable().Count(Function(x) _
                         (x.Source = "Paiement bancaire" AndAlso Convert.ToString(x.Valeurs.GetValueOrDefault("Émetteur A"), Globalization.CultureInfo.InvariantCulture) = Convert.ToString(i.GetValueOrDefault("IBAN"), Globalization.CultureInfo.InvariantCulture)) OrElse
-                        ((x.Source = "Paiement ponctuel" OrElse Convert.ToString(x.Valeurs.GetValueOrDefault("N° de compte")) = "Créance client") AndAlso
+                        (sourcesFactures.Contains(x.Source) AndAlso
                          {"Bénéficiaire", "Objet", "Compte à débiter", "Catégorie", "Montant (CHF)", "Devise", "Montant en devise"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
                         (String.Equals(x.Valeurs.GetValueOrDefault("N° de compte"), "Créance client", StringComparison.OrdinalIgnoreCase) AndAlso {"Bénéficiaire", "Objet", "Titulaire du compte"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
                         (x.Source = "Paiement contesté" AndAlso {"Bénéficiaire", "Motif de contestation", "Notes"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)))).ToString()
@@ -184,6 +184,23 @@ Partial Public NotInheritable Class PanneauFactures
             Return
         End If
         EditerFiche(ligne, "", "")
+    End Sub
+
+    ''' <summary>
+    ''' Selects the row of this record, by Source and Id as Selection reads them, and opens it as
+    ''' ModifierSelection does. When no row carries it, nothing is selected or opened.
+    ''' </summary>
+    Public Sub OuvrirFiche(source As String, identifiant As Long)
+        For Each row As DataGridViewRow In grille.Rows
+            If Convert.ToString(row.Cells("__Source").Value) = source AndAlso
+               Convert.ToInt64(row.Cells("__Identifiant").Value, Global.System.Globalization.CultureInfo.InvariantCulture) = identifiant Then
+                grille.CurrentCell = row.Cells(0)
+                grille.ClearSelection()
+                row.Selected = True
+                ModifierSelection()
+                Return
+            End If
+        Next
     End Sub
 
     Private Sub DupliquerSelection()

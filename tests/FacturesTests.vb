@@ -167,4 +167,63 @@ Public Class FacturesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UneFactureOuverteDepuisLAccueilSOuvreDansSaFiche()
+        Dim id As Long
+        Using donnees As New BaseDeTest(Sub(cn)
+                                            Facture(cn, "F-100", "Swisscom", "120.00")
+                                            id = Facture(cn, "F-101", "Sunrise", "80.00")
+                                        End Sub), programme As New ProgrammeEnMarche()
+            ' The call of the home panels' double-click on a bill row.
+            programme.Appeler("OuvrirFicheDepuisAccueil", "Toutes mes factures", id)
+            Assert.Equal({"Fiche — Facture"}, programme.Boites.Select(Function(b) b.Substring(0, b.IndexOf(":"c))))
+            Assert.Contains(" F-101 ", programme.Boites(0))
+            Assert.DoesNotContain("F-100", programme.Boites(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LeSecondFiltreFaitCeQueDisentSesChoix()
+        Using New BaseDeTest(Sub(cn)
+                                 Dim compteId = Compte(cn, "Courant", "CHF")
+                                 Dim a = Facture(cn, "F-100", "Swisscom", "100.00")
+                                 Dim b = Facture(cn, "F-101", "Sunrise", "200.00")
+                                 BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Numéro de facture", "F-102", "Montant (CHF)", "50.00", "Statut", "Annulé")
+                                 Using banque As New BanqueLocale(BaseDeTest.CheminProgramme)
+                                     banque.ComptabiliserFiche("Toutes mes factures", a, compteId, Date.Today, 60D)
+                                     banque.ComptabiliserFiche("Toutes mes factures", b, compteId, Date.Today, 20D)
+                                     BaseDeTest.AjouterFiche(cn, "Justificatifs bancaires", "Mouvement bancaire", CStr(banque.Mouvements().Rows(0)("ID")))
+                                 End Using
+                             End Sub)
+            Using depot As New BaseLocale()
+                Dim choix = Function(titre As String, index As Integer)
+                                Dim p = Panneau(depot, titre)
+                                Controle(Of ComboBox)(p).SelectedIndex = index
+                                Return Lignes(p).Select(Function(r) CStr(r(If(titre = "Paiements effectués", "Référence", "N°")))).OrderBy(Function(x) x).ToArray()
+                            End Function
+                Assert.Equal({"F-100"}, choix("Paiements partiels", 1))
+                Assert.Equal({"F-101"}, choix("Paiements partiels", 2))
+                Assert.Equal({"F-100", "F-101"}, choix("Toutes mes factures", 1))
+                Assert.Equal({"F-102"}, choix("Toutes mes factures", 2))
+                Assert.Equal(1, choix("Paiements effectués", 1).Length)
+                Assert.Equal(1, choix("Paiements effectués", 2).Length)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LesBeneficiairesComptentLeursFacturesDesTroisEcrans()
+        Using New BaseDeTest(Sub(cn)
+                                 For Each ecran In {"Toutes mes factures", "Ajouter une facture", "Factures à payer"}
+                                     BaseDeTest.AjouterFiche(cn, ecran, "Bénéficiaire", "Swisscom", "Montant (CHF)", "10.00")
+                                 Next
+                                 BaseDeTest.AjouterFiche(cn, "Bénéficiaires", "Nom du bénéficiaire", "Swisscom")
+                                 BaseDeTest.AjouterFiche(cn, "Bénéficiaires", "Nom du bénéficiaire", "Régie du Lac")
+                             End Sub)
+            Using depot As New BaseLocale()
+                Assert.Equal({"Régie du Lac 0", "Swisscom 3"}, Lignes(Panneau(depot, "Bénéficiaires")).Select(Function(r) r("Nom") & " " & r("Nombre de factures")).OrderBy(Function(x) x))
+            End Using
+        End Using
+    End Sub
+
 End Class

@@ -48,10 +48,10 @@ Public NotInheritable Class ProgrammeEnMarche
 
     Public ReadOnly Property Boites As New List(Of String)
 
-    ''' <summary>Titles and texts of the boxes open beside the main window, which are then closed.</summary>
+    ''' <summary>Titles and texts (labels, text boxes) of the boxes open beside the main window, which are then closed.</summary>
     Public Function FermerBoites() As List(Of String)
         Dim boites = Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot Fenetre AndAlso f.Visible).ToList()
-        Dim textes = boites.Select(Function(f) f.Text & ": " & String.Join(" ", TousLesControles(f).OfType(Of Label)().Select(Function(l) l.Text))).ToList()
+        Dim textes = boites.Select(Function(f) f.Text & ": " & String.Join(" ", TousLesControles(f).Where(Function(c) TypeOf c Is Label OrElse TypeOf c Is TextBox).Select(Function(l) l.Text))).ToList()
         For Each boite In boites
             boite.Invoke(Sub() boite.Close())
         Next
