@@ -156,14 +156,18 @@ Partial Public Class FenetrePrincipale
     End Sub
 
     Private Sub BasculerAgrandissement()
-        If WindowState = FormWindowState.Maximized Then WindowState = FormWindowState.Normal Else MettreAJourBornesMaximales() : WindowState = FormWindowState.Maximized
+        ' Mono reports a window it maximized as Normal, with the maximized bounds. Hidden, the window
+        ' leaves the window manager, which gives it back the size and position it had before.
+        If WindowState = FormWindowState.Maximized Then WindowState = FormWindowState.Normal Else If Bounds = MaximizedBounds Then Visible = False : Visible = True Else MettreAJourBornesMaximales() : WindowState = FormWindowState.Maximized
         MettreAJourDisposition()
     End Sub
 
     Private Sub CommencerDeplacement(sender As Object, e As MouseEventArgs)
         ' Releasing the mouse capture and posting a non-client button-down with HTCAPTION (2)
         ' lets the system run the window drag.
-        If e.Button = MouseButtons.Left AndAlso WindowState <> FormWindowState.Maximized Then ReleaseCapture() : SendMessage(Handle, WM_NCLBUTTONDOWN, New IntPtr(2), IntPtr.Zero)
+        ' Under Mono the capture is a pointer grab on Mono's own X connection; Capture = False
+        ' releases it there.
+        If e.Button = MouseButtons.Left AndAlso WindowState <> FormWindowState.Maximized Then panneauCommandes.Capture = False : ReleaseCapture() : SendMessage(Handle, WM_NCLBUTTONDOWN, New IntPtr(2), IntPtr.Zero)
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
