@@ -63,7 +63,11 @@ Public Class DemarrageTests
             programme.Sur(Sub() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of Button)().First(Function(b) b.AccessibleName = "English").PerformClick())
             programme.Appeler("AfficherEcran", Catalogue.CreerEcrans().First(Function(e) e.Titre = "Calendrier"))
             Cliquer(BoutonVisible(programme, "Calendar help"))
-            Assert.IsType(Of CentreAide)(BoiteOuverte(programme))
+            Dim aide = BoiteOuverte(programme)
+            Assert.IsType(Of CentreAide)(aide)
+            ' The help centre is modal inside the click: the program is closed once it is gone.
+            aide.Invoke(Sub() aide.Close())
+            ProgrammeEnMarche.Attendre(Function() If(aide.IsDisposed, aide, Nothing), 10)
         End Using
     End Sub
 End Class

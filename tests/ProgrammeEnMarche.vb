@@ -66,7 +66,9 @@ Public NotInheritable Class ProgrammeEnMarche
         FermerBoites()
         Sur(Sub() Fenetre.Close())
         fil.Join(10000)
-        ' The culture the program set at start-up ends with it.
+        ' The culture the program set at start-up ends with it, and so does the error handler
+        ' its start added: each start in this process adds one more.
         Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+        GetType(Application).GetField("ThreadException", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 End Class
