@@ -274,7 +274,7 @@ Partial Public Class FenetrePrincipale
 
     ''' <summary>
     ''' Opens the screen named by the home panel, selects the list row whose stored id matches, and
-    ''' calls ModifierLigne on it.
+    ''' calls ModifierLigne on it; a bill screen's own panel does the same with its grid.
     ''' </summary>
     Private Sub OuvrirFicheDepuisAccueil(source As String, identifiant As Long)
         Dim ecran = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = source)
