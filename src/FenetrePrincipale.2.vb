@@ -256,8 +256,10 @@ Partial Public Class FenetrePrincipale
             culturePref.DateTimeFormat.ShortDatePattern = formatDate
             Thread.CurrentThread.CurrentCulture = culturePref
             ' This runs inside a BeginInvoke callback, which undoes the thread's culture when it
-            ' returns; the default culture lasts for later clicks and timers.
+            ' returns; the default culture lasts for later clicks and timers. The screen shown at
+            ' start-up was read before it, so it is built again.
             CultureInfo.DefaultThreadCurrentCulture = culturePref
+            AfficherEcran(ecranActuel)
             RapportsBureautiques.ConfidentialiteActive = baseDonnees.LirePreference("reglage_confidentialite", "0") = "1"
             AppliquerZoomSiNecessaire()
             ExecuterSauvegardeAutomatique()

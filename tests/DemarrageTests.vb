@@ -45,7 +45,10 @@ Public Class DemarrageTests
         Using essai As New BaseDeTest(Sub(cn)
                                  BaseDeTest.AjouterFiche(cn, "Mes documents", "Nom du document", "Bail", "Date du document", "25.10.2026")
                                  BaseDeTest.AjouterFiche(cn, "Mes documents", "Nom du document", "Police", "Date du document", "05.03.2025")
+                                 BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Bénéficiaire", "Helvetia", "Montant (CHF)", "120", "Date d’échéance", "05.03.2025", "Statut", "À payer")
                              End Sub), programme As New ProgrammeEnMarche()
+            ' The dashboard shown at start-up reads the bill's date day first too.
+            Assert.True(CBool(programme.Fenetre.Invoke(Function() ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of DataGridView)().Any(Function(g) g.Rows.Cast(Of DataGridViewRow)().Any(Function(r) Equals(r.Cells(0).Value, "05.03.2025"))))))
             programme.Appeler("AfficherEcran", Catalogue.CreerEcrans().First(Function(e) e.Titre = "Mes documents"))
             Dim lignes As String() = programme.Fenetre.Invoke(Function()
                                                                   Dim panneau = ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of PanneauDocuments)().Single()
