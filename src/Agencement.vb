@@ -92,7 +92,12 @@ Public NotInheritable Class AgencementGrilles
     ''' </summary>
     Public Shared Sub Ajuster(grille As DataGridView)
         If grille Is Nothing OrElse grille.IsDisposed Then Exit Sub
-        Installer(grille)
+        Dim suivi As Suivi = Nothing
+        If suivis.TryGetValue(grille, suivi) Then
+            suivi.Demander()
+        Else
+            Installer(grille)
+        End If
     End Sub
 
     Private NotInheritable Class Suivi
