@@ -699,7 +699,7 @@ Partial Public NotInheritable Class BanqueLocale
             Dim iDb = ChampIndex(h, "debit", "sortie", "withdrawal")
             Dim iC = ChampIndex(h, "credit", "entree", "deposit")
             Dim iR = ChampIndex(h, "reference", "reference bancaire", "transaction id", "transactionid", "id", "ref")
-            Dim iDev = ChampIndex(h, "devise", "currency", "ccy", "wahrung")
+            Dim iDev = ChampIndex(h, "devise", "currency", "ccy", "wahrung", "währung")
             ' A file needs a date and a label, plus either a signed amount column or both debit
             ' and credit columns.
             If iD < 0 OrElse iL < 0 OrElse (iM < 0 AndAlso (iDb < 0 OrElse iC < 0)) Then Throw New FormatException("Colonnes requises : Date, Libellé/Description, Montant (signé) OU Débit et Crédit. Vérifiez les en-têtes CSV.")
