@@ -55,6 +55,8 @@ Public Class CentreAide
     Private ReadOnly langue As String
     Private ReadOnly ecrans As New List(Of AideSujet)
     Private ReadOnly bleu As Color = Color.FromArgb(5, 118, 214)
+    ' One title font serves every topic; a rich text box may keep the font it was given.
+    Private ReadOnly policeTitre As New Font("Segoe UI", 17, FontStyle.Bold)
 
     Public Sub New(codeLangue As String, Optional rubrique As String = Nothing, Optional sansGuidePdf As Boolean = False)
         ' Any code other than "en", including Nothing, gives French.
@@ -320,7 +322,7 @@ Public Class CentreAide
         detail.Text = intro
         ' Only the title characters are enlarged and coloured. Select(0, 0) and ScrollToCaret then
         ' clear the selection and return to the top.
-        detail.Select(0, title.Length) : detail.SelectionFont = New Font("Segoe UI", 17, FontStyle.Bold) : detail.SelectionColor = bleu : detail.Select(0, 0) : detail.ScrollToCaret()
+        detail.Select(0, title.Length) : detail.SelectionFont = policeTitre : detail.SelectionColor = bleu : detail.Select(0, 0) : detail.ScrollToCaret()
     End Sub
 
     Private Sub OuvrirPdf()
