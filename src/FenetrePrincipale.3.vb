@@ -211,12 +211,12 @@ Partial Public Class FenetrePrincipale
         If enteteDisposition IsNot Nothing Then
             enteteDisposition.RowStyles(1).Height = If(compact, 28, 41)
             enteteDisposition.RowStyles(2).Height = If(compact, 27, 36)
-            etiquetteDate.Font = New Font("Segoe UI", If(compact, 9.5F, 12.0F), FontStyle.Regular)
-            etiquetteHorloge.Font = New Font("Segoe UI", If(compact, 9.5F, 12.0F), FontStyle.Regular)
+            RemplacerPolice(etiquetteDate, If(compact, 9.5F, 12.0F), FontStyle.Regular)
+            RemplacerPolice(etiquetteHorloge, If(compact, 9.5F, 12.0F), FontStyle.Regular)
         End If
 
         For Each boutonMenu As Control In menuBoutons.Values
-            boutonMenu.Font = New Font("Segoe UI", If(ClientSize.Width < 1700, 11.0F, 15.0F), FontStyle.Bold)
+            RemplacerPolice(boutonMenu, If(ClientSize.Width < 1700, 11.0F, 15.0F), FontStyle.Bold)
             boutonMenu.Padding = New Padding(If(compact, 14, 26), 6, 8, 6)
         Next
 
@@ -254,6 +254,16 @@ Partial Public Class FenetrePrincipale
         PositionnerBoutonsFenetre()
         If boutonMaximiser IsNot Nothing Then
             boutonMaximiser.Text = "❐"
+        End If
+    End Sub
+
+    Private Sub RemplacerPolice(controle As Control, taille As Single, style As FontStyle)
+        Dim ancienne = controle.Font
+        If ancienne.Name = "Segoe UI" AndAlso ancienne.Style = style AndAlso Math.Abs(ancienne.Size - taille) <= 0.05F Then Return
+        controle.Font = New Font("Segoe UI", taille, style)
+        ' A font inherited from the parent or the default font belongs to someone else.
+        If ancienne IsNot Control.DefaultFont AndAlso (controle.Parent Is Nothing OrElse ancienne IsNot controle.Parent.Font) Then
+            ancienne.Dispose()
         End If
     End Sub
 
