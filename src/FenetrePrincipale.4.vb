@@ -23,7 +23,14 @@ Partial Public Class FenetrePrincipale
         conseils.SetToolTip(titreEcran, T(e.Titre))
         conseils.SetToolTip(descriptionEcran, T(e.Description))
         MettreAJourDisposition()
+        Dim anciensControles = contenu.Controls.Cast(Of Control)().ToArray()
         contenu.Controls.Clear()
+        ' The previous screen's controls are released once the current event has finished.
+        If IsHandleCreated Then
+            BeginInvoke(New MethodInvoker(Sub() LibererControles(anciensControles)))
+        Else
+            LibererControles(anciensControles)
+        End If
         champsActifs.Clear()
 
         ' Row 0 holds the navigation bar (82 px), row 1 the summary tiles (125 px), and row 2 the
@@ -355,5 +362,11 @@ Partial Public Class FenetrePrincipale
         barre.Controls.Add(position, 4, 0)
         Return barre
     End Function
+
+    Private Sub LibererControles(controles As Control())
+        For Each controle In controles
+            If Not controle.IsDisposed Then controle.Dispose()
+        Next
+    End Sub
 
 End Class
