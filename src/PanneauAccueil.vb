@@ -258,7 +258,13 @@ Public NotInheritable Class PanneauAccueil
         grille.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI", 10!, FontStyle.Bold)
         grille.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(239, 247, 254)
         grille.DefaultCellStyle.SelectionBackColor = Color.FromArgb(31, 122, 207)
-        AddHandler grille.CellDoubleClick, Sub() OuvrirSelection()
+        AddHandler grille.CellDoubleClick, Sub()
+                                               Try
+                                                   OuvrirSelection()
+                                               Catch ex As Exception
+                                                   MessageBox.Show(If(anglais, New Traductions().T(ex.Message, "en"), ex.Message), L("Opération impossible", "Action unavailable"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                               End Try
+                                           End Sub
         corps.Controls.Add(grille, 0, 3)
 
         With boutons
@@ -722,7 +728,7 @@ Public NotInheritable Class PanneauAccueil
             panneau.Controls.Add(valider, 1, 4) : fenetre.AcceptButton = valider
             If fenetre.ShowDialog(FindForm()) <> DialogResult.OK Then Return
             ' The check runs after the dialog has closed, so an empty description discards what
-            ' was typed and surfaces as a warning from the button handler.
+            ' was typed and surfaces as a warning from the calling handler.
             If String.IsNullOrWhiteSpace(description.Text) Then Throw New InvalidOperationException(L("La description est obligatoire.", "Description is required."))
 
             ' Must list the same order as the priority combo box items (Normale, Haute, Faible),
