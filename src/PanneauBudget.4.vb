@@ -230,7 +230,7 @@ Partial Public NotInheritable Class PanneauBudget
                 Dim mois = Convert.ToInt32(Nombre(Texte(ancien.Valeurs, "Mois")))
                 ' Only the first record met for each month is rewritten. Further records for that
                 ' month keep their old year and category.
-                If Not moisDeplaces.Contains(mois) Then
+                If mois >= 1 AndAlso mois <= 12 AndAlso Not moisDeplaces.Contains(mois) Then
                     ' Only the amounts may change while year and category stay the same; the
                     ' target class then holds the records being moved, so a record never conflicts
                     ' with itself. Any other record already in this month cancels the whole save
