@@ -44,6 +44,8 @@ Partial Public NotInheritable Class PanneauBudget
                 For Each ligne In depot.Lire(rubriqueFacture)
                     Dim echeance = Jour(Texte(ligne.Valeurs, "Date d’échéance", "Date limite", "Échéance")) : Dim deb = New Date(annee, mois, 1)
                     If echeance >= deb.AddMonths(1) OrElse (echeance < deb AndAlso Not inclureEnRetard) Then Continue For
+                    Dim statut = Texte(ligne.Valeurs, "Statut", "État")
+                    If statut.Equals("Annulé", StringComparison.OrdinalIgnoreCase) OrElse statut.Equals("Annulée", StringComparison.OrdinalIgnoreCase) OrElse statut.Equals("Cancelled", StringComparison.OrdinalIgnoreCase) Then Continue For
                     total += banque.ResteFiche(rubriqueFacture, ligne.Id)
                 Next
             Next
