@@ -351,7 +351,8 @@ Partial Public NotInheritable Class PanneauDocuments
                 ' Columns that are not fields of the target screen are dropped, and Nothing values
                 ' become empty strings. Keys are case-insensitive, so a later column differing
                 ' only in case overwrites an earlier one.
-                If champs.Contains(pair.Key) Then fiche(pair.Key) = If(pair.Value, "").Trim()
+                Dim nom As String = Nothing
+                If champs.TryGetValue(pair.Key, nom) Then fiche(nom) = If(pair.Value, "").Trim()
             Next
             Dim manque = ""
             ' No column matched a field of the screen. Destinations without a rule below need just
