@@ -306,7 +306,7 @@ Partial Public NotInheritable Class PanneauDocuments
 
     Private Function DonneesRapport() As Tuple(Of List(Of String), List(Of List(Of String)))
         Dim source As String = Convert.ToString(sourceRapport.SelectedItem)
-        If source Is Nothing Then source = "Toutes mes factures"
+        If String.IsNullOrEmpty(source) Then source = "Toutes mes factures"
         ' Account and payment reports come from the bank tables, not from local records.
         If source = "Mes comptes" OrElse source = "Paiements effectués" Then Return DonneesRapportBancaire(source)
         Dim champs As List(Of String) = ChampsSelection(source)
