@@ -258,16 +258,15 @@ Partial Public NotInheritable Class PanneauFactures
                                    ' With nothing selected, the current year is used.
                                    Dim baseAnnee As Integer = If(anneeFiltre.SelectedItem Is Nothing, DateTime.Now.Year, Integer.Parse(anneeFiltre.SelectedItem.ToString()))
                                    Dim moisSelectionne As Integer = If(moisFiltre.SelectedIndex <= 0, 0, moisFiltre.SelectedIndex)
-                                   ' This is a "yyyy-MM" payment month built from the chosen year
+                                   ' This is a "yyyy-MM" creation month built from the chosen year
                                    ' and month. For example, 2025 with index 3 gives "2025-03".
                                    ' Index 0 ("all months") gives an empty string, which turns the
                                    ' month test off.
                                    Dim attendu As String = If(moisSelectionne > 0, String.Format("{0}-{1:00}", baseAnnee, moisSelectionne), String.Empty)
-                                   ' The year test uses the file's creation year, but the month
-                                   ' test uses the payment month, and both must hold. Zero-padded
-                                   ' "yyyy-MM" strings sort in date order, so the newest payment
-                                   ' month comes first.
-                                   For Each archive In archives.Where(Function(f) f.DateCreation.Year = baseAnnee AndAlso (attendu.Length = 0 OrElse f.MoisPaiement = attendu)).OrderByDescending(Function(f) f.MoisPaiement).ThenByDescending(Function(f) f.DateCreation)
+                                   ' The year test and the month test both use the file's creation
+                                   ' date, and both must hold. Zero-padded "yyyy-MM" strings sort in
+                                   ' date order, so the newest payment month comes first.
+                                   For Each archive In archives.Where(Function(f) f.DateCreation.Year = baseAnnee AndAlso (attendu.Length = 0 OrElse f.DateCreation.ToString("yyyy-MM", CultureInfo.InvariantCulture) = attendu)).OrderByDescending(Function(f) f.MoisPaiement).ThenByDescending(Function(f) f.DateCreation)
                                        historique.Rows.Add(AfficherDateHeureRapide(archive.DateCreation), AfficherMoisPaiement(archive.MoisPaiement), archive.TypeDocument, Path.GetFileName(archive.Chemin))
                                    Next
                                    historiqueAnalyse = False
