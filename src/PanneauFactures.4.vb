@@ -229,6 +229,10 @@ Partial Public NotInheritable Class PanneauFactures
                 mettreAJourTotal()
                 Dim confirmer As Button = Bouton(L("Confirmer le règlement", "Confirm payment"), Sub()
                                                                                                     Dim recu As String = Nothing
+                                                                                                    If lignesReglement.Any(Function(x) x.Compte.SelectedItem Is Nothing) Then
+                                                                                                        MessageBox.Show(L("Choisissez un compte pour chaque facture.", "Choose an account for each bill."), "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                                                                                        Return
+                                                                                                    End If
                                                                                                     ' One receipt is created before any payment is
                                                                                                     ' written. It is created only when the option is
                                                                                                     ' set and at least one selected bill comes from the
