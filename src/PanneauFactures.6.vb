@@ -342,13 +342,13 @@ Partial Public NotInheritable Class PanneauFactures
                                                                  Dim liee = ToutesFactures().
                                                   FirstOrDefault(Function(print) print.Source & " #" & print.Id.ToString(CultureInfo.InvariantCulture) = libelle)
                                                                  If liee IsNot Nothing Then
-                                                                     Dim payant = Texte(liee.Valeurs, {"Compte à débiter", "Compte bancaire"})
+                                                                     Dim payant = Texte(liee.Valeurs, {"Bénéficiaire"})
                                                                      Dim idx = benefLitige.FindStringExact(payant)
                                                                      If idx < 0 AndAlso payant.Length > 0 Then benefLitige.Items.Add(payant) : idx = benefLitige.Items.Count - 1
                                                                      benefLitige.SelectedIndex = Math.Max(0, idx)
-                                                                     ' The amount due is capped at the field Maximum so a
-                                                                     ' large amount does not throw.
-                                                                     contesteLitige.Value = Math.Min(contesteLitige.Maximum, Nombre(Texte(liee.Valeurs, {"Montant dû"})))
+                                                                     ' The amount due is held between 0 and the field Maximum
+                                                                     ' so an out-of-range amount does not throw.
+                                                                     contesteLitige.Value = Math.Min(contesteLitige.Maximum, Math.Max(0D, Nombre(Texte(liee.Valeurs, {"Montant dû"}))))
                                                                  End If
                                                              End Sub
                 End If
