@@ -246,8 +246,8 @@ Partial Public NotInheritable Class PanneauFactures
             If beneficiaireReferent IsNot Nothing Then valeurs("Bénéficiaire ID") = beneficiaireReferent.Id.ToString(CultureInfo.InvariantCulture)
             ' The state, response history and closure date always come from the stored record.
             ' Values typed in the form are overwritten.
-            valeurs("État du dossier") = If(item Is Nothing, "Ouvert", Texte(item.Valeurs, "État du dossier"))
-            If item IsNot Nothing Then
+            valeurs("État du dossier") = If(item Is Nothing OrElse item.Id = 0, "Ouvert", Texte(item.Valeurs, "État du dossier"))
+            If item IsNot Nothing AndAlso item.Id > 0 Then
                 valeurs("Historique des réponses") = Texte(item.Valeurs, "Historique des réponses")
                 valeurs("Date de clôture") = Texte(item.Valeurs, "Date de clôture")
             End If
@@ -269,7 +269,7 @@ Partial Public NotInheritable Class PanneauFactures
             Dim beneficiaireNouveau As String = Texte(valeurs, "Bénéficiaire")
             ' The duplicate check uses exact text on both number and payee and skips the record
             ' being saved. Declining returns without saving.
-            If ToutesFactures().Any(Function(existant) existant.Id <> identifiantExistant AndAlso Texte(existant.Valeurs, "Numéro de facture") = numeroNouveau AndAlso Texte(existant.Valeurs, "Bénéficiaire") = beneficiaireNouveau) AndAlso
+            If ToutesFactures().Any(Function(existant) (existant.Id <> identifiantExistant OrElse existant.Source <> source) AndAlso Texte(existant.Valeurs, "Numéro de facture") = numeroNouveau AndAlso Texte(existant.Valeurs, "Bénéficiaire") = beneficiaireNouveau) AndAlso
                 MessageBox.Show(L("Une facture avec le même numéro et bénéficiaire existe déjà. Enregistrer tout de même ?", "A bill with the same number and payee already exists. Save anyway?"), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then Return
         End If
         depot.Enregistrer(source, valeurs, identifiantExistant)
