@@ -1256,6 +1256,7 @@ Public NotInheritable Class PanneauParametres
             Directory.CreateDirectory(dossierPrecedents)
             Dim sauvegardePrecedente As String = Path.Combine(dossierTemporaire, "base_avant.sqlite")
             Dim databasePrecedenteSauvee As Boolean = False
+            Dim dossiersDeplaces As Boolean = False
             Try
                 Using archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.OpenRead(dlg.FileName)
                     ' Extracts the whole archive into a private temporary folder first, so the
@@ -1284,6 +1285,7 @@ Public NotInheritable Class PanneauParametres
                     Dim destination As String = Path.Combine(racine, dossier)
                     If Directory.Exists(destination) Then Directory.Move(destination, Path.Combine(dossierPrecedents, dossier))
                 Next
+                dossiersDeplaces = True
                 ' Only folders present in the archive are recreated. A folder the archive does not
                 ' contain stays absent after a successful restore. Its previous content lives only
                 ' in the temporary folder, which the Finally block deletes.
@@ -1318,7 +1320,7 @@ Public NotInheritable Class PanneauParametres
                 Try
                     For Each dossier In {"Documents", "Rapports", "PiecesJointes"}
                         Dim destination As String = Path.Combine(racine, dossier)
-                        If Directory.Exists(destination) Then Directory.Delete(destination, True)
+                        If dossiersDeplaces AndAlso Directory.Exists(destination) Then Directory.Delete(destination, True)
                         Dim precedent As String = Path.Combine(dossierPrecedents, dossier)
                         If Directory.Exists(precedent) Then Directory.Move(precedent, destination)
                     Next
