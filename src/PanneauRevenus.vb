@@ -79,7 +79,13 @@ Public NotInheritable Class PanneauRevenus
         grille.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         grille.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI", 10, FontStyle.Bold)
         grille.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(240, 247, 255)
-        AddHandler grille.CellDoubleClick, Sub() Modifier()
+        AddHandler grille.CellDoubleClick, Sub()
+                                               Try
+                                                   Modifier()
+                                               Catch ex As Exception
+                                                   MessageBox.Show(If(anglais, New Traductions().T(ex.Message, "en"), ex.Message), L("Opération impossible", "Operation could not be completed"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                               End Try
+                                           End Sub
         disposition.Controls.Add(grille, 0, 3)
 
         indication.Dock = DockStyle.Fill
@@ -150,8 +156,8 @@ Public NotInheritable Class PanneauRevenus
                 ' columns.
                 tertiaire = lignes.AsEnumerable().Count(Function(r) ValeurVue(r, "Statut") = "Comptabilisé")
             Case "Crédits et dettes"
-                ' "Capital restant" is written with "N2" in the current culture. Nombre tries the
-                ' current culture first, so it reads it back. Unparseable text gives 0 and counts
+                ' "Capital restant" is written with "N2" in the current culture. Nombre falls back
+                ' to the current culture, so it reads it back. Unparseable text gives 0 and counts
                 ' as paid off.
                 principal = lignes.AsEnumerable().Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) > 0D)
                 secondaire = lignes.AsEnumerable().Count(Function(r) Nombre(ValeurVue(r, "Capital restant")) <= 0D)
@@ -222,8 +228,10 @@ Public NotInheritable Class PanneauRevenus
 
     Private Shared Function Nombre(raw As String) As Decimal
         Dim montant As Decimal
-        ' The first culture that parses wins, in this order: current, fr-CH, invariant. Empty or
-        ' unparseable text returns 0, which every caller's "> 0" check then treats as missing.
+        ' Plain invariant text without group separators is read first, as amounts are stored.
+        ' Otherwise the first culture that parses wins, in this order: current, fr-CH, invariant.
+        ' Empty or unparseable text returns 0, which every caller's "> 0" check then treats as missing.
+        If Decimal.TryParse(raw, NumberStyles.Number And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, montant) Then Return montant
         For Each culture In New CultureInfo() {CultureInfo.CurrentCulture, CultureInfo.GetCultureInfo("fr-CH"), CultureInfo.InvariantCulture}
             If Decimal.TryParse(raw, NumberStyles.Number, culture, montant) Then Return montant
         Next
@@ -702,6 +710,7 @@ Public NotInheritable Class PanneauRevenus
                                                                         ' Only the net amount is locked for income, and it
                                                                         ' is compared by value so formatting changes pass.
                                                                         If rubrique.Titre = "Tous mes revenus" AndAlso operationsVerrouillees AndAlso fiche IsNot Nothing AndAlso Nombre(Valeur(fiche.Valeurs, "Montant net")) <> Nombre(Valeur(saisieExistante, "Montant net")) Then Throw New InvalidOperationException(L("Ce revenu possède déjà des encaissements. Annulez d'abord les écritures bancaires avant de changer son montant.", "This income already has receipts. Reverse its bank entries before changing the amount."))
+                                                                        If rubrique.Titre = "Crédits et dettes" AndAlso operationsVerrouillees AndAlso fiche IsNot Nothing AndAlso Valeur(fiche.Valeurs, "Capital initial") <> Valeur(saisieExistante, "Capital initial") Then Throw New InvalidOperationException(L("Ce crédit possède déjà des mensualités. Annulez-les avant de changer son capital initial.", "This loan already has recorded instalments. Reverse them before changing the original principal."))
                                                                     End If
                                                                     dialogue.DialogResult = DialogResult.OK
                                                                 End Sub)
