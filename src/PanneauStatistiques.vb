@@ -221,7 +221,7 @@ Public NotInheritable Class PanneauStatistiques
                     categories.Items.Add(categorie)
                 Next
             Else
-                For Each categorie In source.Select(Function(m) m.Categorie).Where(Function(s) Not String.IsNullOrWhiteSpace(s)).Distinct().OrderBy(Function(s) s)
+                For Each categorie In source.Select(Function(m) If(m.Categorie Is Nothing, "", m.Categorie.Trim())).Where(Function(s) Not String.IsNullOrWhiteSpace(s)).Distinct().OrderBy(Function(s) s)
                     categories.Items.Add(categorie)
                 Next
             End If
