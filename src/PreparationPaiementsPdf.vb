@@ -324,6 +324,7 @@ Public NotInheritable Class PreparationPaiementsPdf
             ' the only thing the user can change.
             For Each indexColonne As Integer In Enumerable.Range(1, liste.Columns.Count - 1)
                 liste.Columns(indexColonne).ReadOnly = True
+                liste.Columns(indexColonne).SortMode = DataGridViewColumnSortMode.NotSortable
             Next
             ' Les largeurs sont fixées par le code plutôt que confiées au mode automatique.
             liste.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
