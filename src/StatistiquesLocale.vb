@@ -162,9 +162,9 @@ Public NotInheritable Class StatistiquesLocale
                             payee = Math.Max(0D, cumul + If(avoirs.ContainsKey(
                                     cleApparie), avoirs(cleApparie), 0D))
                             Dim devise As String = Valeur(donnees, "Devise")
-                            ' A "Montant (CHF)" key forces CHF even if a different currency is
+                            ' A non-blank "Montant (CHF)" value forces CHF even if a different currency is
                             ' given.
-                            If devise = "" OrElse donnees.ContainsKey("Montant (CHF)") Then devise = "CHF"
+                            If devise = "" OrElse Valeur(donnees, "Montant (CHF)") <> "" Then devise = "CHF"
                             liste.Add(New FactureInfo With {
                                 .Id = fid, .Source = ecran,
                                 .Categorie = Valeur(donnees, "Catégorie"),
