@@ -39,6 +39,7 @@ Partial Public NotInheritable Class BanqueLocale
                 vals = JsonSerializer.Deserialize(Of Dictionary(Of String, String))(Convert.ToString(r))
             End Using
             If vals Is Nothing Then Throw New InvalidOperationException("Fiche vide.")
+            If ecran <> "Tous mes revenus" AndAlso String.Equals(ValeurFiche(vals, "Statut"), "Annulé", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Cette facture est annulée.")
             Dim deviseFiche = ValeurFiche(vals, "Devise")
             ' A currency set on the fiche must match the account. An invoice with a "Montant
             ' (CHF)" field also needs a CHF account.
