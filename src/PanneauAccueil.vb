@@ -81,10 +81,12 @@ Public NotInheritable Class PanneauAccueil
 
     ''' <summary>Accepte aussi les montants importés avec séparateurs francophones.</summary>
     Private Shared Function Nombre(texte As String) As Decimal
-        ' The first culture that accepts the text wins, so an ambiguous text such as "1,5" is read
-        ' with the machine culture before the others are tried. Text that no culture accepts
-        ' becomes 0.
+        ' Plain invariant text without group separators, as amounts are stored, is read first.
+        ' Otherwise the first culture that accepts the text wins, so an ambiguous text such as
+        ' "1,5" is read with the machine culture before the others are tried. Text that no
+        ' culture accepts becomes 0.
         Dim resultat As Decimal
+        If Decimal.TryParse(texte, NumberStyles.Number And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, resultat) Then Return resultat
         If Decimal.TryParse(texte, NumberStyles.Number, CultureInfo.CurrentCulture, resultat) Then Return resultat
         If Decimal.TryParse(texte, NumberStyles.Number, CultureInfo.GetCultureInfo("fr-CH"), resultat) Then Return resultat
         If Decimal.TryParse(texte, NumberStyles.Number, CultureInfo.InvariantCulture, resultat) Then Return resultat

@@ -73,7 +73,11 @@ Partial Public NotInheritable Class PanneauFactures
         ' The first culture that accepts the text wins, so ambiguous text takes the current
         ' culture's meaning. With en-US as the current culture, "1,234" reads as 1234, never
         ' 1.234. Text that no culture accepts, including Nothing, becomes 0, which is
-        ' indistinguishable from a real zero amount.
+        ' indistinguishable from a real zero amount. Plain invariant text without group
+        ' separators, as amounts are stored, is read first.
+        If Decimal.TryParse(raw, Globalization.NumberStyles.Number And Not Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, n) Then
+            Return n
+        End If
         If Decimal.TryParse(raw, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, n) Then
             Return n
         End If
