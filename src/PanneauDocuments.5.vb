@@ -204,7 +204,7 @@ Partial Public NotInheritable Class PanneauDocuments
                 ' Les comptes et les paiements viennent des données bancaires ; les autres sources
                 ' viennent des fiches enregistrées.
                 Dim sourceRapportCourante = Convert.ToString(sourceRapport.SelectedItem)
-                If sourceRapportCourante Is Nothing Then sourceRapportCourante = "Toutes mes factures"
+                If String.IsNullOrEmpty(sourceRapportCourante) Then sourceRapportCourante = "Toutes mes factures"
                 If sourceRapportCourante = "Mes comptes" OrElse sourceRapportCourante = "Paiements effectués" Then
                     Dim vue = DonneesBancaires(sourceRapportCourante)
                     For Each colonne As DataColumn In vue.Columns : donnees.Columns.Add(colonne.ColumnName) : Next
