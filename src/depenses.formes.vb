@@ -41,10 +41,10 @@ Partial Public NotInheritable Class BanqueLocale
             If vals Is Nothing Then Throw New InvalidOperationException("Fiche vide.")
             If ecran <> "Tous mes revenus" AndAlso String.Equals(ValeurFiche(vals, "Statut"), "Annulé", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Cette facture est annulée.")
             Dim deviseFiche = ValeurFiche(vals, "Devise")
-            ' A currency set on the fiche must match the account. An invoice with a "Montant
-            ' (CHF)" field also needs a CHF account.
+            ' A currency set on the fiche must match the account. An invoice with a non-blank
+            ' "Montant (CHF)" also needs a CHF account.
             If deviseFiche.Length > 0 AndAlso Not String.Equals(deviseFiche, devise, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("La devise de cette fiche ne correspond pas au compte bancaire choisi.")
-            If ecran <> "Tous mes revenus" AndAlso vals.ContainsKey("Montant (CHF)") AndAlso devise <> "CHF" Then Throw New InvalidOperationException("Cette facture est libellée en CHF : choisissez un compte en CHF.")
+            If ecran <> "Tous mes revenus" AndAlso ValeurFiche(vals, "Montant (CHF)").Length > 0 AndAlso devise <> "CHF" Then Throw New InvalidOperationException("Cette facture est libellée en CHF : choisissez un compte en CHF.")
             Dim revenu As Boolean = (ecran = "Tous mes revenus")
             Dim total = MontantFiche(ecran, vals)
             If total <= 0D Then Throw New ArgumentException("Le montant de la fiche doit être positif.")
@@ -127,7 +127,7 @@ Partial Public NotInheritable Class BanqueLocale
                 If String.Equals(ValeurFiche(vals, "Statut"), "Annulé", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Une facture sélectionnée est annulée.")
                 Dim deviseFiche = ValeurFiche(vals, "Devise")
                 If deviseFiche.Length > 0 AndAlso Not String.Equals(deviseFiche, devise, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("La devise d'une facture ne correspond pas au compte bancaire choisi.")
-                If vals.ContainsKey("Montant (CHF)") AndAlso Not String.Equals(devise, "CHF", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Une facture est libellée en CHF : sélectionnez un compte CHF.")
+                If ValeurFiche(vals, "Montant (CHF)").Length > 0 AndAlso Not String.Equals(devise, "CHF", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Une facture est libellée en CHF : sélectionnez un compte CHF.")
                 Dim montantFacture = MontantFiche(ordre.Ecran, vals)
                 If Unite(montantFacture) <= 0 Then Throw New InvalidOperationException("Montant de facture invalide.")
                 Dim comptabilise = DejaComptabilise(ordre.Ecran, ordre.FicheId, tr)
