@@ -144,6 +144,65 @@ Public Class FacturesTests
     End Sub
 
     <Fact>
+    Public Sub LePdfDuMoisPorteLaFactureCocheeMemeApresUnClicSurUnEnTete()
+        Dim jour = Function(j As Integer) New Date(Date.Today.Year, Date.Today.Month, j).ToString("dd.MM.yyyy")
+        Dim dossier = IO.Path.Combine(IO.Path.GetTempPath(), "PaiementsProPdf_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dossier)
+        Using New BaseDeTest(Sub(cn)
+                                 For Each f In {({"Zurich", jour(5)}), ({"Assura", jour(20)})}
+                                     BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Bénéficiaire", f(0), "Date d’échéance", f(1), "IBAN", "CH9300762011623852957", "Référence de paiement", "RF18539007547034", "Montant (CHF)", "100.00", "Statut", "À payer")
+                                 Next
+                             End Sub)
+            Try
+                Using depot As New BaseLocale()
+                    Dim cochee As String = Nothing, fini = False
+                    ' The window and its save dialog are modal: a timer acts in them as the user does.
+                    Dim minuterie As New Timer With {.Interval = 100}
+                    AddHandler minuterie.Tick, Sub()
+                                                   Dim fenetre = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
+                                                   If fenetre Is Nothing Then Return
+                                                   Dim prive = BindingFlags.NonPublic Or BindingFlags.Instance
+                                                   If fenetre.GetType().Name = "DialogForm" Then
+                                                       ' Mono's save dialog: type the path, then press its Save button.
+                                                       Dim dialogue = fenetre.GetType().GetField("owner", prive).GetValue(fenetre)
+                                                       CType(GetType(FileDialog).GetField("fileNameComboBox", prive).GetValue(dialogue), ComboBox).Text = IO.Path.Combine(dossier, "Mois.pdf")
+                                                       CType(GetType(FileDialog).GetField("openSaveButton", prive).GetValue(dialogue), Button).PerformClick()
+                                                   ElseIf fenetre.Text <> "Préparer les paiements pour l'e-banking" Then
+                                                       fenetre.Close()
+                                                   ElseIf fini Then
+                                                       minuterie.Stop()
+                                                       fenetre.Close()
+                                                   ElseIf cochee Is Nothing Then
+                                                       Dim liste = Controle(Of DataGridView)(fenetre)
+                                                       Dim entete = liste.GetCellDisplayRectangle(liste.Columns("Bénéficiaire").Index, -1, False)
+                                                       GetType(DataGridView).GetMethod("OnMouseClick", prive).Invoke(liste, {New MouseEventArgs(MouseButtons.Left, 1, entete.X + entete.Width \ 2, entete.Y + entete.Height \ 2, 0)})
+                                                       For Each ligne As DataGridViewRow In liste.Rows
+                                                           ligne.Cells(0).Value = (ligne.Index = 0)
+                                                       Next
+                                                       cochee = CStr(liste.Rows(0).Cells("Bénéficiaire").Value)
+                                                       Dim creer = ProgrammeEnMarche.TousLesControles(fenetre).OfType(Of Button)().First(Function(b) b.Text = "Créer les 2 PDF")
+                                                       fenetre.BeginInvoke(Sub()
+                                                                               creer.PerformClick()
+                                                                               fini = True
+                                                                           End Sub)
+                                                   End If
+                                               End Sub
+                    minuterie.Start()
+                    GetType(PanneauFactures).GetMethod("PreparerPdfMois", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Panneau(depot, "Factures à payer"), Nothing)
+                    minuterie.Dispose()
+                    Dim texte = Text.Encoding.GetEncoding(28591).GetString(IO.File.ReadAllBytes(IO.Path.Combine(dossier, "Mois_Ebanking.pdf")))
+                    Assert.Contains("(" & cochee & ") Tj", texte)
+                    Assert.DoesNotContain(If(cochee = "Assura", "Zurich", "Assura"), texte)
+                End Using
+            Finally
+                IO.Directory.Delete(dossier, True)
+                Dim rapports = IO.Path.Combine(IO.Path.GetDirectoryName(BaseDeTest.CheminProgramme), "Rapports")
+                If IO.Directory.Exists(rapports) Then IO.Directory.Delete(rapports, True)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnReglementRefuseNEcritRien()
         Dim factureId, autre, compteId, inactif, regle As Long
         Using New BaseDeTest(Sub(cn)
