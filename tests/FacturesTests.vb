@@ -204,10 +204,11 @@ Public Class FacturesTests
 
     <Fact>
     Public Sub UnReglementRefuseNEcritRien()
-        Dim factureId, autre, compteId, inactif, regle As Long
+        Dim factureId, autre, annulee, compteId, inactif, regle As Long
         Using New BaseDeTest(Sub(cn)
                                  factureId = Facture(cn, "F-100", "Swisscom", "100.00")
                                  autre = Facture(cn, "F-101", "Sunrise", "50.00")
+                                 annulee = BaseDeTest.AjouterFiche(cn, "Toutes mes factures", "Numéro de facture", "F-102", "Montant (CHF)", "80.00", "Statut", "Annulé")
                                  compteId = Compte(cn, "Courant", "CHF")
                                  inactif = Compte(cn, "Fermé", "CHF", 0)
                                  regle = BaseDeTest.AjouterFiche(cn, "Paiements réguliers", "Bénéficiaire", "Swisscom", "Montant habituel", "40.00")
@@ -216,6 +217,9 @@ Public Class FacturesTests
                 Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFiche("Toutes mes factures", factureId, inactif, Date.Today, 40D))
                 Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFiche("Toutes mes factures", factureId, compteId, Date.Today, 100.01D))
                 Assert.Throws(Of ArgumentException)(Sub() banque.ComptabiliserFiche("Paiements réguliers", regle, compteId, Date.Today, 40D))
+                ' A cancelled bill is not paid, and keeps its status.
+                Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFiche("Toutes mes factures", annulee, compteId, Date.Today, 80D))
+                Assert.Equal("Annulé", depot.Lire("Toutes mes factures").First(Function(f) f.Id = annulee).Valeurs("Statut"))
                 ' In a group, one order over its remainder turns the whole group down.
                 Assert.Throws(Of InvalidOperationException)(Sub() banque.ComptabiliserFacturesGroupees({
                     New BanqueLocale.OrdrePaiementGroupe With {.Ecran = "Toutes mes factures", .FicheId = factureId, .CompteId = compteId, .Montant = 30D},
