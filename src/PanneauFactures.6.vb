@@ -104,9 +104,9 @@ Partial Public NotInheritable Class PanneauFactures
                 ElseIf nom = "Fournisseur" AndAlso abonnement Then
                     Dim combo As New ComboBox With {.Width = 510, .DropDownStyle = ComboBoxStyle.DropDownList}
                     combo.Items.Add(L("Choisir un bénéficiaire", "Select a payee"))
-                    For Each payant In depot.Lire("Bénéficiaires")
-                        Dim nomPayant = Texte(payant.Valeurs, {"Nom du bénéficiaire"})
-                        If nomPayant.Length > 0 AndAlso Not combo.Items.Contains(nomPayant) Then combo.Items.Add(nomPayant)
+                    For Each beneficiaire In depot.Lire("Bénéficiaires")
+                        Dim nomBeneficiaire = Texte(beneficiaire.Valeurs, {"Nom du bénéficiaire"})
+                        If nomBeneficiaire.Length > 0 AndAlso Not combo.Items.Contains(nomBeneficiaire) Then combo.Items.Add(nomBeneficiaire)
                     Next
                     Dim cur = Texte(valeurs, {nom})
                     ' A saved supplier missing from the payee list is appended, so the stored
@@ -123,9 +123,9 @@ Partial Public NotInheritable Class PanneauFactures
                     ' name typed freely.
                     Dim combo As New ComboBox With {.Width = 455, .DropDownStyle = If(litige, ComboBoxStyle.DropDownList, ComboBoxStyle.DropDown)}
                     If litige Then combo.Items.Add(L("Choisir un bénéficiaire", "Select a payee"))
-                    For Each payant In depot.Lire("Bénéficiaires")
-                        Dim nomPayant = Texte(payant.Valeurs, {"Nom du bénéficiaire"})
-                        If nomPayant.Length > 0 AndAlso Not combo.Items.Contains(nomPayant) Then combo.Items.Add(nomPayant)
+                    For Each beneficiaire In depot.Lire("Bénéficiaires")
+                        Dim nomBeneficiaire = Texte(beneficiaire.Valeurs, {"Nom du bénéficiaire"})
+                        If nomBeneficiaire.Length > 0 AndAlso Not combo.Items.Contains(nomBeneficiaire) Then combo.Items.Add(nomBeneficiaire)
                     Next
                     ' A payee passed in by the caller overrides the saved one.
                     Dim cur = If(beneficiaireInitial.Length > 0, beneficiaireInitial, Texte(valeurs, {nom}))
@@ -340,11 +340,11 @@ Partial Public NotInheritable Class PanneauFactures
                                                                  ' "Toutes mes factures #42".
                                                                  Dim libelle = facture.SelectedItem?.ToString().Split("—"c)(0).Trim()
                                                                  Dim liee = ToutesFactures().
-                                                  FirstOrDefault(Function(print) print.Source & " #" & print.Id.ToString(CultureInfo.InvariantCulture) = libelle)
+                                                  FirstOrDefault(Function(f) f.Source & " #" & f.Id.ToString(CultureInfo.InvariantCulture) = libelle)
                                                                  If liee IsNot Nothing Then
-                                                                     Dim payant = Texte(liee.Valeurs, {"Bénéficiaire"})
-                                                                     Dim idx = benefLitige.FindStringExact(payant)
-                                                                     If idx < 0 AndAlso payant.Length > 0 Then benefLitige.Items.Add(payant) : idx = benefLitige.Items.Count - 1
+                                                                     Dim nomBeneficiaire = Texte(liee.Valeurs, {"Bénéficiaire"})
+                                                                     Dim idx = benefLitige.FindStringExact(nomBeneficiaire)
+                                                                     If idx < 0 AndAlso nomBeneficiaire.Length > 0 Then benefLitige.Items.Add(nomBeneficiaire) : idx = benefLitige.Items.Count - 1
                                                                      benefLitige.SelectedIndex = Math.Max(0, idx)
                                                                      ' The amount due is held between 0 and the field Maximum
                                                                      ' so an out-of-range amount does not throw.
