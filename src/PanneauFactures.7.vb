@@ -56,7 +56,7 @@ Partial Public NotInheritable Class PanneauFactures
             ' For an edited bill the id is filled only if a matching payee exists. A missing payee
             ' is not an error here.
             If Not valeurs.ContainsKey("Bénéficiaire ID") Then
-                Dim fiche = depot.Lire("Bénéficiaires").FirstOrDefault(Function(telle) String.Equals(Texte(telle.Valeurs, "Nom du bénéficiaire"), Texte(valeurs, "Bénéficiaire"), StringComparison.OrdinalIgnoreCase))
+                Dim fiche = depot.Lire("Bénéficiaires").FirstOrDefault(Function(ficheBeneficiaire) String.Equals(Texte(ficheBeneficiaire.Valeurs, "Nom du bénéficiaire"), Texte(valeurs, "Bénéficiaire"), StringComparison.OrdinalIgnoreCase))
                 If fiche IsNot Nothing Then valeurs("Bénéficiaire ID") = fiche.Id.ToString(CultureInfo.InvariantCulture)
             End If
             Dim montant = Nombre(Texte(valeurs, "Montant (CHF)"))
@@ -303,10 +303,9 @@ Partial Public NotInheritable Class PanneauFactures
         If iban.Length > 4 AndAlso iban.StartsWith("IBAN", StringComparison.OrdinalIgnoreCase) AndAlso (Char.IsWhiteSpace(iban(4)) OrElse iban(4) = ":"c OrElse iban(4) = "-"c) Then
             iban = iban.Substring(4).Trim().TrimStart(":"c, "-"c).Trim()
         End If
-        Dim normalise As String = iban.ToUpperInvariant()
         ' Spaces, dashes and all other punctuation are dropped. The stored IBAN is uppercase with
         ' no separators, so the change check compares like with like.
-        Return New String(normalise.Where(Function(caractere) Char.IsLetterOrDigit(caractere)).ToArray())
+        Return New String(iban.ToUpperInvariant().Where(Function(caractere) Char.IsLetterOrDigit(caractere)).ToArray())
     End Function
     ''' <summary>
     ''' This checks length and the mod-97 checksum only.
