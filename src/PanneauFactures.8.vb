@@ -307,18 +307,18 @@ Partial Public NotInheritable Class PanneauFactures
         ' duplicate check.
         Dim factureId = depot.Enregistrer("Toutes mes factures", facture, 0L)
         Try
-            Dim echéance = New Dictionary(Of String, String)(item.Valeurs, StringComparer.OrdinalIgnoreCase)
+            Dim valeursRegle = New Dictionary(Of String, String)(item.Valeurs, StringComparer.OrdinalIgnoreCase)
             Dim frequence = FrequenceFr(Texte(item.Valeurs, "Fréquence"))
             ' A one-time rule is switched off instead of advanced.
             If frequence = "Une seule fois" Then
-                echéance("Actif") = "Non"
+                valeursRegle("Actif") = "Non"
             Else
                 Dim suivant = AvancerDate(prochain, frequence)
-                echéance("Première échéance") = suivant.ToString("dd.MM.yyyy")
+                valeursRegle("Première échéance") = suivant.ToString("dd.MM.yyyy")
                 ' The advanced date is saved even past the end date, and the rule is switched off.
-                If fin <> Nothing AndAlso suivant > fin Then echéance("Actif") = "Non"
+                If fin <> Nothing AndAlso suivant > fin Then valeursRegle("Actif") = "Non"
             End If
-            depot.Enregistrer(item.Source, echéance, item.Id)
+            depot.Enregistrer(item.Source, valeursRegle, item.Id)
         Catch
             depot.Supprimer("Toutes mes factures", factureId)
             Throw
