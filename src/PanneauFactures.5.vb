@@ -6,10 +6,10 @@ Partial Public NotInheritable Class PanneauFactures
 #Region "Colonnes affichées"
 
     Private Function ColonnesLigne(f As Ligne) As String()
-        Dim i = f.Valeurs
+        Dim v = f.Valeurs
         Select Case rubrique.Titre
             Case "Toutes mes factures", "Ajouter une facture", "Factures à payer", "Paiements partiels"
-                Dim etatPaiement = Texte(i, "Statut", "État")
+                Dim etatPaiement = Texte(v, "Statut", "État")
                 ' An empty status (or an empty fallback field) is treated as unpaid before the
                 ' balance checks run.
                 If etatPaiement = "" Then etatPaiement = "À payer"
@@ -34,10 +34,10 @@ Partial Public NotInheritable Class PanneauFactures
                     End Select
                 End If
                 Return New String() {
-                    Texte(i, "Numéro de facture", "Numéro de référence"),
-                    Texte(i, "Bénéficiaire"),
-                    Texte(i, "Objet", "Objet du paiement"),
-                    Texte(i, "Date d’échéance", "Date limite"),
+                    Texte(v, "Numéro de facture", "Numéro de référence"),
+                    Texte(v, "Bénéficiaire"),
+                    Texte(v, "Objet", "Objet du paiement"),
+                    Texte(v, "Date d’échéance", "Date limite"),
                     f.Total.ToString("N2"),
                     f.Reste.ToString("N2"),
                     etatPaiement
@@ -45,28 +45,28 @@ Partial Public NotInheritable Class PanneauFactures
 
             Case "Paiements effectués"
                 Return New String() {
-                    Texte(i, "Date"),
-                    Texte(i, "Bénéficiaire"),
-                    Texte(i, "Compte"),
-                    Texte(i, "Montant"),
-                    Texte(i, "Référence"),
-                    Texte(i, "Reçu")
+                    Texte(v, "Date"),
+                    Texte(v, "Bénéficiaire"),
+                    Texte(v, "Compte"),
+                    Texte(v, "Montant"),
+                    Texte(v, "Référence"),
+                    Texte(v, "Reçu")
                 }
 
             Case "Paiements réguliers"
-                Dim frequence = Texte(i, "Fréquence")
-                Dim actifValeur = Texte(i, "Actif")
+                Dim frequence = Texte(v, "Fréquence")
+                Dim actifValeur = Texte(v, "Actif")
                 Return New String() {
-                    Texte(i, "Bénéficiaire"),
-                    Texte(i, "Description"),
-                    Texte(i, "Montant habituel"),
+                    Texte(v, "Bénéficiaire"),
+                    Texte(v, "Description"),
+                    Texte(v, "Montant habituel"),
                     If(anglais, FrequenceEn(frequence), frequence),
-                    Texte(i, "Première échéance"),
+                    Texte(v, "Première échéance"),
                     If(anglais, If(actifValeur = "Non", "No", "Yes"), If(actifValeur = "Non", "Non", "Oui"))
                 }
 
             Case "Abonnements et contrats"
-                Dim etat = Texte(i, "État")
+                Dim etat = Texte(v, "État")
                 If anglais Then
                     Select Case etat
                         Case "Actif" : etat = "Active"
@@ -75,17 +75,17 @@ Partial Public NotInheritable Class PanneauFactures
                     End Select
                 End If
                 Return New String() {
-                    Texte(i, "Service"),
-                    Texte(i, "Fournisseur"),
-                    Texte(i, "Prix"),
-                    Texte(i, "Prochain renouvellement"),
-                    Texte(i, "Préavis (jours)"),
+                    Texte(v, "Service"),
+                    Texte(v, "Fournisseur"),
+                    Texte(v, "Prix"),
+                    Texte(v, "Prochain renouvellement"),
+                    Texte(v, "Préavis (jours)"),
                     etat
                 }
 
             Case "Bénéficiaires"
                 ' Masque de l'IBAN : ne montre que les extrémités (affichage prudent).
-                Dim iban = Texte(i, "IBAN")
+                Dim iban = Texte(v, "IBAN")
                 ' Only strings longer than 8 characters are masked. For example, a 21-character
                 ' IBAN becomes its first 4 characters, "••••" and its last 4. Shorter values are
                 ' shown in full.
@@ -94,21 +94,21 @@ Partial Public NotInheritable Class PanneauFactures
                 ' ToutesFactures yields: a bill matches when a listed field contains the payee
                 ' name, ignoring case. The other clauses name sources no bill carries.
                 Return New String() {
-                    Texte(i, "Nom du bénéficiaire"),
-                    Texte(i, "Ville"),
+                    Texte(v, "Nom du bénéficiaire"),
+                    Texte(v, "Ville"),
                     iban,
-                    Texte(i, "Catégorie"),
+                    Texte(v, "Catégorie"),
                     ToutesFactures().AsEnumerable().Count(Function(x) _
-                        (x.Source = "Paiement bancaire" AndAlso Convert.ToString(x.Valeurs.GetValueOrDefault("Émetteur A"), Globalization.CultureInfo.InvariantCulture) = Convert.ToString(i.GetValueOrDefault("IBAN"), Globalization.CultureInfo.InvariantCulture)) OrElse
+                        (x.Source = "Paiement bancaire" AndAlso Convert.ToString(x.Valeurs.GetValueOrDefault("Émetteur A"), Globalization.CultureInfo.InvariantCulture) = Convert.ToString(v.GetValueOrDefault("IBAN"), Globalization.CultureInfo.InvariantCulture)) OrElse
                         (sourcesFactures.Contains(x.Source) AndAlso
-                         {"Bénéficiaire", "Objet", "Compte à débiter", "Catégorie", "Montant (CHF)", "Devise", "Montant en devise"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
-                        (String.Equals(x.Valeurs.GetValueOrDefault("N° de compte"), "Créance client", StringComparison.OrdinalIgnoreCase) AndAlso {"Bénéficiaire", "Objet", "Titulaire du compte"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
-                        (x.Source = "Paiement contesté" AndAlso {"Bénéficiaire", "Motif de contestation", "Notes"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(i.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)))).ToString()
+                         {"Bénéficiaire", "Objet", "Compte à débiter", "Catégorie", "Montant (CHF)", "Devise", "Montant en devise"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(v.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
+                        (String.Equals(x.Valeurs.GetValueOrDefault("N° de compte"), "Créance client", StringComparison.OrdinalIgnoreCase) AndAlso {"Bénéficiaire", "Objet", "Titulaire du compte"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(v.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase))) OrElse
+                        (x.Source = "Paiement contesté" AndAlso {"Bénéficiaire", "Motif de contestation", "Notes"}.Any(Function(n) If(x.Valeurs.GetValueOrDefault(n), "").Contains(Convert.ToString(v.GetValueOrDefault("Nom du bénéficiaire"), Globalization.CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)))).ToString()
                 }
 
             Case "Remboursements et avoirs"
-                Dim type = Texte(i, "Type (remboursement/avoir)")
-                Dim statut = Texte(i, "Statut")
+                Dim type = Texte(v, "Type (remboursement/avoir)")
+                Dim statut = Texte(v, "Statut")
                 If statut = "Reçu" AndAlso type = "Avoir" Then
                     ' Réconciliation : un avoir reçu a été imputé au paiement associé,
                     ' il s'affiche donc comme appliqué.
@@ -123,27 +123,27 @@ Partial Public NotInheritable Class PanneauFactures
                 ' the other branch already translated the type.
                 If anglais AndAlso type = "Avoir" Then type = "Credit note"
                 Return New String() {
-                    Texte(i, "Date reçue", "Date prévue"),
-                    Texte(i, "Tiers"),
+                    Texte(v, "Date reçue", "Date prévue"),
+                    Texte(v, "Tiers"),
                     type,
-                    Texte(i, "Montant"),
+                    Texte(v, "Montant"),
                     statut
                 }
 
             Case "Paiements contestés"
-                Dim statut = Texte(i, "État du dossier")
+                Dim statut = Texte(v, "État du dossier")
                 If anglais Then statut = StatutLitigeEn(statut)
                 Return New String() {
-                    Texte(i, "Bénéficiaire"),
-                    Texte(i, "Montant contesté"),
-                    Texte(i, "Date de contestation"),
-                    Texte(i, "Réponse attendue"),
+                    Texte(v, "Bénéficiaire"),
+                    Texte(v, "Montant contesté"),
+                    Texte(v, "Date de contestation"),
+                    Texte(v, "Réponse attendue"),
                     statut
                 }
 
             Case Else
                 ' Other screens show their defined columns as they are, with no translation.
-                Return rubrique.Colonnes.Select(Function(c) Texte(i, c)).ToArray()
+                Return rubrique.Colonnes.Select(Function(c) Texte(v, c)).ToArray()
         End Select
     End Function
 
