@@ -17,7 +17,7 @@ Partial Public NotInheritable Class PanneauFactures
                 ' has a checkbox column.
                 If rubrique.Titre = "Toutes mes factures" Then
                     AjouterCommande("Tout sélectionner", "Select all", Sub() CocherToutesFactures(), True)
-                    AjouterCommande("Tout désélectionner", "Clear selection", Sub() DecochertoutesFactures(), True)
+                    AjouterCommande("Tout désélectionner", "Clear selection", Sub() DecocherToutesFactures(), True)
                     AjouterCommande("Régler la sélection", "Pay selected", Sub() ReglerFacturesCochees(), False)
                 End If
                 ' The per-bill e-banking PDF is offered in "Ajouter une facture" but not in

@@ -81,7 +81,7 @@ Partial Public NotInheritable Class PanneauFactures
     ''' <summary>
     ''' This clears every ticked bill, including those hidden by the current view.
     ''' </summary>
-    Private Sub DecochertoutesFactures()
+    Private Sub DecocherToutesFactures()
         facturesCochees.Clear()
         AfficherLignes()
     End Sub
