@@ -190,7 +190,7 @@ Partial Public NotInheritable Class PanneauFactures
 
     ' The search bar (row 0, 73 px at least) and the command row (row 1, 66 px at least) grow to
     ' their wrapped content.
-    Private Sub AlignerBarreRechercheSimulee()
+    Private Sub AlignerBarreRecherche()
         AgencementActions.Ajuster(TryCast(recherche.Parent, FlowLayoutPanel), TryCast(recherche.Parent?.Parent, TableLayoutPanel), 0, 73)
     End Sub
 
@@ -218,8 +218,8 @@ Partial Public NotInheritable Class PanneauFactures
         racine.RowStyles.Add(New RowStyle(SizeType.Absolute, 55))
         Controls.Add(racine)
 
-        Dim fenetreTri As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .WrapContents = True}
-        fenetreTri.AutoScroll = False
+        Dim barreRecherche As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .WrapContents = True}
+        barreRecherche.AutoScroll = False
         recherche.Width = 390
         recherche.DefinirIndice(L("Rechercher : nom, numéro, montant, référence...", "Search: name, number, amount, reference..."))
         recherche.Margin = New Padding(3, 11, 14, 6)
@@ -237,12 +237,12 @@ Partial Public NotInheritable Class PanneauFactures
         ' This is set before the SelectedIndexChanged handler is attached, so it does not trigger
         ' a display pass during construction.
         filtre.SelectedIndex = 0
-        fenetreTri.Controls.Add(recherche)
-        fenetreTri.Controls.Add(filtre)
-        fenetreTri.Controls.Add(Bouton(L("Actualiser", "Refresh"), Sub() Actualiser(), True))
+        barreRecherche.Controls.Add(recherche)
+        barreRecherche.Controls.Add(filtre)
+        barreRecherche.Controls.Add(Bouton(L("Actualiser", "Refresh"), Sub() Actualiser(), True))
         AddHandler recherche.TextChanged, Sub(sender, args) AfficherLignes()
         AddHandler filtre.SelectedIndexChanged, Sub(sender, args) AfficherLignes()
-        racine.Controls.Add(fenetreTri, 0, 0)
+        racine.Controls.Add(barreRecherche, 0, 0)
 
         commandes.Dock = DockStyle.Fill
         commandes.WrapContents = True
@@ -251,9 +251,9 @@ Partial Public NotInheritable Class PanneauFactures
         racine.Controls.Add(commandes, 0, 1)
         DefinirCommandes()
         ' Alignment runs on handle creation for the first layout and on every resize after that.
-        AddHandler fenetreTri.SizeChanged, Sub(sender, args) AlignerBarreRechercheSimulee()
+        AddHandler barreRecherche.SizeChanged, Sub(sender, args) AlignerBarreRecherche()
         AddHandler commandes.SizeChanged, Sub(sender, args) AlignerCommandesSecondaires()
-        AddHandler fenetreTri.HandleCreated, Sub(sender, args) AlignerBarreRechercheSimulee()
+        AddHandler barreRecherche.HandleCreated, Sub(sender, args) AlignerBarreRecherche()
         AddHandler commandes.HandleCreated, Sub(sender, args) AlignerCommandesSecondaires()
 
         ' La grille principale garde la structure habituelle de l'application,
