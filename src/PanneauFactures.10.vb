@@ -53,9 +53,9 @@ Partial Public NotInheritable Class PanneauFactures
                 dialogue.FileName = "PaiementsPro_" & DateTime.Today.ToString("yyyyMMdd") & If(excel, ".xlsx", ".pdf")
                 If dialogue.ShowDialog(FindForm()) = DialogResult.OK Then
                     If excel Then
-                        RapportsBureautiques.CreerExcel(dialogue.FileName, L(rubrique.Titre, rubrique.Titre), colonnes, lignes, anglais)
+                        RapportsBureautiques.CreerExcel(dialogue.FileName, rubrique.Titre, colonnes, lignes, anglais)
                     Else
-                        RapportsBureautiques.CreerPdf(dialogue.FileName, L(rubrique.Titre, rubrique.Titre), colonnes, lignes, anglais)
+                        RapportsBureautiques.CreerPdf(dialogue.FileName, rubrique.Titre, colonnes, lignes, anglais)
                     End If
                 End If
             End Using
@@ -200,13 +200,13 @@ Partial Public NotInheritable Class PanneauFactures
                 .ColumnHeadersHeight = 42,
                 .ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
             }
-            ' The column order must match the values passed to Rows.Add in historiqueRapide, and
+            ' The column order must match the values passed to Rows.Add in remplirHistorique, and
             ' column 2 must stay the type.
             historique.Columns.AddRange(New DataGridViewColumn() {New DataGridViewTextBoxColumn() With {.Name = "DateCreation", .HeaderText = L("Créé le", "Created"), .FillWeight = 105.0F, .SortMode = DataGridViewColumnSortMode.NotSortable}, New DataGridViewTextBoxColumn() With {.Name = "MoisPaiement", .HeaderText = L("Mois des paiements", "Payment month"), .FillWeight = 105.0F, .SortMode = DataGridViewColumnSortMode.NotSortable}, New DataGridViewTextBoxColumn() With {.Name = "TypeDocument", .HeaderText = L("Type", "Type"), .FillWeight = 105.0F, .SortMode = DataGridViewColumnSortMode.NotSortable}, New DataGridViewTextBoxColumn() With {.Name = "NomFichier", .HeaderText = L("Fichier PDF", "PDF file"), .FillWeight = 260.0F, .SortMode = DataGridViewColumnSortMode.NotSortable}})
-            Dim historiqueAnalyse As Boolean = False
+            Dim enRemplissage As Boolean = False
             ' It starts as Nothing because the month handler can be wired before it is assigned,
             ' hence the ?.Invoke there.
-            Dim historiqueRapide As Action = Nothing
+            Dim remplirHistorique As Action = Nothing
             Dim archives As List(Of PdfPrepareArchive)
 
             Dim boutonsEtatPdf = New FlowLayoutPanel() With {
@@ -249,10 +249,10 @@ Partial Public NotInheritable Class PanneauFactures
             archives = New List(Of PdfPrepareArchive)()
             Dim chargementFiltres As Boolean = False
 
-            historiqueRapide = Sub()
+            remplirHistorique = Sub()
                                    ' While set, both filter handlers return, so a selection change
                                    ' during the rebuild cannot start a second rebuild.
-                                   historiqueAnalyse = True
+                                   enRemplissage = True
                                    historique.Rows.Clear()
                                    ' The year items are Integers, so their text always parses.
                                    ' With nothing selected, the current year is used.
@@ -269,7 +269,7 @@ Partial Public NotInheritable Class PanneauFactures
                                    For Each archive In archives.Where(Function(f) f.DateCreation.Year = baseAnnee AndAlso (attendu.Length = 0 OrElse f.DateCreation.ToString("yyyy-MM", CultureInfo.InvariantCulture) = attendu)).OrderByDescending(Function(f) f.MoisPaiement).ThenByDescending(Function(f) f.DateCreation)
                                        historique.Rows.Add(AfficherDateHeureRapide(archive.DateCreation), AfficherMoisPaiement(archive.MoisPaiement), archive.TypeDocument, Path.GetFileName(archive.Chemin))
                                    Next
-                                   historiqueAnalyse = False
+                                   enRemplissage = False
                                End Sub
 
             Dim rafraichir As Action = Sub()
@@ -327,11 +327,11 @@ Partial Public NotInheritable Class PanneauFactures
                                            anneeFiltre.SelectedItem = baseAnnee
                                            chargementFiltres = False
 
-                                           historiqueRapide()
+                                           remplirHistorique()
                                        End Sub
 
             AddHandler anneeFiltre.SelectedIndexChanged, Sub(s, e)
-                                                             If historiqueAnalyse OrElse chargementFiltres Then Return
+                                                             If enRemplissage OrElse chargementFiltres Then Return
                                                              If anneeFiltre.SelectedItem Is Nothing Then Return
                                                              ' The choice is kept in Tag because the rescan
                                                              ' clears the items and loses the selection.
@@ -339,12 +339,12 @@ Partial Public NotInheritable Class PanneauFactures
                                                              rafraichir()
                                                          End Sub
             AddHandler moisFiltre.SelectedIndexChanged, Sub(s, e)
-                                                            If historiqueAnalyse Then Return
+                                                            If enRemplissage Then Return
                                                             moisFiltre.Tag = If(moisFiltre.SelectedIndex <= 0, "0", moisFiltre.SelectedIndex.ToString())
                                                             ' A month change only re-filters the list already in
                                                             ' memory. A year change rescans the folder because
                                                             ' the year feeds the file-name parsing.
-                                                            historiqueRapide?.Invoke()
+                                                            remplirHistorique?.Invoke()
                                                         End Sub
 
             Dim ouvrirSelection As Action = Sub()
