@@ -5,12 +5,12 @@ Partial Public NotInheritable Class PanneauFactures
     Private taxesGroupe, facturesGroupe As TableLayoutPanel, avertissementFiscauxGroupe, avertissementFacturesGroupe As FlowLayoutPanel
 
     Private Sub AgrandirTablesGroupe()
-        For gridGroupe As Integer = 0 To 1
-            ' Declared inside the loop, table and flow are new on each pass, so each handler keeps
-            ' its own pair.
-            Dim table = If(gridGroupe = 0, taxesGroupe, facturesGroupe)
-            Dim flow = If(gridGroupe = 0, avertissementFiscauxGroupe, avertissementFacturesGroupe)
-            AddHandler flow.Resize, Sub(sender, args) AgencementActions.Ajuster(flow, table, 0, 73)
+        For i As Integer = 0 To 1
+            ' Declared inside the loop, table and avertissement are new on each pass, so each handler
+            ' keeps its own pair.
+            Dim table = If(i = 0, taxesGroupe, facturesGroupe)
+            Dim avertissement = If(i = 0, avertissementFiscauxGroupe, avertissementFacturesGroupe)
+            AddHandler avertissement.Resize, Sub(sender, args) AgencementActions.Ajuster(avertissement, table, 0, 73)
             AddHandler table.Resize, Sub(sender, args) AgencementActions.Ajuster(commandes, table, 1, 66)
         Next
     End Sub
@@ -22,7 +22,7 @@ Partial Public NotInheritable Class PanneauFactures
                                      Try
                                          action()
                                      Catch ex As Exception
-                                         MessageBox.Show(If(anglais, New Traductions().T(ex.Message, "en"), ex.Message), L("Opération impossible", "Action unavailable"), MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                                         MessageBox.Show(If(anglais, traducteur.T(ex.Message, "en"), ex.Message), L("Opération impossible", "Action unavailable"), MessageBoxButtons.OK, MessageBoxIcon.Stop)
                                      End Try
                                  End Sub
     End Sub
