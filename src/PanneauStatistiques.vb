@@ -649,13 +649,13 @@ Public NotInheritable Class PanneauStatistiques
                 Throw New InvalidOperationException(L("La date de début doit précéder la date de fin.", "Start date must not be after end date."))
             End If
             ' Filtered by currency and account, with internal transfers dropped, but not yet by
-            ' date. Despite the name, it still holds income as well as spending.
-            Dim toutesDepenses = MouvementsFiltres()
+            ' date. It holds income as well as spending.
+            Dim tousMouvements = MouvementsFiltres()
             Dim series As New List(Of GraphiqueStatistiques.PointStat)()
             Dim de = debut.Value.Date
             Dim jusque = fin.Value.Date
             ' Both bounds are inclusive, and de and jusque carry no time of day.
-            Dim mouvements = toutesDepenses.Where(Function(m) m.DateOperation >= de AndAlso m.DateOperation <= jusque).ToList()
+            Dim mouvements = tousMouvements.Where(Function(m) m.DateOperation >= de AndAlso m.DateOperation <= jusque).ToList()
             Dim note As String = ""
             Dim tableau As DataTable
             Select Case rubrique.Titre
@@ -670,7 +670,7 @@ Public NotInheritable Class PanneauStatistiques
                 Case "Comparaison annuelle"
                     ' The yearly comparison takes the movements before the date cut, because it
                     ' selects its data by the two chosen years rather than by the pickers.
-                    tableau = RapportAnnees(toutesDepenses, series, note)
+                    tableau = RapportAnnees(tousMouvements, series, note)
                 Case "Ponctualité des paiements"
                     tableau = RapportPonctualite(de, jusque, series, note)
                 Case Else
@@ -997,13 +997,13 @@ Public NotInheritable Class PanneauStatistiques
         ' Every refresh sets derniereTable, including a failed one, which stores an empty table.
         If derniereTable Is Nothing Then Throw New InvalidOperationException(L("Aucune donnée à exporter.", "No data to export."))
         Dim extension = If(excel, "xlsx", "pdf")
-        Using selection As New SaveFileDialog()
-            selection.Title = L("Exporter les statistiques", "Export statistics")
-            selection.Filter = If(excel, "Excel (*.xlsx)|*.xlsx", "PDF (*.pdf)|*.pdf")
-            selection.DefaultExt = extension
+        Using dialogue As New SaveFileDialog()
+            dialogue.Title = L("Exporter les statistiques", "Export statistics")
+            dialogue.Filter = If(excel, "Excel (*.xlsx)|*.xlsx", "PDF (*.pdf)|*.pdf")
+            dialogue.DefaultExt = extension
             ' The timestamp gives repeated exports distinct default names.
-            selection.FileName = "PaiementsPro_Statistiques_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & "." & extension
-            If selection.ShowDialog(FindForm()) <> DialogResult.OK Then Exit Sub
+            dialogue.FileName = "PaiementsPro_Statistiques_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & "." & extension
+            If dialogue.ShowDialog(FindForm()) <> DialogResult.OK Then Exit Sub
             Dim columns = derniereTable.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
             Dim lignes As New List(Of List(Of String))()
             For Each row As DataRow In derniereTable.Rows
@@ -1016,11 +1016,11 @@ Public NotInheritable Class PanneauStatistiques
             ' instead.
             If rubrique.Titre = "Comparaison annuelle" Then titre = rubrique.Titre & " · " & annee1.Value.ToString(CultureInfo.InvariantCulture) & " / " & annee2.Value.ToString(CultureInfo.InvariantCulture) & " · " & Devise()
             If excel Then
-                RapportsBureautiques.CreerExcel(selection.FileName, titre, columns, lignes, anglais)
+                RapportsBureautiques.CreerExcel(dialogue.FileName, titre, columns, lignes, anglais)
             Else
-                RapportsBureautiques.CreerPdf(selection.FileName, titre, columns, lignes, anglais)
+                RapportsBureautiques.CreerPdf(dialogue.FileName, titre, columns, lignes, anglais)
             End If
-            MessageBox.Show(L("Rapport créé : ", "Report created: ") & selection.FileName, "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(L("Rapport créé : ", "Report created: ") & dialogue.FileName, "Paiements Pro", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Using
     End Sub
 End Class
