@@ -107,8 +107,8 @@ Public Class PanneauBanque
     ''' and year must match today.
     ''' </summary>
     Private Shared Function DateCeMoisBanque(texte As String) As Boolean
-        Dim date_parsee As Date
-        Return DateTime.TryParseExact(texte, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, date_parsee) AndAlso date_parsee.Month = DateTime.Today.Month AndAlso date_parsee.Year = DateTime.Today.Year
+        Dim dateLue As Date
+        Return DateTime.TryParseExact(texte, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dateLue) AndAlso dateLue.Month = DateTime.Today.Month AndAlso dateLue.Year = DateTime.Today.Year
     End Function
     ''' <summary>
     ''' Counts only the rows currently bound to the grid. When the all-accounts box is unticked, the
@@ -116,11 +116,11 @@ Public Class PanneauBanque
     ''' exactly "Oui" or "Non".
     ''' </summary>
     Private Sub ActualiserIndicateursPro()
-        Dim table_affichee = TryCast(grille.DataSource, DataTable)
-        If table_affichee Is Nothing Then
+        Dim tableAffichee = TryCast(grille.DataSource, DataTable)
+        If tableAffichee Is Nothing Then
             Return
         End If
-        Dim lignes = table_affichee.Rows.Cast(Of DataRow)().ToArray()
+        Dim lignes = tableAffichee.Rows.Cast(Of DataRow)().ToArray()
         Dim indicateur2 = 0
         Dim indicateur3 = 0
         Dim indicateur4 = 0
@@ -274,7 +274,7 @@ Public Class PanneauBanque
                 devise = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 100} : devise.Items.AddRange({"CHF", "EUR", "USD", "GBP"}) : devise.SelectedIndex = 0
                 ' The saved currency is applied only if it is one of the four listed codes;
                 ' otherwise CHF, index 0, stays selected.
-                Dim deviseEnregistrée = baseApp.LirePreference("reglage_devise", "CHF") : Dim indexDevise = devise.FindStringExact(deviseEnregistrée) : If indexDevise >= 0 Then devise.SelectedIndex = indexDevise
+                Dim deviseEnregistree = baseApp.LirePreference("reglage_devise", "CHF") : Dim indexDevise = devise.FindStringExact(deviseEnregistree) : If indexDevise >= 0 Then devise.SelectedIndex = indexDevise
                 montant = ChoisirMontant(True) : dateSaisie = New DateTimePicker With {.Format = DateTimePickerFormat.Short, .Width = 155}
                 saisie.Controls.Add(Champ(L("Nom du compte *","Account name *"), libelle, 205)) : saisie.Controls.Add(Champ(L("Établissement","Bank"), banque, 190)) : saisie.Controls.Add(Champ("IBAN", iban, 230)) : saisie.Controls.Add(Champ(L("Devise","Currency"), devise, 108)) : saisie.Controls.Add(Champ(L("Solde de départ","Opening balance"), montant, 165)) : saisie.Controls.Add(Champ(L("Date du solde initial","Opening balance date"), dateSaisie, 176))
                 entete.Controls.Add(Bouton(L("Enregistrer le compte","Save account"), AddressOf EnregistrerCompte)) : entete.Controls.Add(Bouton(L("Modifier le compte","Edit account"), AddressOf ModifierCompte, True)) : entete.Controls.Add(Bouton(L("Supprimer le compte","Delete account"), AddressOf SupprimerCompteSelectionne, True)) : entete.Controls.Add(Bouton(L("Désactiver","Deactivate"), AddressOf DesactiverCompte, True)) : entete.Controls.Add(Bouton(L("Réactiver","Reactivate"), AddressOf ReactiverCompte, True)) : entete.Controls.Add(Bouton(L("Nouveau","New"), AddressOf OuvrirNouvelleFicheCompte, True)) : entete.Controls.Add(Bouton(L("Importer anciens comptes","Import previous accounts"), AddressOf ImporterAnciensComptes, True))
@@ -648,35 +648,35 @@ Public Class PanneauBanque
             Next
         Next
         If fiches.Count = 0 Then Throw New InvalidOperationException(L("Aucune fiche avec un montant positif n'est disponible. Saisissez d'abord la facture ou le revenu dans le menu correspondant.","No record with a positive amount was found. Enter a bill or income record first."))
-        Using choix As New Form With {.Text = L("Choisir une fiche à comptabiliser", "Select a record to post"), .StartPosition = FormStartPosition.CenterParent, .ClientSize = New Size(740, 265), .MinimumSize = New Size(670, 290), .FormBorderStyle = FormBorderStyle.FixedDialog, .MaximizeBox = False, .MinimizeBox = False}
-            choix.AutoScaleMode = AutoScaleMode.Dpi : choix.Font = New Font("Segoe UI", 11)
+        Using fenetre As New Form With {.Text = L("Choisir une fiche à comptabiliser", "Select a record to post"), .StartPosition = FormStartPosition.CenterParent, .ClientSize = New Size(740, 265), .MinimumSize = New Size(670, 290), .FormBorderStyle = FormBorderStyle.FixedDialog, .MaximizeBox = False, .MinimizeBox = False}
+            fenetre.AutoScaleMode = AutoScaleMode.Dpi : fenetre.Font = New Font("Segoe UI", 11)
             Dim tableau As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 4, .Padding = New Padding(22, 18, 22, 18)}
-            tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 50)) : tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 58)) : tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 64)) : tableau.RowStyles.Add(New RowStyle(SizeType.Percent, 100)) : choix.Controls.Add(tableau)
+            tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 50)) : tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 58)) : tableau.RowStyles.Add(New RowStyle(SizeType.Absolute, 64)) : tableau.RowStyles.Add(New RowStyle(SizeType.Percent, 100)) : fenetre.Controls.Add(tableau)
             tableau.Controls.Add(New Label With {.Text = L("Facture ou revenu à enregistrer dans le journal :","Bill or income to post in the ledger:"), .Dock = DockStyle.Fill, .ForeColor = bleu, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft}, 0, 0)
-            Dim fiche As New ComboBox With {.Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList}
-            For Each f In fiches : fiche.Items.Add(f.Value) : Next
-            fiche.SelectedIndex = 0 : tableau.Controls.Add(fiche, 0, 1)
-            Dim date_comptable As New DateTimePicker With {.Format = DateTimePickerFormat.Short, .Width = 185, .Height = 38, .Margin = New Padding(0,5,24,5)}
+            Dim choixFiche As New ComboBox With {.Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList}
+            For Each f In fiches : choixFiche.Items.Add(f.Value) : Next
+            choixFiche.SelectedIndex = 0 : tableau.Controls.Add(choixFiche, 0, 1)
+            Dim dateComptable As New DateTimePicker With {.Format = DateTimePickerFormat.Short, .Width = 185, .Height = 38, .Margin = New Padding(0,5,24,5)}
             Dim montantFactureSelectionnee As New NumericUpDown With {.DecimalPlaces = 2, .Minimum = 0, .Maximum = 999999999, .ThousandsSeparator = True, .Width = 185, .Height = 38, .Margin = New Padding(0,5,0,5)}
-            AddHandler fiche.SelectedIndexChanged, Sub()
+            AddHandler choixFiche.SelectedIndexChanged, Sub()
                                                        ' Pre-filled with the remaining amount of the
                                                        ' record. The user may change it, but the control
                                                        ' does not go below 0.
-                                                       If fiche.SelectedIndex >= 0 Then montantFactureSelectionnee.Value = depot.ResteFiche(types(fiche.SelectedIndex), fiches(fiche.SelectedIndex).Key)
+                                                       If choixFiche.SelectedIndex >= 0 Then montantFactureSelectionnee.Value = depot.ResteFiche(types(choixFiche.SelectedIndex), fiches(choixFiche.SelectedIndex).Key)
                                                    End Sub
             montantFactureSelectionnee.Value = depot.ResteFiche(types(0), fiches(0).Key)
-            Dim rangéeMontant As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False}
-            rangéeMontant.Controls.Add(date_comptable)
-            rangéeMontant.Controls.Add(New Label With {.Text = L("Versement : ", "Payment: "), .AutoSize = True, .Margin = New Padding(0,10,6,0)})
-            rangéeMontant.Controls.Add(montantFactureSelectionnee)
-            tableau.Controls.Add(rangéeMontant, 0, 2)
+            Dim rangeeMontant As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False}
+            rangeeMontant.Controls.Add(dateComptable)
+            rangeeMontant.Controls.Add(New Label With {.Text = L("Versement : ", "Payment: "), .AutoSize = True, .Margin = New Padding(0,10,6,0)})
+            rangeeMontant.Controls.Add(montantFactureSelectionnee)
+            tableau.Controls.Add(rangeeMontant, 0, 2)
             Dim valider As New Button With {.Text = L("Enregistrer l'opération", "Post transaction"), .DialogResult = DialogResult.OK, .Width = 300, .Height = 50, .Dock = DockStyle.Right, .BackColor = bleu, .ForeColor = Color.White, .Font = New Font("Segoe UI", 11, FontStyle.Bold)}
-            tableau.Controls.Add(valider, 0, 3) : choix.AcceptButton = valider
+            tableau.Controls.Add(valider, 0, 3) : fenetre.AcceptButton = valider
             ' Closing the window any other way than through the button returns Cancel, so nothing
             ' is posted.
-            If choix.ShowDialog(Me) <> DialogResult.OK OrElse fiche.SelectedIndex < 0 Then Return
+            If fenetre.ShowDialog(Me) <> DialogResult.OK OrElse choixFiche.SelectedIndex < 0 Then Return
             If MessageBox.Show(L("Enregistrer ce versement ? Une facture passera en statut Partiellement payé ou Payé selon le reste dû. Aucun virement n'est exécuté.","Post this amount? A bill will become Partially paid or Paid according to its balance. No real bank transfer is executed."), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
-            depot.ComptabiliserFiche(types(fiche.SelectedIndex), fiches(fiche.SelectedIndex).Key, compteChoisi, date_comptable.Value.Date, montantFactureSelectionnee.Value)
+            depot.ComptabiliserFiche(types(choixFiche.SelectedIndex), fiches(choixFiche.SelectedIndex).Key, compteChoisi, dateComptable.Value.Date, montantFactureSelectionnee.Value)
         End Using
         ' Placed after the Using block so that it runs only once posting has happened. The early
         ' Returns above skip both the refresh and the message.
@@ -857,8 +857,8 @@ Public Class PanneauBanque
         If Not String.Equals(entreeA, entreeB, StringComparison.Ordinal) OrElse Not String.Equals(sortieA, sortieB, StringComparison.Ordinal) Then Throw New InvalidOperationException(L("Les montants ou leur sens (entrée/sortie) sont différents : rapprochement refusé.","Amounts or direction (money in/out) differ: matching refused."))
         ' SelectedRows does not follow the order in which the user clicked, so which row is the
         ' imported one is decided by Origine, not by position.
-        Dim ligneImportée = If(aEstImporte, ligneA, ligneB), ligneExistante = If(aEstImporte, ligneB, ligneA)
-        Dim idImporte = Convert.ToInt64(ligneImportée.Cells("ID").Value, Globalization.CultureInfo.InvariantCulture), idExistant = Convert.ToInt64(ligneExistante.Cells("ID").Value, Globalization.CultureInfo.InvariantCulture)
+        Dim ligneImportee = If(aEstImporte, ligneA, ligneB), ligneExistante = If(aEstImporte, ligneB, ligneA)
+        Dim idImporte = Convert.ToInt64(ligneImportee.Cells("ID").Value, Globalization.CultureInfo.InvariantCulture), idExistant = Convert.ToInt64(ligneExistante.Cells("ID").Value, Globalization.CultureInfo.InvariantCulture)
         If MessageBox.Show(L("Rapprocher ces deux écritures du compte ", "Match these two entries in account ") & compteA & " ?" & Environment.NewLine & L("La ligne importée ne comptera plus une deuxième fois dans le solde. Les deux lignes resteront visibles pour l'historique.", "The imported entry will no longer be counted twice in the balance. Both rows will remain visible in the history."), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
             depot.Rapprocher(idImporte, idExistant)
             Rafraichir()
