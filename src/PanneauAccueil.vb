@@ -572,25 +572,25 @@ Public NotInheritable Class PanneauAccueil
                 ' Invoices and tasks due on or before the chosen day are merged, so overdue items
                 ' carry forward until they are paid or completed.
                 Dim taches = ToutesTaches().Where(Function(f) f.DateLimite <= jour AndAlso Not f.Statut.Equals("Terminée", StringComparison.OrdinalIgnoreCase)).ToList()
-                Dim taches_ = echeances.Concat(taches).ToList()
+                Dim aTraiter = echeances.Concat(taches).ToList()
                 If filtrePriorite.SelectedIndex > 0 Then
                     ' Indexed by the filter's SelectedIndex. Entry 0 is never used, because index
                     ' 0 means all priorities.
                     Dim priorites() As String = {"", "Haute", "Normale", "Faible"}
                     Dim priorite = priorites(filtrePriorite.SelectedIndex)
                     ' An empty priority counts as Normale, matching what the grid shows for it.
-                    taches_ = taches_.Where(Function(f) (If(f.Priorite.Length = 0, "Normale", f.Priorite)) = priorite).ToList()
+                    aTraiter = aTraiter.Where(Function(f) (If(f.Priorite.Length = 0, "Normale", f.Priorite)) = priorite).ToList()
                 End If
-                Dim recherche_ As String = recherche.Text.Trim()
-                If recherche_.Length > 0 Then taches_ = taches_.Where(Function(f) (f.Libelle & " " & f.Beneficiaire).IndexOf(recherche_, StringComparison.CurrentCultureIgnoreCase) >= 0).ToList()
+                Dim texteRecherche As String = recherche.Text.Trim()
+                If texteRecherche.Length > 0 Then aTraiter = aTraiter.Where(Function(f) (f.Libelle & " " & f.Beneficiaire).IndexOf(texteRecherche, StringComparison.CurrentCultureIgnoreCase) >= 0).ToList()
 
-                Carte(0, L("À traiter", "To handle"), taches_.Count.ToString(CultureInfo.InvariantCulture))
-                Carte(1, L("Factures", "Bills"), taches_.Where(Function(f) f.Nature = "Facture").Count().ToString(CultureInfo.InvariantCulture))
-                Carte(2, L("Tâches", "Tasks"), taches_.Where(Function(f) f.Nature = "Tâche").Count().ToString(CultureInfo.InvariantCulture))
+                Carte(0, L("À traiter", "To handle"), aTraiter.Count.ToString(CultureInfo.InvariantCulture))
+                Carte(1, L("Factures", "Bills"), aTraiter.Where(Function(f) f.Nature = "Facture").Count().ToString(CultureInfo.InvariantCulture))
+                Carte(2, L("Tâches", "Tasks"), aTraiter.Where(Function(f) f.Nature = "Tâche").Count().ToString(CultureInfo.InvariantCulture))
                 ' Overdue is measured against the chosen day, not today.
-                Carte(3, L("En retard", "Overdue"), taches_.Where(Function(f) f.DateLimite < jour).Count().ToString(CultureInfo.InvariantCulture))
+                Carte(3, L("En retard", "Overdue"), aTraiter.Where(Function(f) f.DateLimite < jour).Count().ToString(CultureInfo.InvariantCulture))
                 InitialiserColonnes(L("Type", "Type"), L("Tâche / facture", "Task / bill"), L("Date limite", "Due date"), L("Importance", "Priority"), L("État", "Status"))
-                For Each f In taches_.OrderBy(Function(x) x.DateLimite)
+                For Each f In aTraiter.OrderBy(Function(x) x.DateLimite)
                     Dim priorite = If(f.Priorite.Length > 0, f.Priorite, "Normale")
                     If anglais Then
                         ' Only the known French values are translated. Any other stored text is
@@ -675,9 +675,9 @@ Public NotInheritable Class PanneauAccueil
                 panneau.Controls.Add(New Label() With {.Text = L("Versement :", "Payment:"), .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, 2)
                 panneau.Controls.Add(montant, 1, 2)
 
-                Dim date_ As New DateTimePicker() With {.Format = DateTimePickerFormat.Short, .Dock = DockStyle.Fill}
+                Dim datePaiement As New DateTimePicker() With {.Format = DateTimePickerFormat.Short, .Dock = DockStyle.Fill}
                 panneau.Controls.Add(New Label() With {.Text = L("Date du paiement :", "Payment date:"), .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft}, 0, 3)
-                panneau.Controls.Add(date_, 1, 3)
+                panneau.Controls.Add(datePaiement, 1, 3)
 
                 Dim valider As New Button() With {.Text = L("Confirmer le règlement", "Confirm payment"), .Width = 260, .Height = 49, .DialogResult = DialogResult.OK, .Dock = DockStyle.Right, .BackColor = bleu, .ForeColor = Color.White}
                 panneau.Controls.Add(valider, 1, 4) : fenetre.AcceptButton = valider
@@ -685,7 +685,7 @@ Public NotInheritable Class PanneauAccueil
                 If MessageBox.Show(L("Confirmer ce débit dans le journal bancaire local ? Aucun paiement n'est envoyé à la banque.", "Record this debit in the local bank ledger? No payment is sent to the bank."), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
                 ' Runs only after both the dialog and the Yes/No confirmation. Either cancel
                 ' returns before the ledger is touched and before Actualiser.
-                banque.ComptabiliserFiche(item.Source, item.Id, comptes(comptesListe.SelectedIndex).Key, date_.Value.Date, montant.Value)
+                banque.ComptabiliserFiche(item.Source, item.Id, comptes(comptesListe.SelectedIndex).Key, datePaiement.Value.Date, montant.Value)
             End Using
         End Using
         Actualiser()
@@ -779,9 +779,9 @@ Public NotInheritable Class PanneauAccueil
                 ' The key lookup uses the same order in which ToutesFactures reads the due date.
                 ' Writing to the first key present, or to "Date d’échéance" when none is present,
                 ' keeps the new date first in that order, so it is the one read back.
-                Dim clé = datesFacture.FirstOrDefault(Function(k) valeurs.ContainsKey(k))
-                If String.IsNullOrWhiteSpace(clé) Then clé = "Date d’échéance"
-                valeurs(clé) = nouvelleDate.Value.Date.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+                Dim cle = datesFacture.FirstOrDefault(Function(k) valeurs.ContainsKey(k))
+                If String.IsNullOrWhiteSpace(cle) Then cle = "Date d’échéance"
+                valeurs(cle) = nouvelleDate.Value.Date.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
             End If
             baseLocale.Enregistrer(item.Source, valeurs, item.Id)
         End Using
