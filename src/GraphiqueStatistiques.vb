@@ -27,15 +27,15 @@ Public NotInheritable Class GraphiqueStatistiques
         Using police = New Font("Segoe UI", 8.2)
             ' The legend sits 290 px from the right edge, but never left of x = 150.
             Dim zoneLegende = Math.Max(150, Width - 290)
-            Using b1 = New SolidBrush(Color.FromArgb(5, 118, 214))
-                Using b2 = New SolidBrush(Color.FromArgb(49, 176, 147))
+            Using pinceauSerie1 = New SolidBrush(Color.FromArgb(5, 118, 214))
+                Using pinceauSerie2 = New SolidBrush(Color.FromArgb(49, 176, 147))
                     If Serie1.Length > 0 Then
-                        g.FillRectangle(b1, zoneLegende, 13, 10, 10)
+                        g.FillRectangle(pinceauSerie1, zoneLegende, 13, 10, 10)
                         g.DrawString(Serie1, police, Brushes.DimGray, zoneLegende + 14, 10)
                     End If
 
                     If Serie2.Length > 0 Then
-                        g.FillRectangle(b2, zoneLegende + 135, 13, 10, 10)
+                        g.FillRectangle(pinceauSerie2, zoneLegende + 135, 13, 10, 10)
                         g.DrawString(Serie2, police, Brushes.DimGray, zoneLegende + 149, 10)
                     End If
                 End Using
@@ -76,21 +76,21 @@ Public NotInheritable Class GraphiqueStatistiques
             Dim h1 = CSng(Math.Abs(p.Valeur1) / valeurMax) * zoneHauteur
             Dim h2 = CSng(Math.Abs(p.Valeur2) / valeurMax) * zoneHauteur
 
-            Using b1 = New SolidBrush(Color.FromArgb(5, 118, 214))
-                Using b2 = New SolidBrush(Color.FromArgb(49, 176, 147))
+            Using pinceauSerie1 = New SolidBrush(Color.FromArgb(5, 118, 214))
+                Using pinceauSerie2 = New SolidBrush(Color.FromArgb(49, 176, 147))
                     If p.Valeur1 < 0 Then
-                        Using b1N = New SolidBrush(Color.FromArgb(209, 74, 76))
-                            g.FillRectangle(b1N, centre - largeurBarre - 1, bas - h1, largeurBarre, h1)
+                        Using pinceauNegatif1 = New SolidBrush(Color.FromArgb(209, 74, 76))
+                            g.FillRectangle(pinceauNegatif1, centre - largeurBarre - 1, bas - h1, largeurBarre, h1)
                         End Using
                     Else
-                        g.FillRectangle(b1, centre - largeurBarre - 1, bas - h1, largeurBarre, h1)
+                        g.FillRectangle(pinceauSerie1, centre - largeurBarre - 1, bas - h1, largeurBarre, h1)
                     End If
                     If p.Valeur2 < 0 Then
-                        Using b2N = New SolidBrush(Color.FromArgb(209, 74, 76))
-                            g.FillRectangle(b2N, centre + 1, bas - h2, largeurBarre, h2)
+                        Using pinceauNegatif2 = New SolidBrush(Color.FromArgb(209, 74, 76))
+                            g.FillRectangle(pinceauNegatif2, centre + 1, bas - h2, largeurBarre, h2)
                         End Using
                     Else
-                        g.FillRectangle(b2, centre + 1, bas - h2, largeurBarre, h2)
+                        g.FillRectangle(pinceauSerie2, centre + 1, bas - h2, largeurBarre, h2)
                     End If
                 End Using
             End Using
