@@ -741,22 +741,22 @@ Partial Public NotInheritable Class BanqueLocale
         Dim settings As New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit, .XmlResolver = Nothing, .MaxCharactersInDocument = 30000000}
         Using r = XmlReader.Create(chemin, settings) : doc = XDocument.Load(r) : End Using
         Dim entrees = doc.Descendants().Where(Function(x) x.Name.LocalName = "Ntry").ToList(), dejaVues As New Dictionary(Of String, Integer)
-        For Each e In entrees
+        For Each entree In entrees
             ' Amt must be a direct child of Ntry, and entries without it are skipped.
-            Dim i = e.Elements().FirstOrDefault(Function(x) x.Name.LocalName = "Amt") : If i Is Nothing Then Continue For
-            Dim ccy = i.Attribute("Ccy") : If ccy IsNot Nothing AndAlso Not String.Equals(ccy.Value, deviseCompte, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Devise du relevé (" & ccy.Value & ") différente de celle du compte (" & deviseCompte & ").")
-            Dim montant = NombreValide(i.Value)
+            Dim montantXml = entree.Elements().FirstOrDefault(Function(x) x.Name.LocalName = "Amt") : If montantXml Is Nothing Then Continue For
+            Dim ccy = montantXml.Attribute("Ccy") : If ccy IsNot Nothing AndAlso Not String.Equals(ccy.Value, deviseCompte, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidOperationException("Devise du relevé (" & ccy.Value & ") différente de celle du compte (" & deviseCompte & ").")
+            Dim montant = NombreValide(montantXml.Value)
             ' "DBIT" forces the amount negative, and any other indicator keeps the parsed value.
             ' Zero amounts are kept here, unlike in LireCSV.
-            If e.Elements().FirstOrDefault(Function(x) x.Name.LocalName = "CdtDbtInd")?.Value = "DBIT" Then montant = -Math.Abs(montant)
+            If entree.Elements().FirstOrDefault(Function(x) x.Name.LocalName = "CdtDbtInd")?.Value = "DBIT" Then montant = -Math.Abs(montant)
             ' BookgDt/Dt is mandatory; one entry without it aborts the whole file.
-            Dim ds = If(e.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "BookgDt")?.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Dt")?.Value, "") : If ds.Length = 0 Then Throw New FormatException("Date d'écriture manquante dans le fichier camt.")
-            Dim jour = DateValide(ds)
-            Dim refNode = e.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "AcctSvcrRef")
+            Dim texteDate = If(entree.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "BookgDt")?.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Dt")?.Value, "") : If texteDate.Length = 0 Then Throw New FormatException("Date d'écriture manquante dans le fichier camt.")
+            Dim jour = DateValide(texteDate)
+            Dim refNode = entree.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "AcctSvcrRef")
             Dim reference = If(refNode Is Nothing, "", refNode.Value)
             ' The label is the first Ustrd, otherwise AddtlNtryInf, otherwise a fixed text.
-            Dim info = e.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Ustrd")
-            If info Is Nothing Then info = e.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "AddtlNtryInf")
+            Dim info = entree.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "Ustrd")
+            If info Is Nothing Then info = entree.Descendants().FirstOrDefault(Function(x) x.Name.LocalName = "AddtlNtryInf")
             Dim libelle = If(info Is Nothing, "Opération bancaire", info.Value)
             ' This uses the same fingerprint scheme as LireCSV, so identical entries in one file
             ' stay distinct.
