@@ -16,7 +16,7 @@ Partial Public Class FenetrePrincipale
         With bouton.FlatAppearance
             .BorderSize = 0
             .MouseOverBackColor = Color.FromArgb(11, 91, 187)
-            .MouseDownBackColor = Color.FromArgb(7, 7, 182)
+            .MouseDownBackColor = bleuFonce
         End With
         ' A missing image file falls back to a text label in white bold.
         If File.Exists(cheminImage) Then
@@ -167,7 +167,7 @@ Partial Public Class FenetrePrincipale
         ' lets the system run the window drag.
         ' Under Mono the capture is a pointer grab on Mono's own X connection; Capture = False
         ' releases it there.
-        If e.Button = MouseButtons.Left AndAlso WindowState <> FormWindowState.Maximized Then panneauCommandes.Capture = False : ReleaseCapture() : SendMessage(Handle, WM_NCLBUTTONDOWN, New IntPtr(2), IntPtr.Zero)
+        If e.Button = MouseButtons.Left AndAlso WindowState <> FormWindowState.Maximized Then panneauCommandes.Capture = False : ReleaseCapture() : SendMessage(Handle, WM_NCLBUTTONDOWN, New IntPtr(HTCAPTION), IntPtr.Zero)
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
@@ -334,29 +334,29 @@ Partial Public Class FenetrePrincipale
         Dim zone = TryCast(racine, TextBox)
         If zone IsNot Nothing AndAlso Not String.IsNullOrEmpty(zone.Indice()) Then
             If zone.AccessibleDescription Is Nothing Then zone.AccessibleDescription = zone.Indice()
-            Dim texteAnglais As String = zone.AccessibleDescription
+            Dim texteOrigine As String = zone.AccessibleDescription
             ' For placeholders of the form "Saisir …...", English uses an "Enter" prefix with
             ' only the middle translated. French shows the captured text.
-            If texteAnglais.StartsWith("Saisir ", StringComparison.Ordinal) AndAlso texteAnglais.EndsWith("...", StringComparison.Ordinal) Then
-                zone.DefinirIndice(If(langueCourante = "en", "Enter " & T(texteAnglais.Substring(7, texteAnglais.Length - 10)) & "...", texteAnglais))
+            If texteOrigine.StartsWith("Saisir ", StringComparison.Ordinal) AndAlso texteOrigine.EndsWith("...", StringComparison.Ordinal) Then
+                zone.DefinirIndice(If(langueCourante = "en", "Enter " & T(texteOrigine.Substring(7, texteOrigine.Length - 10)) & "...", texteOrigine))
             Else
-                zone.DefinirIndice(T(texteAnglais))
+                zone.DefinirIndice(T(texteOrigine))
             End If
         End If
         Dim liste = TryCast(racine, ComboBox)
         If liste IsNot Nothing Then
-            Dim valeursAnglaises As String() = TryCast(racine.Tag, String())
+            Dim valeursOrigine As String() = TryCast(racine.Tag, String())
             ' The original items are captured once in Tag. A Tag that does not hold a String()
             ' is replaced.
-            If valeursAnglaises Is Nothing Then valeursAnglaises = liste.Items.Cast(Of Object)().Select(Function(v) Convert.ToString(v)).ToArray() : racine.Tag = valeursAnglaises
+            If valeursOrigine Is Nothing Then valeursOrigine = liste.Items.Cast(Of Object)().Select(Function(v) Convert.ToString(v)).ToArray() : racine.Tag = valeursOrigine
             ' The selection is restored by index, so a translated list must keep the order of
             ' the captured list.
-            Dim indexActuel As Integer = liste.SelectedIndex : liste.BeginUpdate() : liste.Items.Clear() : liste.Items.AddRange(valeursAnglaises.Select(Function(v) DirectCast(T(v), Object)).ToArray()) : If indexActuel >= 0 AndAlso indexActuel < liste.Items.Count Then liste.SelectedIndex = indexActuel
+            Dim indexActuel As Integer = liste.SelectedIndex : liste.BeginUpdate() : liste.Items.Clear() : liste.Items.AddRange(valeursOrigine.Select(Function(v) DirectCast(T(v), Object)).ToArray()) : If indexActuel >= 0 AndAlso indexActuel < liste.Items.Count Then liste.SelectedIndex = indexActuel
             liste.EndUpdate()
         End If
-        Dim mesuresGrille = TryCast(racine, DataGridView)
-        If mesuresGrille IsNot Nothing Then
-            For Each colonneGrille As DataGridViewColumn In mesuresGrille.Columns
+        Dim grille = TryCast(racine, DataGridView)
+        If grille IsNot Nothing Then
+            For Each colonneGrille As DataGridViewColumn In grille.Columns
                 ' The column Tag keeps the original header for the same reason
                 ' AccessibleDescription does above.
                 If colonneGrille.Tag Is Nothing Then colonneGrille.Tag = colonneGrille.HeaderText
