@@ -51,8 +51,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauAccueil(baseDonnees, e.Titre, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub,
                 Sub(source, identifiant) OuvrirFicheDepuisAccueil(source, identifiant)), 0, 2)
             MettreStatut("Accueil · Données SQLite actualisées · Aucune opération bancaire exécutée automatiquement")
@@ -71,8 +71,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauQrSuisse(baseDonnees, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub), 0, 2)
             MettreStatut("Lecture de QR-factures suisses · Vérification avant enregistrement · Aucun paiement envoyé")
             ActualiserInfoLangue()
@@ -86,8 +86,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             panneauFacturesActuel = New PanneauFactures(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub)
             gabarit.Controls.Add(panneauFacturesActuel, 0, 2)
             If e.Titre = "Bénéficiaires" OrElse e.Titre = "Ajouter une facture" Then
@@ -110,8 +110,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauBudget(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub), 0, 2)
             MettreStatut("Budget et calendrier · Prévisions et suivi enregistrés dans SQLite · Aucune écriture bancaire créée")
             ActualiserInfoLangue()
@@ -125,8 +125,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauDocuments(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub), 0, 2)
             MettreStatut("Documents et rapports · Fichiers locaux et références SQLite")
             ActualiserInfoLangue()
@@ -142,8 +142,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauParametres(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub,
                 Sub(codeLangue)
                     ChangerLangue(codeLangue)
@@ -163,8 +163,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauStatistiques(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub), 0, 2)
             MettreStatut("Statistiques · Écritures bancaires et factures SQLite · Transferts internes exclus des dépenses")
             ActualiserInfoLangue()
@@ -189,8 +189,8 @@ Partial Public Class FenetrePrincipale
             gabarit.RowStyles(1).Height = 0
             gabarit.Controls.Add(New PanneauRevenus(baseDonnees, e, langueCourante,
                 Sub(titreCible)
-                    Dim kv = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
-                    If kv IsNot Nothing Then AfficherEcran(kv)
+                    Dim ecranCible = catalogueEcrans.FirstOrDefault(Function(x) x.Titre = titreCible)
+                    If ecranCible IsNot Nothing Then AfficherEcran(ecranCible)
                 End Sub), 0, 2)
             MettreStatut("Revenus et comptes · Écritures comptabilisées dans SQLite · Aucun transfert bancaire réel")
             ActualiserInfoLangue()
