@@ -17,16 +17,14 @@ Partial Public Class FenetrePrincipale
         If ecranActuel.Titre = "Créer un PDF" OrElse ecranActuel.Titre = "Exporter vers Excel" Then
             Dim lignes As New List(Of List(Of String))()
             For Each fiche In baseDonnees.LireTout()
-                Dim champsFiche = fiche.Valeurs
-                Dim cles = champsFiche.GetEnumerator()
-                While cles.MoveNext()
+                For Each champ In fiche.Valeurs
                     lignes.Add(New List(Of String) From {
                         T(fiche.Ecran),
                         fiche.Id.ToString(),
-                        T(cles.Current.Key),
-                        cles.Current.Value
+                        T(champ.Key),
+                        champ.Value
                     })
-                End While
+                Next
             Next
             Return lignes
         End If
@@ -35,17 +33,13 @@ Partial Public Class FenetrePrincipale
         ' and filter. Convert.ToString turns DBNull cells into empty strings.
         Dim table = TableauPour(ecranActuel)
         Dim resultat As New List(Of List(Of String))()
-        Dim lignesVue = table.DefaultView.GetEnumerator()
-        While lignesVue.MoveNext()
-            Dim ligne As DataRowView = CType(lignesVue.Current, DataRowView)
+        For Each ligne As DataRowView In table.DefaultView
             Dim valeursLigne As New List(Of String)()
-            Dim colonnes = table.Columns.GetEnumerator()
-            While colonnes.MoveNext()
-                Dim col As DataColumn = CType(colonnes.Current, DataColumn)
+            For Each col As DataColumn In table.Columns
                 valeursLigne.Add(Convert.ToString(ligne(col.ColumnName)))
-            End While
+            Next
             resultat.Add(valeursLigne)
-        End While
+        Next
         Return resultat
     End Function
 
