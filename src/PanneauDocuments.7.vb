@@ -7,14 +7,14 @@ Partial Public NotInheritable Class PanneauDocuments
     Inherits UserControl
 
     Private Sub Exporter(ByVal format As String)
-        Dim archives As Boolean = rubrique.Titre = "Exporter vers Excel"
-        If rubrique.Titre = "Créer un PDF" OrElse archives Then
+        Dim exportExcel As Boolean = rubrique.Titre = "Exporter vers Excel"
+        If rubrique.Titre = "Créer un PDF" OrElse exportExcel Then
             ' Date order and the empty-result check apply only to the PDF and Excel-archive
             ' sections; other sections export even when empty.
             If debut.Value.Date > fin.Value.Date Then Throw New InvalidDataException(L("La date de début doit précéder la date de fin.", "Start date must be before or equal to end date."))
         End If
-        Dim donnees = If(archives, DonneesRapportExcel(), DonneesRapport())
-        If (rubrique.Titre = "Créer un PDF" OrElse archives) AndAlso donnees.Item2.Count = 0 Then
+        Dim donnees = If(exportExcel, DonneesRapportExcel(), DonneesRapport())
+        If (rubrique.Titre = "Créer un PDF" OrElse exportExcel) AndAlso donnees.Item2.Count = 0 Then
             MessageBox.Show(L("Aucune ligne ne correspond aux filtres. Choisissez une autre rubrique ou période.", "No rows match these filters. Choose another section or period."), L("Rapport vide", "Empty report"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
@@ -82,11 +82,10 @@ Partial Public NotInheritable Class PanneauDocuments
                                      L("Référence", "Reference"), L("Fichier", "File"), L("État", "Status")}
         Dim enTetes As New List(Of String)(colonnes)
         Dim lignesRapport As New List(Of List(Of String))
-        For Each telle As DataRow In data.Rows
-            Dim ligneTelle = telle
+        For Each ligne As DataRow In data.Rows
             ' Values are fetched by the localized column labels; a label missing from the table
             ' gives an empty cell rather than an error.
-            lignesRapport.Add(colonnes.Select(Function(col) If(ligneTelle.Table.Columns.Contains(col), If(ligneTelle(col)?.ToString(), ""), "")).ToList())
+            lignesRapport.Add(colonnes.Select(Function(col) If(ligne.Table.Columns.Contains(col), If(ligne(col)?.ToString(), ""), "")).ToList())
         Next
         Using dialogue As New SaveFileDialog
             dialogue.Filter = If(format = "pdf", "PDF (*.pdf)|*.pdf", "Excel (*.xlsx)|*.xlsx")
@@ -191,8 +190,8 @@ Partial Public NotInheritable Class PanneauDocuments
         Const maxCellRef As Integer = 200 ' colonnes A..GR acceptees
 
         Dim parsedLines As New List(Of Dictionary(Of String, String))
-        Using archives As ZipArchive = ZipFile.OpenRead(fichier)
-            Dim workbook = archives.GetEntry("xl/workbook.xml")
+        Using classeur As ZipArchive = ZipFile.OpenRead(fichier)
+            Dim workbook = classeur.GetEntry("xl/workbook.xml")
             Dim hasDetails = False
             ' workbook.xml is only scanned when under 500,000 bytes; a larger or missing one means
             ' sheet1 is read.
@@ -202,13 +201,13 @@ Partial Public NotInheritable Class PanneauDocuments
                     hasDetails = wbText.Contains("Details", StringComparison.OrdinalIgnoreCase) OrElse wbText.Contains("Détails", StringComparison.OrdinalIgnoreCase)
                 End Using
             End If
-            Dim sheet2Entry = archives.GetEntry("xl/worksheets/sheet2.xml")
+            Dim sheet2Entry = classeur.GetEntry("xl/worksheets/sheet2.xml")
             Dim isDetails = hasDetails AndAlso sheet2Entry IsNot Nothing
-            Dim worksheet = If(isDetails, sheet2Entry, archives.GetEntry("xl/worksheets/sheet1.xml"))
+            Dim worksheet = If(isDetails, sheet2Entry, classeur.GetEntry("xl/worksheets/sheet1.xml"))
             If worksheet Is Nothing Then Throw New InvalidDataException("Excel worksheet missing")
             If worksheet.Length > maxWorksheetBytes Then Throw New InvalidDataException("Excel worksheet is too large")
             Dim sharedStrings As New List(Of String)
-            Dim sharedStringsEntry = archives.GetEntry("xl/sharedStrings.xml")
+            Dim sharedStringsEntry = classeur.GetEntry("xl/sharedStrings.xml")
             Dim ns As XNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main"
             If sharedStringsEntry IsNot Nothing Then
                 If sharedStringsEntry.Length > maxSharedStringsBytes Then Throw New InvalidDataException("Excel shared strings too large")
@@ -246,15 +245,15 @@ Partial Public NotInheritable Class PanneauDocuments
                     ' Limite le nombre de colonnes traitees par ligne
                     If colIndex < 1 OrElse colIndex > maxCellRef Then Continue For
                     Dim typeAttr = cell.Attribute("t")
-                    Dim value As String = If(typeAttr Is Nothing, "", typeAttr.Value)
+                    Dim typeCellule As String = If(typeAttr Is Nothing, "", typeAttr.Value)
                     Dim texte = cell.Element(ns + "v")
-                    Dim val As String = If(texte Is Nothing, "", texte.Value)
-                    If value = "inlineStr" Then val = String.Concat(cell.Descendants(ns + "t").Select(Function(t) t.Value))
+                    Dim valeur As String = If(texte Is Nothing, "", texte.Value)
+                    If typeCellule = "inlineStr" Then valeur = String.Concat(cell.Descendants(ns + "t").Select(Function(t) t.Value))
                     Dim i As Integer
                     ' An out-of-range or non-numeric shared string index leaves the raw cell text
                     ' in place.
-                    If value = "s" AndAlso Integer.TryParse(val, i) AndAlso i >= 0 AndAlso i < sharedStrings.Count Then val = sharedStrings(i)
-                    cells(colIndex - 1) = val
+                    If typeCellule = "s" AndAlso Integer.TryParse(valeur, i) AndAlso i >= 0 AndAlso i < sharedStrings.Count Then valeur = sharedStrings(i)
+                    cells(colIndex - 1) = valeur
                 Next
                 If cells.Count = 0 Then Continue For
                 ' The array is sized by the highest column seen, so gaps between cells stay
