@@ -99,12 +99,10 @@ Partial Public NotInheritable Class PanneauDocuments
             fondFormulaire.RowStyles.Add(New RowStyle(SizeType.Absolute, 69))
             saisie.Controls.Add(fondFormulaire)
 
-            Dim labelsDocument As String() = champsDocument
-            Dim labelsDocumentAffichés As String() = champsDocumentEn
             Dim labelFont As New Font("Segoe UI", 10.5F, FontStyle.Bold)
             ' This compares character counts, not pixels. The longest label has 16 characters,
             ' giving 48, so the width is 350 unless a label grows past 318 characters.
-            Dim labelWidth As Integer = Math.Max(350, Math.Max(labelsDocument.Max(Function(texte) texte.Length), labelsDocumentAffichés.Max(Function(texte) texte.Length)) + 32)
+            Dim labelWidth As Integer = Math.Max(350, Math.Max(champsDocument.Max(Function(texte) texte.Length), champsDocumentEn.Max(Function(texte) texte.Length)) + 32)
             Dim formulaireDocument As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .ColumnCount = 2, .RowCount = 9, .Padding = New Padding(8, 2, 8, 3)}
             formulaireDocument.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, labelWidth))
             formulaireDocument.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
@@ -125,9 +123,9 @@ Partial Public NotInheritable Class PanneauDocuments
             ' instead.
             selecteurDate.Value = If(dateInitiale = Nothing, Date.Today, dateInitiale)
 
-            For index As Integer = 0 To labelsDocument.Length - 1
-                Dim champ As String = labelsDocument(index)
-                Dim libelle As New Label() With {.Text = If(anglais, labelsDocumentAffichés(index), champ), .Dock = DockStyle.Fill, .TextAlign = If(index = 8, ContentAlignment.TopLeft, ContentAlignment.MiddleLeft), .Font = labelFont, .AutoEllipsis = False, .AutoSize = False, .Padding = If(index = 8, New Padding(5, 14, 4, 0), New Padding(5, 0, 4, 0))}
+            For index As Integer = 0 To champsDocument.Length - 1
+                Dim champ As String = champsDocument(index)
+                Dim libelle As New Label() With {.Text = If(anglais, champsDocumentEn(index), champ), .Dock = DockStyle.Fill, .TextAlign = If(index = 8, ContentAlignment.TopLeft, ContentAlignment.MiddleLeft), .Font = labelFont, .AutoEllipsis = False, .AutoSize = False, .Padding = If(index = 8, New Padding(5, 14, 4, 0), New Padding(5, 0, 4, 0))}
                 formulaireDocument.Controls.Add(libelle, 0, index)
                 If champ = "Date du document" Then
                     formulaireDocument.Controls.Add(selecteurDate, 1, index)
@@ -162,11 +160,11 @@ Partial Public NotInheritable Class PanneauDocuments
             Next
 
             Dim boutons As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft, .WrapContents = False, .Padding = New Padding(6, 8, 6, 4)}
-            Dim btg As New Button With {.Text = L("Enregistrer", "Save"), .Width = 195, .Height = 48, .FlatStyle = FlatStyle.Flat, .BackColor = bleu, .ForeColor = Color.White, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .Margin = New Padding(8, 0, 0, 0)}
-            Dim btd As New Button With {.Text = L("Annuler", "Cancel"), .Width = 165, .Height = 48, .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = bleu, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .DialogResult = DialogResult.Cancel}
-            btg.FlatAppearance.BorderColor = bleu
-            btd.FlatAppearance.BorderColor = bleu
-            AddHandler btg.Click, Sub()
+            Dim boutonEnregistrer As New Button With {.Text = L("Enregistrer", "Save"), .Width = 195, .Height = 48, .FlatStyle = FlatStyle.Flat, .BackColor = bleu, .ForeColor = Color.White, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .Margin = New Padding(8, 0, 0, 0)}
+            Dim boutonAnnuler As New Button With {.Text = L("Annuler", "Cancel"), .Width = 165, .Height = 48, .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = bleu, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .DialogResult = DialogResult.Cancel}
+            boutonEnregistrer.FlatAppearance.BorderColor = bleu
+            boutonAnnuler.FlatAppearance.BorderColor = bleu
+            AddHandler boutonEnregistrer.Click, Sub()
                                       ' The form edits a copy of the stored values, so fields that
                                       ' have no box on the form keep their stored content. A new
                                       ' record starts from an empty dictionary.
@@ -194,11 +192,11 @@ Partial Public NotInheritable Class PanneauDocuments
                                       saisie.DialogResult = DialogResult.OK
                                       saisie.Close()
                                   End Sub
-            boutons.Controls.Add(btg)
-            boutons.Controls.Add(btd)
+            boutons.Controls.Add(boutonEnregistrer)
+            boutons.Controls.Add(boutonAnnuler)
             fondFormulaire.Controls.Add(boutons, 0, 1)
-            saisie.AcceptButton = btg
-            saisie.CancelButton = btd
+            saisie.AcceptButton = boutonEnregistrer
+            saisie.CancelButton = boutonAnnuler
 
             If saisie.ShowDialog(FindForm()) = DialogResult.OK Then Actualiser()
         End Using
@@ -222,9 +220,9 @@ Partial Public NotInheritable Class PanneauDocuments
             Dim nomDocument As New TextBox() With {.Text = Valeur(fiche.Valeurs, "Nom du document"), .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 11.5F)}
             disposition.Controls.Add(nomDocument, 0, 1)
             Dim boutons As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft}
-            Dim btg As New Button With {.Text = L("Enregistrer", "Save"), .Width = 175, .Height = 45, .FlatStyle = FlatStyle.Flat, .ForeColor = Color.White, .BackColor = bleu}
-            Dim btd As New Button With {.Text = L("Annuler", "Cancel"), .Width = 145, .Height = 45, .DialogResult = DialogResult.Cancel}
-            AddHandler btg.Click, Sub()
+            Dim boutonEnregistrer As New Button With {.Text = L("Enregistrer", "Save"), .Width = 175, .Height = 45, .FlatStyle = FlatStyle.Flat, .ForeColor = Color.White, .BackColor = bleu}
+            Dim boutonAnnuler As New Button With {.Text = L("Annuler", "Cancel"), .Width = 145, .Height = 45, .DialogResult = DialogResult.Cancel}
+            AddHandler boutonEnregistrer.Click, Sub()
                                       Dim nouveauNom As String = nomDocument.Text.Trim()
                                       ' An empty name throws before anything is written, so the
                                       ' dialog stays open.
@@ -235,11 +233,11 @@ Partial Public NotInheritable Class PanneauDocuments
                                       formulaire.DialogResult = DialogResult.OK
                                       formulaire.Close()
                                   End Sub
-            boutons.Controls.Add(btg)
-            boutons.Controls.Add(btd)
+            boutons.Controls.Add(boutonEnregistrer)
+            boutons.Controls.Add(boutonAnnuler)
             disposition.Controls.Add(boutons, 0, 2)
-            formulaire.AcceptButton = btg
-            formulaire.CancelButton = btd
+            formulaire.AcceptButton = boutonEnregistrer
+            formulaire.CancelButton = boutonAnnuler
             If formulaire.ShowDialog(FindForm()) = DialogResult.OK Then Actualiser()
         End Using
     End Sub
