@@ -278,7 +278,7 @@ Public NotInheritable Class PanneauParametres
         Next
     End Sub
 
-    Private Sub Preparertableau()
+    Private Sub PreparerTableau()
         zone.Controls.Clear()
         tableau.Dock = DockStyle.Fill
         tableau.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
@@ -312,9 +312,9 @@ Public NotInheritable Class PanneauParametres
     Private Sub Categories()
         Bouton("Nouvelle catégorie", "New category", Sub() ModifierCategorie(Nothing))
         Bouton("Modifier", "Edit", Sub()
-                                       Dim f As FicheLocale = SelectionnerFiche()
-                                       If f Is Nothing Then Throw New InvalidOperationException(L("Sélectionnez une catégorie.", "Select a category."))
-                                       ModifierCategorie(f)
+                                       Dim fiche As FicheLocale = SelectionnerFiche()
+                                       If fiche Is Nothing Then Throw New InvalidOperationException(L("Sélectionnez une catégorie.", "Select a category."))
+                                       ModifierCategorie(fiche)
                                    End Sub, True)
         Bouton("Dupliquer", "Duplicate", Sub() DupliquerCategorie(), True)
         Bouton("Supprimer", "Delete", Sub() SupprimerCategorie(), True)
@@ -330,7 +330,7 @@ Public NotInheritable Class PanneauParametres
 
         ' Configures the shared grid. The next step clears the area again and re-hosts the same
         ' grid inside the category page.
-        Preparertableau()
+        PreparerTableau()
 
         ' Le moteur générique CRUD reste disponible, mais la rubrique Catégories est
         ' montrée dès l'ouverture comme un tableau de gestion prêt à l'emploi.
@@ -384,8 +384,8 @@ Public NotInheritable Class PanneauParametres
         ' Double-click on a header row has RowIndex -1 and is ignored.
         AddHandler tableau.CellDoubleClick, Sub(sender, e)
                                               If e.RowIndex >= 0 Then
-                                                  Dim f As FicheLocale = SelectionnerFiche()
-                                                  If f IsNot Nothing Then ModifierCategorie(f)
+                                                  Dim fiche As FicheLocale = SelectionnerFiche()
+                                                  If fiche IsNot Nothing Then ModifierCategorie(fiche)
                                               End If
                                           End Sub
         AfficherCategories()
@@ -431,7 +431,7 @@ Public NotInheritable Class PanneauParametres
             Dim nom As String = Valeur(valeurs, "Nom de la catégorie", "")
             Dim groupe As String = Valeur(valeurs, "Catégorie parente", "")
             Dim estRevenu As Boolean = Valeur(valeurs, "Type", "") = "Revenu" OrElse Valeur(valeurs, "Type", "") = "Income"
-            Dim esActif As Boolean = String.Equals(Valeur(valeurs, "Actif", "Oui"), "Oui", StringComparison.OrdinalIgnoreCase)
+            Dim estActif As Boolean = String.Equals(Valeur(valeurs, "Actif", "Oui"), "Oui", StringComparison.OrdinalIgnoreCase)
             ' Search matches the name or the group as a case-insensitive substring. An empty
             ' search keeps every row.
             If texteRecherche.Length > 0 AndAlso nom.IndexOf(texteRecherche, StringComparison.OrdinalIgnoreCase) < 0 AndAlso groupe.IndexOf(texteRecherche, StringComparison.OrdinalIgnoreCase) < 0 Then Continue For
@@ -440,10 +440,10 @@ Public NotInheritable Class PanneauParametres
             If typeFiltre = 1 AndAlso estRevenu Then Continue For
             If typeFiltre = 2 AndAlso Not estRevenu Then Continue For
             ' Same rule for status: 1 keeps only active categories, 2 keeps only inactive ones.
-            If etatFiltre = 1 AndAlso Not esActif Then Continue For
-            If etatFiltre = 2 AndAlso esActif Then Continue For
+            If etatFiltre = 1 AndAlso Not estActif Then Continue For
+            If etatFiltre = 2 AndAlso estActif Then Continue For
             Dim typeAffiche As String = If(estRevenu, L("Revenu", "Income"), L("Dépense", "Expense"))
-            table.Rows.Add(fiche.Id, nom, typeAffiche, groupe, Valeur(valeurs, "Couleur", ""), Valeur(valeurs, "Budget par défaut", ""), If(esActif, L("Active", "Active"), L("Inactive", "Inactive")))
+            table.Rows.Add(fiche.Id, nom, typeAffiche, groupe, Valeur(valeurs, "Couleur", ""), Valeur(valeurs, "Budget par défaut", ""), If(estActif, L("Active", "Active"), L("Inactive", "Inactive")))
         Next
         ' Brackets let the DataView sort on a column name that contains spaces or accents. Sorting
         ' is on the name column, so the export follows the same order.
@@ -835,8 +835,8 @@ Public NotInheritable Class PanneauParametres
             End Using
         End If
 
-        Dim valeurs2() As Integer = {echeances, retards, sousSeuil, renouvellements}
-        For i As Integer = 0 To 3 : cartesAlertes(i).Text = valeurs2(i).ToString(CultureInfo.InvariantCulture) : Next
+        Dim nombresAlertes() As Integer = {echeances, retards, sousSeuil, renouvellements}
+        For i As Integer = 0 To 3 : cartesAlertes(i).Text = nombresAlertes(i).ToString(CultureInfo.InvariantCulture) : Next
         grilleAlertes.DataSource = apercu
         Statut(L("Alertes affichées : ", "Displayed alerts: ") & apercu.Rows.Count.ToString(CultureInfo.InvariantCulture), "Displayed alerts: " & apercu.Rows.Count.ToString(CultureInfo.InvariantCulture))
     End Sub
@@ -919,10 +919,10 @@ Public NotInheritable Class PanneauParametres
                                                            End Sub)
         Bouton("Choisir un dossier", "Choose folder", Sub()
                                                          Using dlg As New FolderBrowserDialog() With {.Description = L("Choisir un dossier de sauvegarde accessible", "Choose an accessible backup folder")}
-                                                             Dim n As String = Lire(champs("dossierBackup"))
+                                                             Dim dossier As String = Lire(champs("dossierBackup"))
                                                              ' The dialog opens on the current folder only if it
                                                              ' exists.
-                                                             If Directory.Exists(n) Then dlg.SelectedPath = n
+                                                             If Directory.Exists(dossier) Then dlg.SelectedPath = dossier
                                                              If dlg.ShowDialog(FindForm()) = DialogResult.OK Then
                                                                  Regler("dossierBackup", dlg.SelectedPath)
                                                                  ActualiserListeSauvegardes()
@@ -936,11 +936,11 @@ Public NotInheritable Class PanneauParametres
         Bouton("Vérifier une sauvegarde", "Verify backup", Sub() VerifierSauvegarde(), True)
         Bouton("Restaurer une sauvegarde", "Restore backup", Sub() RestaurerSauvegarde(), True)
         Bouton("Ouvrir le dossier", "Open folder", Sub()
-                                                      Dim f As String = Lire(champs("dossierBackup"))
+                                                      Dim dossier As String = Lire(champs("dossierBackup"))
                                                       ' Thrown so the Bouton handler shows it. The shell
                                                       ' is never asked to open a missing path.
-                                                      If Not Directory.Exists(f) Then Throw New DirectoryNotFoundException(L("Ce dossier n'existe pas encore. Choisissez un dossier ou créez une sauvegarde.", "This folder does not exist yet. Choose a folder or create a backup."))
-                                                      OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = f, .UseShellExecute = True})
+                                                      If Not Directory.Exists(dossier) Then Throw New DirectoryNotFoundException(L("Ce dossier n'existe pas encore. Choisissez un dossier ou créez une sauvegarde.", "This folder does not exist yet. Choose a folder or create a backup."))
+                                                      OuvertureSysteme.Ouvrir(New ProcessStartInfo() With {.FileName = dossier, .UseShellExecute = True})
                                                   End Sub, True)
         Bouton("Actualiser la liste", "Refresh list", Sub()
                                                          ActualiserListeSauvegardes()
@@ -1245,10 +1245,10 @@ Public NotInheritable Class PanneauParametres
             ' does not match PaiementsPro_*.zip. It is therefore neither listed nor removed by
             ' retention. Milliseconds in the name prevent a clash with the "already exists" check
             ' in CreerSauvegardeComplete.
-            Dim safety As String = Path.Combine(racine, "Avant_Restauration_" & DateTime.Now.ToString("yyyyMMdd_HHmmss_fff") & ".zip")
+            Dim copieSecours As String = Path.Combine(racine, "Avant_Restauration_" & DateTime.Now.ToString("yyyyMMdd_HHmmss_fff") & ".zip")
             ' Created before any file is touched. If it fails, the exception leaves the restore
             ' with no change made.
-            CreerSauvegardeComplete(depot, safety)
+            CreerSauvegardeComplete(depot, copieSecours)
             Dim dossierTemporaire As String = Path.Combine(Path.GetTempPath(), "PP_restore_" & Guid.NewGuid().ToString("N"))
             Dim dossierPrecedents As String = Path.Combine(dossierTemporaire, "precedents")
             Dim dossierSource As String = Path.Combine(dossierTemporaire, "source")
@@ -1332,11 +1332,11 @@ Public NotInheritable Class PanneauParametres
                     ' Both the original failure and the rollback failure are wrapped in the
                     ' AggregateException. The safety ZIP path is in the message so the user can
                     ' still recover manually.
-                    Throw New IOException("Restauration interrompue et retour arrière incomplet. Ne poursuivez pas la saisie. Sauvegarde de secours : " & safety, New AggregateException(ex, retourIncomplet))
+                    Throw New IOException("Restauration interrompue et retour arrière incomplet. Ne poursuivez pas la saisie. Sauvegarde de secours : " & copieSecours, New AggregateException(ex, retourIncomplet))
                 End If
                 ' Reached only when the rollback succeeded. The original exception stays attached
                 ' as the inner exception.
-                Throw New IOException("Restauration annulée : vos données antérieures ont été rétablies. Sauvegarde de secours : " & safety, ex)
+                Throw New IOException("Restauration annulée : vos données antérieures ont été rétablies. Sauvegarde de secours : " & copieSecours, ex)
             Finally
                 ' Cleanup errors are swallowed so they cannot hide the restore result or the
                 ' rollback exception above.
@@ -1361,7 +1361,7 @@ Public NotInheritable Class PanneauParametres
         Dim titresCartes() As String = {L("LANGUE", "LANGUAGE"), L("DEVISE", "CURRENCY"), L("FORMAT DE DATE", "DATE FORMAT"), L("ZOOM", "ZOOM")}
         For i As Integer = 0 To 3
             Dim carte As New Panel() With {.Dock = DockStyle.Fill, .BackColor = Color.FromArgb(239, 246, 254), .Padding = New Padding(12, 12, 12, 10), .Margin = New Padding(5, 3, 6, 6)}
-            Dim valeurCarte As New Label() With {.Dock = DockStyle.Fill, .ForeColor = Color.FromArgb(5, 118, 214), .Font = New Font("Segoe UI", 16.0!, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = False}
+            Dim valeurCarte As New Label() With {.Dock = DockStyle.Fill, .ForeColor = bleu, .Font = New Font("Segoe UI", 16.0!, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = False}
             Dim titre As New Label() With {.Text = titresCartes(i), .Dock = DockStyle.Top, .Height = 52, .Font = New Font("Segoe UI", 10.3!, FontStyle.Bold), .ForeColor = Color.FromArgb(25, 75, 132), .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = False}
             carte.Controls.Add(valeurCarte) : carte.Controls.Add(titre) : valeursCartes.Add(valeurCarte) : cartes.Controls.Add(carte, i, 0)
         Next
@@ -1635,29 +1635,29 @@ Public NotInheritable Class PanneauParametres
 
         ' Rend le panneau adaptatif : une petite fenêtre reçoit un tableau lisible,
         ' tandis qu'une fenêtre maximisée profite de toute la hauteur disponible.
-        Dim modèleAideRapide As New TableLayoutPanel() With {.ColumnCount = 1, .RowCount = 5, .BackColor = Color.White, .Padding = New Padding(6, 6, 12, 8), .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
+        Dim modeleAideRapide As New TableLayoutPanel() With {.ColumnCount = 1, .RowCount = 5, .BackColor = Color.White, .Padding = New Padding(6, 6, 12, 8), .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right}
         ' Minimum 1000 x 645. Below that the content area scrolls instead of squeezing the grid.
-        modèleAideRapide.Width = Math.Max(1000, zone.ClientSize.Width - 22)
-        modèleAideRapide.Height = Math.Max(645, zone.ClientSize.Height - 8)
-        modèleAideRapide.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
-        modèleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 150))
-        modèleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 93))
-        modèleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 76))
-        modèleAideRapide.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
-        modèleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 43))
+        modeleAideRapide.Width = Math.Max(1000, zone.ClientSize.Width - 22)
+        modeleAideRapide.Height = Math.Max(645, zone.ClientSize.Height - 8)
+        modeleAideRapide.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        modeleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 150))
+        modeleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 93))
+        modeleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 76))
+        modeleAideRapide.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+        modeleAideRapide.RowStyles.Add(New RowStyle(SizeType.Absolute, 43))
         AddHandler zone.SizeChanged, Sub()
-                                         modèleAideRapide.Width = Math.Max(1000, zone.ClientSize.Width - 22)
-                                         modèleAideRapide.Height = Math.Max(645, zone.ClientSize.Height - 8)
+                                         modeleAideRapide.Width = Math.Max(1000, zone.ClientSize.Width - 22)
+                                         modeleAideRapide.Height = Math.Max(645, zone.ClientSize.Height - 8)
                                      End Sub
-        zone.Controls.Add(modèleAideRapide)
+        zone.Controls.Add(modeleAideRapide)
 
-        Dim sujetsFrancGuide As Integer = 0
-        Dim sujetsClientele As Integer = 0
+        Dim panneauxDecrits As Integer = 0
+        Dim casPratiques As Integer = 0
         For Each sujet As SujetAideRapide In sujetsAide
             ' Numbers 1–47 count as documented panels and 48 and above as practical cases. A
             ' number of 0 or less falls in neither card.
-            If sujet.Numero >= 1 AndAlso sujet.Numero <= 47 Then sujetsFrancGuide += 1
-            If sujet.Numero >= 48 Then sujetsClientele += 1
+            If sujet.Numero >= 1 AndAlso sujet.Numero <= 47 Then panneauxDecrits += 1
+            If sujet.Numero >= 48 Then casPratiques += 1
         Next
         Dim guidesPdf() As String = {"Guide_Utilisateur_Paiements_Pro_FR.pdf", "Paiements_Pro_User_Guide_EN.pdf", "Guide_Operations_Bancaires_FR.pdf", "Banking_Operations_Guide_EN.pdf"}
         Dim pdfDisponibles As Integer = 0
@@ -1671,18 +1671,18 @@ Public NotInheritable Class PanneauParametres
         Dim apercu As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1, .Margin = New Padding(0, 0, 0, 9)}
         For i As Integer = 0 To 3 : apercu.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 25)) : Next
         Dim titresCartes() As String = {L("RUBRIQUES D'AIDE", "HELP TOPICS"), L("PANNEAUX DÉCRITS", "DOCUMENTED PANELS"), L("CAS PRATIQUES", "PRACTICAL CASES"), L("GUIDES PDF", "PDF GUIDES")}
-        Dim valeurs() As String = {sujetsAide.Count.ToString(CultureInfo.CurrentCulture), sujetsFrancGuide.ToString(CultureInfo.CurrentCulture), sujetsClientele.ToString(CultureInfo.CurrentCulture), pdfDisponibles.ToString(CultureInfo.CurrentCulture)}
+        Dim valeurs() As String = {sujetsAide.Count.ToString(CultureInfo.CurrentCulture), panneauxDecrits.ToString(CultureInfo.CurrentCulture), casPratiques.ToString(CultureInfo.CurrentCulture), pdfDisponibles.ToString(CultureInfo.CurrentCulture)}
         For i As Integer = 0 To 3
             Dim carte As New Panel() With {.Dock = DockStyle.Fill, .BackColor = Color.FromArgb(238, 246, 255), .Margin = New Padding(4, 4, 9, 4)}
             Dim titre As New Label() With {.Dock = DockStyle.Top, .Height = 56, .Text = titresCartes(i), .Padding = New Padding(15, 12, 8, 0), .AutoEllipsis = False, .ForeColor = Color.FromArgb(21, 75, 135), .Font = New Font("Segoe UI", 10.0!, FontStyle.Bold)}
             Dim valeurCarte As New Label() With {.Dock = DockStyle.Fill, .Text = valeurs(i), .Padding = New Padding(15, 4, 8, 10), .TextAlign = ContentAlignment.MiddleLeft, .ForeColor = bleu, .Font = New Font("Segoe UI", 21.0!, FontStyle.Bold)}
             carte.Controls.Add(valeurCarte) : carte.Controls.Add(titre) : apercu.Controls.Add(carte, i, 0)
         Next
-        modèleAideRapide.Controls.Add(apercu, 0, 0)
+        modeleAideRapide.Controls.Add(apercu, 0, 0)
 
         ' Explication utile, pas une phrase technique ou vide.
         Dim explication As New Label() With {.Dock = DockStyle.Fill, .BackColor = Color.FromArgb(247, 250, 254), .Padding = New Padding(16, 9, 12, 9), .Font = New Font("Segoe UI", 10.2!), .ForeColor = Color.FromArgb(31, 66, 108), .Text = L("Retrouvez une aide par nom, rubrique ou mot-clé. Sélectionnez une ligne puis cliquez sur « Consulter l'aide sélectionnée », ou double-cliquez sur le sujet. Le centre d'aide contient les trois boutons : Guide PDF, Support et Contact. Pour commencer : Mon ménage → Mes comptes → Revenus → Bénéficiaires → Factures.", "Find help by title, section or keyword. Select a row and click 'Open selected help topic', or double-click it. The help centre includes three buttons: PDF guide, Support email and Contact page. Getting started: Household → Accounts → Income → Payees → Bills.")}
-        modèleAideRapide.Controls.Add(explication, 0, 1)
+        modeleAideRapide.Controls.Add(explication, 0, 1)
 
         Dim recherche As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1, .Margin = New Padding(2, 10, 2, 9)}
         recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 153)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 108)) : recherche.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 320))
@@ -1699,7 +1699,7 @@ Public NotInheritable Class PanneauParametres
         Next
         groupeAide.SelectedIndex = 0
         recherche.Controls.Add(groupeAide, 3, 0)
-        modèleAideRapide.Controls.Add(recherche, 0, 2)
+        modeleAideRapide.Controls.Add(recherche, 0, 2)
 
         grilleAideRapide = New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None, .ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing, .ColumnHeadersHeight = 59, .RowTemplate = New DataGridViewRow(), .BackgroundColor = Color.White, .EnableHeadersVisualStyles = False, .ScrollBars = ScrollBars.Both, .Margin = New Padding(4, 1, 4, 5)}
         grilleAideRapide.RowTemplate.Height = 44
@@ -1725,10 +1725,10 @@ Public NotInheritable Class PanneauParametres
                                                                   End Try
                                                               End If
                                                           End Sub
-        modèleAideRapide.Controls.Add(grilleAideRapide, 0, 3)
+        modeleAideRapide.Controls.Add(grilleAideRapide, 0, 3)
 
         resultatAide = New Label() With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft, .ForeColor = Color.FromArgb(50, 82, 119), .Font = New Font("Segoe UI", 9.6!), .Padding = New Padding(8, 0, 0, 0)}
-        modèleAideRapide.Controls.Add(resultatAide, 0, 4)
+        modeleAideRapide.Controls.Add(resultatAide, 0, 4)
         AddHandler rechercheAide.TextChanged, Sub() FiltrerSujetsAideRapide()
         AddHandler groupeAide.SelectedIndexChanged, Sub() FiltrerSujetsAideRapide()
         FiltrerSujetsAideRapide()
