@@ -232,10 +232,10 @@ Partial Public NotInheritable Class PanneauBudget
     End Function
 
     Private Shared Function Jour(valeur As String) As Date
-        Dim plage As Date
-        If Date.TryParse(valeur, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, plage) Then Return plage.Date
-        If Date.TryParse(valeur, Globalization.CultureInfo.GetCultureInfo("fr-CH"), Globalization.DateTimeStyles.None, plage) Then Return plage.Date
-        If Date.TryParse(valeur, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, plage) Then Return plage.Date
+        Dim dateLue As Date
+        If Date.TryParse(valeur, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date
+        If Date.TryParse(valeur, Globalization.CultureInfo.GetCultureInfo("fr-CH"), Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date
+        If Date.TryParse(valeur, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date
         ' When no culture parses the text, the result is Date's default (1 January 0001), not an
         ' error.
         Return Nothing
