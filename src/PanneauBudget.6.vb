@@ -15,11 +15,11 @@ Partial Public NotInheritable Class PanneauBudget
         ' used.
         Dim actif = Selection()
         If actif Is Nothing Then actif = scenarios(0)
-        Dim v0 = actif.Valeurs
-        Dim chargesRef = Nombre(Texte(v0, "Loyer")) + Nombre(Texte(v0, "Assurances")) + Nombre(Texte(v0, "Autres dépenses"))
+        Dim valeursReference = actif.Valeurs
+        Dim chargesRef = Nombre(Texte(valeursReference, "Loyer")) + Nombre(Texte(valeursReference, "Assurances")) + Nombre(Texte(valeursReference, "Autres dépenses"))
         ' Available = income − rent − insurance − other costs − savings. For example, 5000 − 1800
         ' − 400 − 900 − 500 = 1400.
-        Dim disponibleRef = Nombre(Texte(v0, "Revenus mensuels")) - chargesRef - Nombre(Texte(v0, "Épargne souhaitée"))
+        Dim disponibleRef = Nombre(Texte(valeursReference, "Revenus mensuels")) - chargesRef - Nombre(Texte(valeursReference, "Épargne souhaitée"))
         Dim comparaison As New Form With {
             .Text = L("Comparer les scénarios de budget", "Compare budget scenarios"),
             .StartPosition = FormStartPosition.CenterParent,
@@ -29,23 +29,23 @@ Partial Public NotInheritable Class PanneauBudget
         comparaison.Font = New Font("Segoe UI", 10.0F)
         ' A form shown with ShowDialog is not disposed when it closes, so Using releases it and
         ' its controls.
-        Using f = comparaison
+        Using comparaison
             Dim ecran = Screen.FromControl(FindForm()).WorkingArea
             ' Width is the working area minus 70, kept between 760 and 1350. A 1280-pixel screen
             ' gives 1210, and an 800-pixel screen gives 760.
-            f.Size = New Size(Math.Min(1350, Math.Max(760, ecran.Width - 70)), Math.Min(780, Math.Max(530, ecran.Height - 70)))
+            comparaison.Size = New Size(Math.Min(1350, Math.Max(760, ecran.Width - 70)), Math.Min(780, Math.Max(530, ecran.Height - 70)))
             ' The minimum is capped at the chosen size, so it never asks for more than the form
             ' already has.
-            f.MinimumSize = New Size(Math.Min(780, f.Width), Math.Min(530, f.Height))
+            comparaison.MinimumSize = New Size(Math.Min(780, comparaison.Width), Math.Min(530, comparaison.Height))
             Dim root As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3, .Padding = New Padding(20, 16, 20, 16)}
             root.RowStyles.Add(New RowStyle(SizeType.Absolute, 108.0F))
             root.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
             root.RowStyles.Add(New RowStyle(SizeType.Absolute, 68.0F))
-            f.Controls.Add(root)
+            comparaison.Controls.Add(root)
             Dim explication As Label = New Label With {
                 .Dock = DockStyle.Fill,
                 .AutoSize = False,
-                .Text = L("Comparaison mensuelle en CHF — référence : ", "Monthly comparison in CHF — reference: ") & Texte(v0, "Nom du scénario") & Environment.NewLine & L("Écart = disponible du scénario − disponible de la référence. Montants hypothétiques : aucun mouvement bancaire.", "Difference = available amount minus reference. Hypothetical amounts: no bank transaction."),
+                .Text = L("Comparaison mensuelle en CHF — référence : ", "Monthly comparison in CHF — reference: ") & Texte(valeursReference, "Nom du scénario") & Environment.NewLine & L("Écart = disponible du scénario − disponible de la référence. Montants hypothétiques : aucun mouvement bancaire.", "Difference = available amount minus reference. Hypothetical amounts: no bank transaction."),
                 .Font = New Font("Segoe UI", 10.5F, FontStyle.Bold),
                 .ForeColor = Color.FromArgb(25, 75, 132),
                 .BackColor = Color.FromArgb(241, 247, 255),
@@ -90,13 +90,13 @@ Partial Public NotInheritable Class PanneauBudget
             For Each scenario In scenarios
                 Dim v = scenario.Valeurs
                 Dim revenus = Nombre(Texte(v, "Revenus mensuels"))
-                Dim lo = Nombre(Texte(v, "Loyer"))
-                Dim assu = Nombre(Texte(v, "Assurances"))
+                Dim loyer = Nombre(Texte(v, "Loyer"))
+                Dim assurances = Nombre(Texte(v, "Assurances"))
                 Dim autres = Nombre(Texte(v, "Autres dépenses"))
-                Dim ep = Nombre(Texte(v, "Épargne souhaitée"))
-                Dim disponible = revenus - lo - assu - autres - ep
+                Dim epargne = Nombre(Texte(v, "Épargne souhaitée"))
+                Dim disponible = revenus - loyer - assurances - autres - epargne
                 Dim ligne = resultat.NewRow()
-                ligne(0) = Texte(v, "Nom du scénario") : ligne(1) = Geld(revenus) : ligne(2) = Geld(lo) : ligne(3) = Geld(assu) : ligne(4) = Geld(autres) : ligne(5) = Geld(ep) : ligne(6) = Geld(disponible)
+                ligne(0) = Texte(v, "Nom du scénario") : ligne(1) = Geld(revenus) : ligne(2) = Geld(loyer) : ligne(3) = Geld(assurances) : ligne(4) = Geld(autres) : ligne(5) = Geld(epargne) : ligne(6) = Geld(disponible)
                 ' A scenario with 1100 available against a reference of 1400 shows −300. The
                 ' reference itself always shows 0.
                 ligne(7) = Geld(disponible - disponibleRef)
@@ -143,8 +143,8 @@ Partial Public NotInheritable Class PanneauBudget
             fermer.FlatAppearance.BorderColor = bleu
             boutons.Controls.Add(fermer)
             root.Controls.Add(boutons, 0, 2)
-            f.AcceptButton = fermer
-            f.ShowDialog(FindForm())
+            comparaison.AcceptButton = fermer
+            comparaison.ShowDialog(FindForm())
         End Using
     End Sub
 
@@ -253,7 +253,7 @@ Partial Public NotInheritable Class PanneauBudget
         }
         formulaire.Font = New Font("Segoe UI", 11.0F)
         formulaire.AutoScaleMode = AutoScaleMode.Dpi
-        Using f = formulaire
+        Using formulaire
             Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 4, .Padding = New Padding(24, 18, 24, 12)}
             layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 40.0F))
             layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 60.0F))
@@ -261,7 +261,7 @@ Partial Public NotInheritable Class PanneauBudget
                 layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 68.0F))
             Next
             layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-            f.Controls.Add(layout)
+            formulaire.Controls.Add(layout)
             Dim valeurs = If(fiche Is Nothing, New Dictionary(Of String, String), fiche.Valeurs)
             Dim texteEvenement As New TextBox With {.Text = Texte(valeurs, "Événement"), .Dock = DockStyle.Fill}
             ' A stored date is used when Jour parses one. When Jour gives Date.MinValue, the
@@ -277,13 +277,13 @@ Partial Public NotInheritable Class PanneauBudget
                 layout.Controls.Add(controles(i), 1, i)
             Next
             Dim boutons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft}
-            Dim ok = New Button With {.Text = L("Enregistrer", "Save"), .Width = 165, .Height = 50, .DialogResult = DialogResult.OK}
+            Dim boutonEnregistrer = New Button With {.Text = L("Enregistrer", "Save"), .Width = 165, .Height = 50, .DialogResult = DialogResult.OK}
             Dim annuler = New Button With {.Text = L("Annuler", "Cancel"), .Width = 140, .Height = 50, .DialogResult = DialogResult.Cancel}
-            boutons.Controls.Add(ok) : boutons.Controls.Add(annuler)
+            boutons.Controls.Add(boutonEnregistrer) : boutons.Controls.Add(annuler)
             layout.Controls.Add(boutons, 0, 3) : layout.SetColumnSpan(boutons, 2)
-            f.AcceptButton = ok : f.CancelButton = annuler
+            formulaire.AcceptButton = boutonEnregistrer : formulaire.CancelButton = annuler
             ' On Cancel or close, nothing is saved and the view is left as it was.
-            If f.ShowDialog(FindForm()) <> DialogResult.OK Then Return
+            If formulaire.ShowDialog(FindForm()) <> DialogResult.OK Then Return
             ' A name made only of spaces counts as empty. This check runs after the dialog has
             ' closed, and throwing here skips the save.
             If texteEvenement.Text.Trim.Length = 0 Then Throw New InvalidOperationException(L("Le libellé est obligatoire.", "Event name is required."))
