@@ -110,8 +110,8 @@ Partial Public NotInheritable Class PanneauBudget
                     Dim payeL2 = L("À préciser", "To specify")
                     Dim reste1 = L("À préciser", "To specify")
                     Dim reste2 = L("À préciser", "To specify")
-                    Dim qui = L("À préciser", "To specify")
-                    Dim repaye = L("À préciser", "To specify")
+                    Dim quiRembourse = L("À préciser", "To specify")
+                    Dim aRembourserA = L("À préciser", "To specify")
                     Dim dejaPaye = L("À préciser", "To specify")
                     Dim resteRembourser = L("À préciser", "To specify")
                     Dim etat = L("À vérifier", "Needs review")
@@ -142,8 +142,8 @@ Partial Public NotInheritable Class PanneauBudget
                             Dim montantRembourse = Nombre(Texte(vals, "Remboursement à effectuer"))
                             ' Names are shown only when something is left to repay. Otherwise
                             ' both columns show "Aucun" / "None".
-                            qui = If(montantRembourse > 0D, Texte(vals, "Qui rembourse"), L("Aucun", "None"))
-                            repaye = If(montantRembourse > 0D, Texte(vals, "À rembourser à"), L("Aucun", "None"))
+                            quiRembourse = If(montantRembourse > 0D, Texte(vals, "Qui rembourse"), L("Aucun", "None"))
+                            aRembourserA = If(montantRembourse > 0D, Texte(vals, "À rembourser à"), L("Aucun", "None"))
                             dejaPaye = Geld(Nombre(Texte(vals, "Déjà remboursé")))
                             resteRembourser = Geld(Nombre(Texte(vals, "Reste à rembourser")))
                             nonPayeInterne = Nombre(Texte(vals, "Reste non payé"))
@@ -159,7 +159,7 @@ Partial Public NotInheritable Class PanneauBudget
                     End Try
                     NouvelleLigne(table, fiche.Id, Texte(vals, "Dépense"), Geld(montantInterne), Texte(vals, "Personne 1"), Texte(vals, "Personne 2"),
                         Geld(part1Interne), Geld(part2Interne), payeL1, payeL2, reste1, reste2, nonPaye,
-                        qui, repaye, dejaPaye, resteRembourser, etat)
+                        quiRembourse, aRembourserA, dejaPaye, resteRembourser, etat)
                     ' This reads back the last row, taken as the one just appended, to fill
                     ' the Decimal columns. The numbers before the Try are used, so they are
                     ' set even when the calculation failed.
