@@ -229,7 +229,7 @@ Partial Public NotInheritable Class PanneauBudget
         ' recovers keeps the normal colours, although its row reads below reserve.
         Dim soldeAlerte = soldeFinalPrevision < reservePrevision.Value
         If lblSoldeFinalPrevision.Parent IsNot Nothing Then lblSoldeFinalPrevision.Parent.BackColor = If(soldeAlerte, Color.FromArgb(255, 242, 234), Color.FromArgb(239, 246, 254))
-        lblSoldeFinalPrevision.ForeColor = If(soldeAlerte, Color.FromArgb(155, 65, 35), Color.FromArgb(5, 118, 214))
+        lblSoldeFinalPrevision.ForeColor = If(soldeAlerte, Color.FromArgb(155, 65, 35), bleu)
         Return tableau
     End Function
 End Class
