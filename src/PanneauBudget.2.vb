@@ -409,20 +409,20 @@ Partial Public NotInheritable Class PanneauBudget
             corpsCalendrier.Controls.Add(vueCalendrier, 0, 1)
             disposition.Controls.Add(corpsCalendrier, 0, 2)
         ElseIf rubrique.Titre = "Prévisions de trésorerie" Then
-            Dim titres4 = {L("SOLDE AU DÉPART", "OPENING BALANCE"), L("REVENUS ATTENDUS", "EXPECTED INCOME"), L("FACTURES À PAYER", "OUTSTANDING BILLS"), L("SOLDE FINAL PRÉVU", "FORECAST CLOSING BALANCE")}
-            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursPrevision, titres4, {lblSoldeDepartPrevision, lblRevenusPrevision, lblFacturesPrevision, lblSoldeFinalPrevision}), 0, 2)
+            Dim titresIndicateurs = {L("SOLDE AU DÉPART", "OPENING BALANCE"), L("REVENUS ATTENDUS", "EXPECTED INCOME"), L("FACTURES À PAYER", "OUTSTANDING BILLS"), L("SOLDE FINAL PRÉVU", "FORECAST CLOSING BALANCE")}
+            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursPrevision, titresIndicateurs, {lblSoldeDepartPrevision, lblRevenusPrevision, lblFacturesPrevision, lblSoldeFinalPrevision}), 0, 2)
         ElseIf rubrique.Titre = "Dépenses annuelles à prévoir" Then
-            Dim titres4 = {L("TOTAL ANNUEL PRÉVU", "TOTAL ANNUAL COST"), L("PROVISION / MOIS", "MONTHLY RESERVE"), L("À PAYER DANS 90 JOURS", "DUE WITHIN 90 DAYS"), L("ÉCHÉANCES DÉPASSÉES", "OVERDUE AMOUNT")}
-            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursDepensesAnnuelles, titres4, {lblCoutAnnuel, lblProvisionAnnuelle, lblMontantProche, lblMontantDepasse}), 0, 2)
+            Dim titresIndicateurs = {L("TOTAL ANNUEL PRÉVU", "TOTAL ANNUAL COST"), L("PROVISION / MOIS", "MONTHLY RESERVE"), L("À PAYER DANS 90 JOURS", "DUE WITHIN 90 DAYS"), L("ÉCHÉANCES DÉPASSÉES", "OVERDUE AMOUNT")}
+            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursDepensesAnnuelles, titresIndicateurs, {lblCoutAnnuel, lblProvisionAnnuelle, lblMontantProche, lblMontantDepasse}), 0, 2)
         ElseIf rubrique.Titre = "Objectifs d’épargne" Then
-            Dim titres4 = {L("TOTAL DES OBJECTIFS", "TOTAL GOAL TARGETS"), L("DÉJÀ ÉPARGNÉ", "ALREADY SAVED"), L("ENCORE À ÉPARGNER", "STILL TO SAVE"), L("VERSEMENTS / MOIS", "MONTHLY CONTRIBUTIONS")}
-            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursObjectifsEpargne, titres4, {lblCiblesEpargne, lblDejaEpargne, lblResteEpargne, lblVersementsEpargne}), 0, 2)
+            Dim titresIndicateurs = {L("TOTAL DES OBJECTIFS", "TOTAL GOAL TARGETS"), L("DÉJÀ ÉPARGNÉ", "ALREADY SAVED"), L("ENCORE À ÉPARGNER", "STILL TO SAVE"), L("VERSEMENTS / MOIS", "MONTHLY CONTRIBUTIONS")}
+            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursObjectifsEpargne, titresIndicateurs, {lblCiblesEpargne, lblDejaEpargne, lblResteEpargne, lblVersementsEpargne}), 0, 2)
         ElseIf rubrique.Titre = "Dépenses partagées" Then
-            Dim titres4 = {L("TOTAL DES DÉPENSES", "TOTAL SHARED EXPENSES"), L("PAYÉ AU BÉNÉFICIAIRE", "PAID TO THE VENDOR"), L("ENCORE À PAYER", "STILL TO PAY VENDOR"), L("REMBOURSEMENTS ATTENDUS", "REPAYMENTS OUTSTANDING")}
-            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursDepensesPartagees, titres4, {lblPartageTotal, lblPartagePaye, lblPartageNonPaye, lblPartageRemboursement}), 0, 2)
+            Dim titresIndicateurs = {L("TOTAL DES DÉPENSES", "TOTAL SHARED EXPENSES"), L("PAYÉ AU BÉNÉFICIAIRE", "PAID TO THE VENDOR"), L("ENCORE À PAYER", "STILL TO PAY VENDOR"), L("REMBOURSEMENTS ATTENDUS", "REPAYMENTS OUTSTANDING")}
+            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursDepensesPartagees, titresIndicateurs, {lblPartageTotal, lblPartagePaye, lblPartageNonPaye, lblPartageRemboursement}), 0, 2)
         ElseIf rubrique.Titre = "Scénarios de budget" Then
-            Dim titres4 = {L("REVENUS MENSUELS", "MONTHLY INCOME"), L("CHARGES MENSUELLES", "MONTHLY EXPENSES"), L("ÉPARGNE SOUHAITÉE", "DESIRED SAVINGS"), L("DISPONIBLE APRÈS ÉPARGNE", "AVAILABLE AFTER SAVINGS")}
-            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursScenarios, titres4, {lblRevenusScenario, lblChargesScenario, lblEpargneScenario, lblDisponibleScenario}), 0, 2)
+            Dim titresIndicateurs = {L("REVENUS MENSUELS", "MONTHLY INCOME"), L("CHARGES MENSUELLES", "MONTHLY EXPENSES"), L("ÉPARGNE SOUHAITÉE", "DESIRED SAVINGS"), L("DISPONIBLE APRÈS ÉPARGNE", "AVAILABLE AFTER SAVINGS")}
+            disposition.Controls.Add(CreerCorpsIndicateursBudgetMenage(indicateursScenarios, titresIndicateurs, {lblRevenusScenario, lblChargesScenario, lblEpargneScenario, lblDisponibleScenario}), 0, 2)
         ElseIf rubrique.Titre = "Mon budget mensuel" OrElse rubrique.Titre = "Budget annuel" Then
             Dim corps As TableLayoutPanel = CreerCorpsAvecIndicateurs()
             corps.Controls.Add(tableau, 0, 1)
