@@ -53,7 +53,7 @@ Public Class CentreAide
     End Class
 
     Private ReadOnly langue As String
-    Private ReadOnly ecrans As New List(Of AideSujet)
+    Private ReadOnly sujets As New List(Of AideSujet)
     Private ReadOnly bleu As Color = Color.FromArgb(5, 118, 214)
     ' One title font serves every topic; a rich text box may keep the font it was given.
     Private ReadOnly policeTitre As New Font("Segoe UI", 17, FontStyle.Bold)
@@ -126,7 +126,7 @@ Public Class CentreAide
                     .ExampleFr = element.GetProperty("example_fr").GetString(),
                     .ExampleEn = element.GetProperty("example_en").GetString()
                 }
-                ecrans.Add(sujet)
+                sujets.Add(sujet)
             Next
         End Using
     End Sub
@@ -156,9 +156,9 @@ Public Class CentreAide
     End Function
 
     Private Function CreerBouton(texte As String) As Button
-        Dim styleBouton As New Font("Segoe UI", 10, FontStyle.Bold)
+        Dim policeBouton As New Font("Segoe UI", 10, FontStyle.Bold)
         ' Measured with the same bold font the button uses, so the size fits the drawn text.
-        Dim dimensions As Size = TextRenderer.MeasureText(texte, styleBouton, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding Or TextFormatFlags.SingleLine)
+        Dim dimensions As Size = TextRenderer.MeasureText(texte, policeBouton, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding Or TextFormatFlags.SingleLine)
         ' Width is the text width plus 86 px, with a floor of 250 px: text measuring 180 px gives
         ' 266 px, and 100 px gives 250 px. Height is the text height plus 22 px, with a floor of
         ' 50 px.
@@ -173,7 +173,7 @@ Public Class CentreAide
                                 .FlatStyle = FlatStyle.Flat,
                                 .BackColor = bleu,
                                 .ForeColor = Color.White,
-                                .Font = styleBouton,
+                                .Font = policeBouton,
                                 .TextAlign = ContentAlignment.MiddleCenter,
                                 .AutoEllipsis = False,
                                 .Cursor = Cursors.Hand}
@@ -212,7 +212,7 @@ Public Class CentreAide
         filtre.Items.Add(D("Toutes les rubriques", "All sections"))
         ' Sections appear in order of first appearance in guide.json, once per distinct group name
         ' in the current language.
-        For Each categorie In ecrans.Select(Function(s) s.Groupe(langue)).Distinct()
+        For Each categorie In sujets.Select(Function(s) s.Groupe(langue)).Distinct()
             filtre.Items.Add(categorie)
         Next
         filtre.SelectedIndex = 0
@@ -267,7 +267,7 @@ Public Class CentreAide
         liste.BeginUpdate()
         Try
             liste.Items.Clear()
-            For Each sujet As AideSujet In ecrans
+            For Each sujet As AideSujet In sujets
                 Dim textes As String = String.Join(" ", {sujet.Titre(langue), sujet.Groupe(langue), If(langue = "en", sujet.SummaryEn, sujet.SummaryFr), If(langue = "en", sujet.StepsEn, sujet.StepsFr), String.Join(" ", If(langue = "en", sujet.FieldsEn, sujet.FieldsFr)), String.Join(" ", If(langue = "en", sujet.ActionsEn, sujet.ActionsFr))})
                 ' Item 0 is always the "all sections" label, so selecting it matches every group.
                 If categorie = Convert.ToString(filtre.Items(0)) OrElse sujet.Groupe(langue) = categorie Then
@@ -299,10 +299,10 @@ Public Class CentreAide
         miniature.Image = Nothing
         If ancienneImage IsNot Nothing Then ancienneImage.Dispose()
         If File.Exists(cheminMiniature) Then
-            Using image_ As Image = Image.FromFile(cheminMiniature)
+            Using imageFichier As Image = Image.FromFile(cheminMiniature)
                 ' Copying into a new Bitmap lets the Using block close the file. An image loaded
                 ' with Image.FromFile keeps its file open until it is disposed.
-                miniature.Image = New Bitmap(image_)
+                miniature.Image = New Bitmap(imageFichier)
             End Using
         End If
         ' The underline is the title length plus 6 characters, capped at 48: a 20-character title
