@@ -829,24 +829,24 @@ Public NotInheritable Class PanneauRevenus
         Dim regle = depot.Lire("Revenus réguliers").FirstOrDefault(Function(fiche) fiche.Id = regleId)
         If regle Is Nothing Then Throw New InvalidOperationException(L("Règle introuvable. Actualisez le tableau.", "Schedule not found. Refresh the list."))
         Dim valeurs = regle.Valeurs
-        Dim proch = Jour(Valeur(valeurs, "Date du prochain versement"))
-        If proch = Date.MinValue Then Throw New InvalidOperationException(L("Saisissez d'abord la prochaine date.", "Enter the next due date first."))
+        Dim prochain = Jour(Valeur(valeurs, "Date du prochain versement"))
+        If prochain = Date.MinValue Then Throw New InvalidOperationException(L("Saisissez d'abord la prochaine date.", "Enter the next due date first."))
         Dim fin = Jour(Valeur(valeurs, "Date de fin"))
         ' "Annulé" is blocked as well as paused and closed rules, although the État editor never
         ' offers it.
         If Valeur(valeurs, "État") = "Clôturé" OrElse Valeur(valeurs, "État") = "Annulé" OrElse Valeur(valeurs, "État") = "En pause" Then Throw New InvalidOperationException(L("Cette règle est en pause ou clôturée.", "This schedule is paused or closed."))
-        If fin <> Date.MinValue AndAlso proch > fin Then Throw New InvalidOperationException(L("Cette date dépasse la fin de la règle.", "This date is after the schedule end date."))
+        If fin <> Date.MinValue AndAlso prochain > fin Then Throw New InvalidOperationException(L("Cette date dépasse la fin de la règle.", "This date is after the schedule end date."))
         Dim montant = Nombre(Valeur(valeurs, "Montant"))
         If montant <= 0 Then Throw New InvalidOperationException(L("Le montant doit être positif.", "The amount must be positive."))
         ' For any frequency not listed, EcheanceSuivante returns the input date unchanged. The
-        ' "suivant <= proch" test below relies on that to reject one-off or empty frequencies.
-        Dim suivant = EcheanceSuivante(proch, Valeur(valeurs, "Périodicité"))
-        If suivant <= proch Then Throw New InvalidOperationException(L("Choisissez une périodicité récurrente valide.", "Choose a valid recurring frequency."))
+        ' "suivant <= prochain" test below relies on that to reject one-off or empty frequencies.
+        Dim suivant = EcheanceSuivante(prochain, Valeur(valeurs, "Périodicité"))
+        If suivant <= prochain Then Throw New InvalidOperationException(L("Choisissez une périodicité récurrente valide.", "Choose a valid recurring frequency."))
         ' The due date is kept as invariant yyyy-MM-dd text. It is the key for both the
         ' concurrency check and the duplicate check in the transaction.
-        Dim echeance = proch.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+        Dim echeance = prochain.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
 
-        If demanderConfirmation AndAlso MessageBox.Show(L("Créer une fiche de revenu de ", "Create an income record for ") & montant.ToString("N2") & " CHF " & L("prévue le ", "scheduled for ") & proch.ToShortDateString() & " ?" & Environment.NewLine & L("Elle sera visible dans Tous mes revenus, sans écriture bancaire.", "It will appear in All income, without a bank entry."), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
+        If demanderConfirmation AndAlso MessageBox.Show(L("Créer une fiche de revenu de ", "Create an income record for ") & montant.ToString("N2") & " CHF " & L("prévue le ", "scheduled for ") & prochain.ToShortDateString() & " ?" & Environment.NewLine & L("Elle sera visible dans Tous mes revenus, sans écriture bancaire.", "It will appear in All income, without a bank entry."), "Paiements Pro", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
 
         Dim revenuRegle As New Dictionary(Of String, String)(valeurs, StringComparer.OrdinalIgnoreCase)
         revenuRegle("Date du prochain versement") = suivant.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
