@@ -88,4 +88,22 @@ Public Class RapportsTests
         Assert.Equal((849.5D).ToString("N2"), lues.Single(Function(l) l("Indicateur") = "Reste indicatif (CHF)")("Valeur"))
         File.Delete(chemin)
     End Sub
+    <Fact>
+    Public Sub ComparaisonAnnuelleMontreLaCategorieEnregistreeAvecDesEspaces()
+        Using essai As New BaseDeTest(Sub(cn)
+                                          BaseDeTest.Executer(cn, "INSERT INTO banque_comptes(nom,devise,solde_initial,date_initiale) VALUES('Privé','CHF',500000,'2025-01-01')")
+                                          ' The rent is stored with spaces around its category; the other category must not count.
+                                          BaseDeTest.Executer(cn, "INSERT INTO banque_mouvements(compte_id,date_operation,libelle,montant,categorie,source) VALUES(1,'2025-03-05','Loyer',-150000,' Loyer ','manuel'),(1,'2026-03-05','Loyer',-160000,' Loyer ','manuel'),(1,'2026-03-10','Migros',-20000,'Alimentation','manuel')")
+                                      End Sub), depot As New BaseLocale(), panneau As New PanneauStatistiques(depot, Catalogue.CreerEcrans().First(Function(e) e.Titre = "Comparaison annuelle"), "en", Sub(x) Return)
+            Dim champ = Function(nom As String) GetType(PanneauStatistiques).GetField(nom, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(panneau)
+            CType(champ("annee1"), NumericUpDown).Value = 2025
+            CType(champ("annee2"), NumericUpDown).Value = 2026
+            ' The user clicks the rent entry as the list shows it.
+            Dim categories = CType(champ("categories"), ComboBox)
+            categories.SelectedIndex = categories.Items.Cast(Of Object)().ToList().FindIndex(Function(c) Convert.ToString(c).Contains("Loyer"))
+            Dim mars = CType(CType(champ("liste"), DataGridView).DataSource, DataTable).Rows(2)
+            Assert.Equal("1,500.00 CHF", mars("Expenses year 1"))
+            Assert.Equal("1,600.00 CHF", mars("Expenses year 2"))
+        End Using
+    End Sub
 End Class
