@@ -357,9 +357,10 @@ Partial Public Class FenetrePrincipale
                 End If
             Case TypeOf ctrl Is DateTimePicker
                 Dim jour As Date
-                ' The text is parsed under the current culture. Unparseable text leaves the
-                ' picker's date unchanged.
-                If Date.TryParse(valeur, jour) Then DirectCast(ctrl, DateTimePicker).Value = jour
+                ' The dd.MM.yyyy that ValeurDuChamp saves is read first, whatever the culture's
+                ' date order; other text is parsed under the current culture. Unparseable text
+                ' leaves the picker's date unchanged.
+                If Date.TryParseExact(valeur, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, jour) OrElse Date.TryParse(valeur, jour) Then DirectCast(ctrl, DateTimePicker).Value = jour
             ' Only the exact text "Oui" checks the box, and any other value clears it.
             Case TypeOf ctrl Is CheckBox : DirectCast(ctrl, CheckBox).Checked = (valeur = "Oui")
             Case TypeOf ctrl Is Panel

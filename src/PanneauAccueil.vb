@@ -100,6 +100,8 @@ Public NotInheritable Class PanneauAccueil
         If String.IsNullOrWhiteSpace(texte) Then Return Nothing
 
         Dim resultat As Date
+        ' The dd.MM.yyyy that the forms save is read first, whatever the culture's date order.
+        If Date.TryParseExact(texte, "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, resultat) Then Return resultat
         Dim cultures = {CultureInfo.CurrentCulture, CultureInfo.GetCultureInfo("fr-CH"), CultureInfo.InvariantCulture}
         For Each culture In cultures
             If Date.TryParse(texte, culture, DateTimeStyles.None, resultat) Then Return resultat.Date

@@ -233,6 +233,8 @@ Partial Public NotInheritable Class PanneauBudget
 
     Private Shared Function Jour(valeur As String) As Date
         Dim dateLue As Date
+        ' The dd.MM.yyyy that the bill form saves is read first, whatever the culture's date order.
+        If Date.TryParseExact(valeur, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dateLue) Then Return dateLue
         If Date.TryParse(valeur, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date
         If Date.TryParse(valeur, Globalization.CultureInfo.GetCultureInfo("fr-CH"), Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date
         If Date.TryParse(valeur, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dateLue) Then Return dateLue.Date

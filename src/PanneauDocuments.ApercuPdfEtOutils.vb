@@ -384,10 +384,10 @@ Partial Public NotInheritable Class PanneauDocuments
     End Function
 
     Private Function FiltresAnneeDate(ByVal dateValeur As String) As Boolean
-        Dim dateLue As Date
+        Dim dateLue As Date = DateDocument(dateValeur)
         ' A date that cannot be parsed keeps the row. Index 0 or no selection means no year
         ' filter.
-        If Not Date.TryParse(dateValeur, dateLue) Then
+        If dateLue = Date.MinValue Then
             Return True
         End If
         Return annee.SelectedIndex <= 0 OrElse

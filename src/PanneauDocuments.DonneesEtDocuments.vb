@@ -314,10 +314,10 @@ Partial Public NotInheritable Class PanneauDocuments
             ' source holds at least one record; an empty source returns an empty report.
             If debut.Value.Date > fin.Value.Date Then Throw New IO.InvalidDataException(L("La date de fin précède la date de début.", "End date precedes start date."))
             Dim dateTexte As String = Valeur(fiche.Valeurs, "Date d’échéance", "Date de facture", "Date", "Date prévue", "Date du document", "Date du revenu")
-            Dim dateLigne As Date
+            Dim dateLigne As Date = DateDocument(dateTexte)
             ' Records whose date text does not parse pass through unfiltered; only a parsed date
             ' outside the range excludes a record.
-            If Date.TryParse(dateTexte, dateLigne) AndAlso (dateLigne.Date < debut.Value.Date OrElse dateLigne.Date > fin.Value.Date) Then Continue For
+            If dateLigne <> Date.MinValue AndAlso (dateLigne.Date < debut.Value.Date OrElse dateLigne.Date > fin.Value.Date) Then Continue For
             lignes.Add(champs.Select(Function(champ) Valeur(fiche.Valeurs, champ)).ToList())
         Next
         Return Tuple.Create(champs, lignes)

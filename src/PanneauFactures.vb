@@ -147,6 +147,8 @@ Partial Public NotInheritable Class PanneauFactures
     ''' </summary>
     Private Shared Function DateValeur(raw As String) As Date
         Dim d As Date
+        ' The dd.MM.yyyy that the bill form saves is read first, whatever the culture's date order.
+        If Date.TryParseExact(raw, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return d
         For Each c In {System.Globalization.CultureInfo.CurrentCulture,
                        System.Globalization.CultureInfo.GetCultureInfo("fr-CH"),
                        System.Globalization.CultureInfo.InvariantCulture}
