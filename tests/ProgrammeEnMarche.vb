@@ -16,6 +16,10 @@ Public NotInheritable Class ProgrammeEnMarche
         fil.SetApartmentState(ApartmentState.STA)
         fil.Start()
         _Fenetre = Attendre(Function() Application.OpenForms.OfType(Of FenetrePrincipale)().FirstOrDefault(Function(f) f.Visible))
+        ' The start-up check, queued after Shown, has run once it has set the culture, or waits in
+        ' its password prompt. Were it still queued, the DoEvents below could open that modal
+        ' prompt inside this Invoke, which then never returns, or rebuild the screen under a test.
+        Attendre(Function() If(Globalization.CultureInfo.DefaultThreadCurrentCulture IsNot Nothing OrElse Application.OpenForms.Cast(Of Form)().Any(Function(f) f IsNot _Fenetre AndAlso f.Visible), _Fenetre, Nothing))
         Sur(Sub() Application.DoEvents())
     End Sub
 
