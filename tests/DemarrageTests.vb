@@ -66,9 +66,8 @@ Public Class DemarrageTests
             programme.Appeler("AfficherEcran", Catalogue.CreerEcrans().First(Function(e) e.Titre = "Mes documents"))
             Dim lignes As String() = programme.Fenetre.Invoke(Function()
                                                                   Dim panneau = ProgrammeEnMarche.TousLesControles(programme.Fenetre).OfType(Of PanneauDocuments)().Single()
-                                                                  Dim champ = Function(nom As String) GetType(PanneauDocuments).GetField(nom, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(panneau)
-                                                                  CType(champ("annee"), ComboBox).SelectedItem = "2025"
-                                                                  Return CType(champ("tableau"), DataGridView).Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Document").Value & " " & r.Cells("Date").Value)).ToArray()
+                                                                  CType(ChampPrive(panneau, "annee"), ComboBox).SelectedItem = "2025"
+                                                                  Return CType(ChampPrive(panneau, "tableau"), DataGridView).Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Document").Value & " " & r.Cells("Date").Value)).ToArray()
                                                               End Function)
             Assert.Equal({"Police 05.03.2025"}, lignes)
             ' A PDF of March 2025 holds the bill due on 05.03.2025.
